@@ -222,4 +222,8 @@ Public Class DataMember
         Public Property Remarks As String
 
     End Class
+
+    <DataContract()>
+    Public Class DispatchStmt
+    End Class
 End Class

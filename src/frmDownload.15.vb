@@ -386,11 +386,11 @@ jmpSkip:
     ''' both mDeveloperID and lUtype as whole underscore-separated parts. Returns the matched names,
     ''' including any collected before an error.
     ''' </summary>
-    Private Function DownloadFTPFile_MidaZa(lUrl As String, lUtype As String) As List(Of String)
+    Private Function DownloadFTPFile_MedsMart(lUrl As String, lUtype As String) As List(Of String)
         Dim mSubfolderInfo As New List(Of String)
 
         Dim ftp As FtpWebRequest = CType(WebRequest.Create(FTPUPDOWN.FTPUrl.ToString & lUrl & "/"), FtpWebRequest)
-        FTPUPDOWN.gDownFilePath = MidaZaDir
+        FTPUPDOWN.gDownFilePath = MedSmartDir
         Try
             Dim credentials As New NetworkCredential()
             credentials.UserName = FTPUPDOWN.FTPUsername

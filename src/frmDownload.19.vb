@@ -470,14 +470,6 @@ Partial Public Class frmDownload
 
 #End Region
     ''' <summary>
-    ''' Doubles single quotes so the value can sit inside a quoted T-SQL literal. For example,
-    ''' O'Neil becomes O''Neil. A Nothing value throws.
-    ''' </summary>
-    Private Shared Function SqlText(ByVal value As String) As String
-        Return value.Replace("'", "''")
-    End Function
-
-    ''' <summary>
     ''' Parses with the invariant culture and writes the value back out, so only a plain number
     ''' reaches the SQL. NumberStyles.Number allows a thousands separator, so "1,234.50" becomes
     ''' "1234.50". Empty or non-numeric text throws, and the calling method's Catch logs it.

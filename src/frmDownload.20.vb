@@ -259,7 +259,7 @@ Partial Public Class frmDownload
                         ' order id, and the order is skipped.
                         If Not custFound Then
                             medleyDorretraOrder.MedleyOrderId = mCustOrdNo
-                            medleyDorretraOrder.DorretraOrderId = ""
+                            medleyDorretraOrder.EasysolOrderId = ""
                             medleyDorretraOrder.Remarks = String.Format("Customer Code {0} does not Exist.", ocode)
                             medledOrder.Add(medleyDorretraOrder)
                             Sdr.Close()
@@ -324,7 +324,7 @@ Partial Public Class frmDownload
                                 Sdr = gda.ExecuteDataReader(mStrsql, mTrans)
                                 If Sdr.HasRows Then
                                     medleyDorretraOrder.MedleyOrderId = mCustOrdNo
-                                    medleyDorretraOrder.DorretraOrderId = ""
+                                    medleyDorretraOrder.EasysolOrderId = ""
                                     medleyDorretraOrder.Remarks = String.Format("Duplicate Order [{0}].", mCustOrdNo)
                                     medledOrder.Add(medleyDorretraOrder)
                                     Sdr.Close()
@@ -348,7 +348,7 @@ Partial Public Class frmDownload
                                 mTrans.Commit()
 
                                 medleyDorretraOrder.MedleyOrderId = mCustOrdNo
-                                medleyDorretraOrder.DorretraOrderId = Cnt
+                                medleyDorretraOrder.EasysolOrderId = Cnt
                                 medleyDorretraOrder.Remarks = String.Format("Success Order {0} ", mCustOrdNo)
                                 medledOrder.Add(medleyDorretraOrder)
                             Catch ex As Exception
@@ -359,7 +359,7 @@ Partial Public Class frmDownload
                             End Try
                         Else
                             medleyDorretraOrder.MedleyOrderId = mCustOrdNo
-                            medleyDorretraOrder.DorretraOrderId = ""
+                            medleyDorretraOrder.EasysolOrderId = ""
                             ' This is reached when none of the order's items matched.
                             medleyDorretraOrder.Remarks = String.Format("Items not found. Order No.: {0}", itemc)
                             medledOrder.Add(medleyDorretraOrder)

@@ -9,8 +9,6 @@ Imports System.Web.Script.Serialization
 Partial Public Class frmDownload
     Inherits System.Windows.Forms.Form
 
-    Public Const BufferSize As Integer = &H4000
-
     ''' <summary>
     ''' Reads the mStatusCode left by the last PostRequest or methodRequest call.
     ''' </summary>
