@@ -42,9 +42,8 @@ Public Class DataAccess
 
     Public Function GetDataTable(ByVal lSql As String) As DataTable
         Dim lTable As New DataTable
-        Using lReader As OleDbDataReader = NewCommand(lSql, Nothing, 30).ExecuteReader()
-            lTable.Load(lReader)
-        End Using
+        Dim lAdapter As New OleDbDataAdapter(NewCommand(lSql, Nothing, 30))
+        lAdapter.Fill(lTable)
         Return lTable
     End Function
 
