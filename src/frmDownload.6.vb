@@ -215,12 +215,12 @@ Partial Public Class frmDownload
                 dr.Close()
 
                 'group all
-                Dim buyList = dt.AsEnumerable().Select(Function(x) x("buyerCode").ToString).Distinct()
+                Dim buyList = dt.AsEnumerable().Select(Function(x) x("OrderNo").ToString).Distinct()
                 For Each lCustODNo In buyList
 
                     lstData = ""
                     Dim Ordrs1 = From row In dt
-                                 Where row("buyerCode") = lCustODNo
+                                 Where row("OrderNo") = lCustODNo
 
                     Dim lBuyerCode As Long
                     If Not Long.TryParse(Ordrs1(0)("BuyerCode").ToString, lBuyerCode) Then
