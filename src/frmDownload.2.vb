@@ -49,6 +49,6 @@ Partial Public Class frmDownload
     End Sub
 
     Private Sub btn_Settings_Click(sender As Object, e As EventArgs) Handles btn_Settings.Click
-
+        CheckTpSettings(True)
     End Sub
 End Class

@@ -266,6 +266,14 @@ Partial Public Class frmDownload
                 mStoreOut = Me.dr("Srl")
             End If
             Me.dr.Close()
+
+            Me.dr = gda.ExecuteDataReader("select mValue from ModuleName where mCaption='OrdSyncType'")
+            If Me.dr.HasRows Then
+                Me.dr.Read()
+                mManualSync = (Me.dr("mValue").ToString = "Y")
+            End If
+            Me.dr.Close()
+            rdManualSync.Checked = mManualSync
         End If
         CheckTpSettings(False)
 

@@ -410,6 +410,7 @@ Partial Public Class frmDownload
     Private Sub btnDownload_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnDownload.Click
         ' A click during a running pass is ignored, for the same reason as in the timer tick.
         If BackgroundWorker1.IsBusy <> True Then
+            mManualDownload = True
             BackgroundWorker1.RunWorkerAsync()
         End If
 
