@@ -2,6 +2,7 @@ Imports System.IO
 Public Class AiocdTests
 
     Private Const Header As String = "BuyerCode|OrderNo|OrderBy|ProductCode|OrderDate|Quantity|FreeQuantity|BatchId|Remarks" & vbLf
+    Private Const Batch1 As String = "101|ORD-1|7|5001|2026-12-14|10|1|B1|first" & vbLf & "101|ORD-1|7|5002|2026-12-14|2|0|B1|first" & vbLf & "101|ORD-2|7|5002|2026-12-14|3|0|B1|second" & vbLf
 
     Private Sub SetUpErp(Optional ByVal lAccess As String = "N")
         Fresh("AIOCD", "Access=" & lAccess)
@@ -15,8 +16,7 @@ Public Class AiocdTests
     <Fact>
     Public Sub OrdersOfOneBuyerAreWrittenOncePerOrderAndTheBatchIsConfirmed()
         SetUpErp()
-        Dim lBatch1 As String = "101|ORD-1|7|5001|2026-12-14|10|1|B1|first" & vbLf & "101|ORD-1|7|5002|2026-12-14|2|0|B1|first" & vbLf & "101|ORD-2|7|5002|2026-12-14|3|0|B1|second" & vbLf
-        GiveOrders("AIOCD.txt", Header & lBatch1)
+        GiveOrders("AIOCD.txt", Header & Batch1)
         Dim lForm As frmDownload = StartForm()
         RunPass(lForm)
 
@@ -31,10 +31,62 @@ Public Class AiocdTests
         Assert.Equal(Header.Trim, File.ReadAllText(Path.Combine(PartnerDir, "AIOCD.txt")).Trim)
 
         ' The same batch again, and a third order of the same buyer: only that one is new.
-        GiveOrders("AIOCD.txt", Header & lBatch1 & "101|ORD-3|7|5001|2026-12-15|1|0|B2|third" & vbLf)
+        GiveOrders("AIOCD.txt", Header & Batch1 & "101|ORD-3|7|5001|2026-12-15|1|0|B2|third" & vbLf)
         RunPass(lForm)
         Assert.Equal("ORD-1,ORD-2,ORD-3", String.Join(",", Rows("select custordno from pordercount order by custordno").AsEnumerable.Select(Function(r) r(0))))
         Assert.Equal(4L, CLng(Scalar("select count(*) from porder")))
+    End Sub
+
+    <Fact>
+    Public Sub InvoicesOfTheLastDaysAreUploadedOnceAndRecorded()
+        SetUpErp()
+        Dim lVdt As String = Now.AddDays(-1).ToString("yyyy-MM-dd")
+        Exec("insert into pordercount(ordno, odt, acno, ordtype, custordno) values (1, '2026-12-10', 101, 'AIOCD', 'ORD-1');
+              insert into salepurchase1(vtyp, vdt, vno, acno, amt, ordno) values ('S1', '" & lVdt & "', 11, 101, 120, '1'), ('P1', '" & lVdt & "', 12, 101, 50, '');
+              insert into salepurchase2(vtype, vdt, vno, srlno, acno, itemc, batch, qty, mrp, ntrate, netamt) values
+                ('S1', '" & lVdt & "', 11, 1, 101, 5001, 'BT1', 4, 15, 10, 40), ('S1', '" & lVdt & "', 11, 2, 101, 5002, 'BT2', 2, 55, 40, 80)")
+        Dim lForm As frmDownload = StartForm()
+        RunPass(lForm)
+
+        Dim lUpload As String = Received("AIOCD")
+        Assert.Contains("POST /api/SmartUploads/Invoices?DeveloperID=DEV1&UserID=U1&Password=P1", lUpload)
+        Assert.Matches("(?m)^101\|[^|]+\|\|11\|\|5001\|\|\|15.00\|BT1\|[^|]*\|4\|0\|10.00\|40.00\|", lUpload)
+        Assert.Matches("(?m)^101\|[^|]+\|\|11\|\|5002\|", lUpload)
+        Assert.Contains("|ORD-1|10-Dec-2026|", lUpload)
+        Assert.DoesNotContain("|12|", lUpload)
+        Assert.Equal("S1:11", Scalar("select vtype || ':' || vno from invoiceexportedaiocd"))
+
+        RunPass(lForm)
+        Assert.Equal(lUpload, Received("AIOCD"))
+    End Sub
+
+    <Fact>
+    Public Sub AccessModeWritesTheOrderLines()
+        SetUpErp("Y")
+        File.AppendAllText(Path.Combine(Application.StartupPath, "ServerDetail.txt"), "Database=C:\\Erp\\weldatix.mdb" & vbLf)
+        GiveOrders("AIOCD.txt", Header & Batch1)
+        Dim lForm As frmDownload = StartForm()
+        RunPass(lForm)
+        Assert.Equal("1:ORD-1:5001:10.00,1:ORD-1:5002:2.00,2:ORD-2:5002:3.00",
+                     String.Join(",", Rows("select ordno || ':' || porderno || ':' || itemc || ':' || qty from porder order by ordno, itemc").AsEnumerable.Select(Function(r) r(0))))
+        Assert.Equal(Header.Trim, File.ReadAllText(Path.Combine(PartnerDir, "AIOCD.txt")).Trim)
+    End Sub
+
+    <Fact>
+    Public Sub RefusedCredentialsAndUnknownBuyersOrItemsWriteNothing()
+        SetUpErp()
+        Exec("update tpsettings set pword = 'wrong'")
+        GiveOrders("AIOCD.txt", Header & Batch1)
+        Dim lForm As frmDownload = StartForm()
+        RunPass(lForm)
+        Assert.Contains("unauthorized", ErrLog("Errlog_AIOCD_401.txt"))
+        Assert.Equal(0L, CLng(Scalar("select count(*) from porder")))
+
+        Exec("update tpsettings set pword = 'P1'")
+        GiveOrders("AIOCD.txt", Header & "999|ORD-9|7|5001|2026-12-14|1|0|B3|unknown buyer" & vbLf & "101|ORD-8|7|9999|2026-12-14|1|0|B3|unknown item" & vbLf)
+        RunPass(StartForm())
+        Assert.Equal(0L, CLng(Scalar("select count(*) from porder")))
+        Assert.Equal(0L, CLng(Scalar("select count(*) from pordercount")))
     End Sub
 
 End Class

@@ -22,6 +22,7 @@ Module Partners
 
     Private mDir As String
     Private mTokens As New Dictionary(Of String, String)
+    Private Const AiocdHeader As String = "BuyerCode|OrderNo|OrderBy|ProductCode|OrderDate|Quantity|FreeQuantity|BatchId|Remarks"
 
     Sub Main(ByVal args() As String)
         mDir = Path.GetFullPath(args(0))
@@ -70,7 +71,7 @@ Module Partners
 
         Select Case lPartner
             Case "AIOCD"
-                If lPath.EndsWith("/SalesOrders") Then Return JsonConvert.SerializeObject(Deflate(ReadOrders("AIOCD.txt")))
+                If lPath.EndsWith("/SalesOrders") Then Return JsonConvert.SerializeObject(Deflate(ReadOrders("AIOCD.txt", AiocdHeader)))
                 If lPath.EndsWith("/ConfirmDownload") Then ForgetAiocdBatch(lRequest.QueryString("BatchID"))
                 If lPath.EndsWith("/Invoices") Then Return "{""Status"":""Success""}"
                 Return """Success"""
@@ -128,7 +129,7 @@ Module Partners
     End Sub
 
     Private Sub ForgetAiocdBatch(ByVal lBatchId As String)
-        Dim lLines As String() = ReadOrders("AIOCD.txt").Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
+        Dim lLines As String() = ReadOrders("AIOCD.txt", AiocdHeader).Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
         If lLines.Length = 0 Then Exit Sub
         Dim lColumn As Integer = Array.IndexOf(lLines(0).Split("|"c), "BatchId")
         File.WriteAllLines(Path.Combine(mDir, "AIOCD.txt"), lLines.Where(Function(l, i) i = 0 OrElse l.Split("|"c)(lColumn) <> lBatchId))
