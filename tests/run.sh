@@ -5,7 +5,7 @@ set -euo pipefail
 root=$(cd "$(dirname "$0")/.." && pwd)
 export MONO_IOMAP=all
 bash "$root/stubs/start-standins.sh"
-dotnet build -nologo -v q "$root/tests/WeldaTix.Tests.vbproj"
+dotnet build -nologo -v q -clp:ErrorsOnly "$root/tests/WeldaTix.Tests.vbproj"
 cd "$root/tests/bin/Debug/net48"
 rc=0
 xvfb-run -a mono xunit.console.exe WeldaTix.Tests.dll -noshadow -noappdomain -xml results.xml "$@" || rc=$?

@@ -51,7 +51,7 @@ create table salepurchase1 (vtyp varchar(3), vdt timestamp, vno int, acno int, a
     gstvno varchar(30), rndamt numeric(18,2) default 0, taxamt numeric(18,2) default 0, nop int default 0,
     stndrecon varchar(1), synctag varchar(10), trfac numeric(18,2) default 0);
 create table salepurchase2 (vtype varchar(3), vdt timestamp, vno int, srlno int, acno int, itemc int,
-    batch varchar(30), batch1 varchar(30), expiry timestamp, qty numeric(18,2) default 0, fqty numeric(18,2) default 0,
+    batch varchar(30), batch1 varchar(30), expiry varchar(10), qty numeric(18,2) default 0, fqty numeric(18,2) default 0,
     mrp numeric(18,2) default 0, ntrate numeric(18,2) default 0, ftrate numeric(18,2) default 0,
     dis numeric(18,2) default 0, disamt numeric(18,2) default 0, netamt numeric(18,2) default 0,
     taxamt numeric(18,2) default 0, cgst numeric(18,2) default 0, sgst numeric(18,2) default 0,
