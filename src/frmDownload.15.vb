@@ -300,11 +300,11 @@ jmpSkip:
 
         counter = 0
 
-        FTPUPDOWN.FTPUrl = "ftp://ftpuser@203.0.113.10/"
+        FTPUPDOWN.FTPUrl = gFtpUrl
 
-        FTPUPDOWN.FTPUsername = "ftpuser"
+        FTPUPDOWN.FTPUsername = gFtpUser
 
-        FTPUPDOWN.FTPPassword = "<FTP_PASSWORD>"
+        FTPUPDOWN.FTPPassword = gFtpPassword
 
         Dim ftp As FtpWebRequest = CType(WebRequest.Create(FTPUPDOWN.FTPUrl.ToString & "/"), FtpWebRequest)
         Try

@@ -39,7 +39,8 @@ Public Module Harness
     Public Function StartForm() As frmDownload
         Dim lForm As New frmDownload
         ' Mono's tray icon finalizer talks to an X connection that is gone at exit, and crashes.
-        GC.SuppressFinalize(lForm.NotifyIconAPI)
+        ' (The runtime's GC, by reflection: WeldaTix's Mono stand-in hides System.GC here.)
+        GetType(Object).Assembly.GetType("System.GC").GetMethod("SuppressFinalize").Invoke(Nothing, {lForm.NotifyIconAPI})
         lForm.Show()
         Application.DoEvents()
         Return lForm

@@ -27,14 +27,14 @@ create table tpsettings (tpname varchar(50), storeid varchar(200), userid varcha
     stocklessper int, mapby varchar(1), branchname varchar(200));
 
 create table acm (code int primary key, name varchar(100), slcd varchar(2) default 'CL', altercode varchar(50),
-    status varchar(1) default '', address varchar(200), address1 varchar(200), address2 varchar(200));
+    status varchar(1) default '', address varchar(200), address1 varchar(200), address2 varchar(200), onemgcode varchar(50));
 create table acmextra (code int, slcd varchar(2) default 'CL', city varchar(50), pin varchar(10));
 create table master (code int, name varchar(100), slcd varchar(2));
 create table company (code int primary key, name varchar(100));
 create table item (code int primary key, name varchar(100), srate numeric(18,2) default 0, mrp numeric(18,2) default 0,
     pack varchar(20), unit varchar(20), compcode int, compname varchar(100), hsncode varchar(20),
     igst numeric(18,2) default 0, barcode varchar(50), upccode varchar(50), pic varchar(200),
-    scm1 numeric(18,2) default 0, scm2 numeric(18,2) default 0);
+    scm1 numeric(18,2) default 0, scm2 numeric(18,2) default 0, onemgcode varchar(50));
 
 create table porder (ordno int, porderno varchar(50), odt timestamp, slcd varchar(2), acno int, itemc int,
     qty numeric(18,2) default 0, fqty numeric(18,2) default 0, mrp numeric(18,2) default 0, rate numeric(18,2) default 0,
