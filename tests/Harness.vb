@@ -21,6 +21,9 @@ Public Module Harness
     ''' </summary>
     Public Sub Fresh(ByVal lUserType As String, ParamArray lExtra() As String)
         Module1.db.Close()
+        ' What frmDownload_Load sets only once in a process.
+        Module1.gBranchCode = ""
+        Module1.gStndUpDown = False
         Exec("drop schema public cascade; create schema public; " & File.ReadAllText(RepoFile("stubs/erp/schema.sql")))
         For Each lDir As String In {PartnerDir, FtpDir, Path.Combine(Application.StartupPath, "ErrLog")}
             If Directory.Exists(lDir) Then Directory.Delete(lDir, True)

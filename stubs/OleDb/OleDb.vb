@@ -156,7 +156,15 @@ Namespace Global.System.Data.OleDb
             Transaction = lTransaction
         End Sub
 
+        ''' <summary>
+        ''' The spelling of every alias sent so far, for the columns of tables made by SELECT INTO.
+        ''' </summary>
+        Private Shared Spellings As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+
         Private Function NewCommand() As NpgsqlCommand
+            For Each lAlias As Match In Regex.Matches(CommandText, "\bas\s+\[?(\w+)", RegexOptions.IgnoreCase)
+                Spellings(lAlias.Groups(1).Value) = lAlias.Groups(1).Value
+            Next
             Dim lCmd As New NpgsqlCommand(TSql.Rewrite(CommandText), Connection.Npgsql)
             lCmd.CommandTimeout = CommandTimeout
             If Transaction IsNot Nothing Then lCmd.Transaction = Transaction.Npgsql
@@ -187,7 +195,8 @@ Namespace Global.System.Data.OleDb
         End Function
 
         ''' <summary>
-        ''' PostgreSQL folds names to lower case: a column takes back the spelling the query used.
+        ''' PostgreSQL folds names to lower case: a column takes back the spelling the query gave it
+        ''' (its alias first), or an earlier alias's, for a table that SELECT INTO made.
         ''' A repeated name gets a suffix, so the first column of that name is the one read by name.
         ''' </summary>
         Friend Function ReadTable() As DataTable
@@ -195,8 +204,15 @@ Namespace Global.System.Data.OleDb
             Using lCmd As NpgsqlCommand = NewCommand(), lReader As NpgsqlDataReader = lCmd.ExecuteReader()
                 For i As Integer = 0 To lReader.FieldCount - 1
                     Dim lName As String = lReader.GetName(i)
+                    Dim lAlias As Match = Regex.Match(CommandText, "(?:\bas\s*\[?|\[)(" & Regex.Escape(lName) & ")(?!\w)", RegexOptions.IgnoreCase)
                     Dim lSpelt As Match = Regex.Match(CommandText, "(?<!\w)" & Regex.Escape(lName) & "(?!\w)", RegexOptions.IgnoreCase)
-                    If lSpelt.Success Then lName = lSpelt.Value
+                    If lAlias.Success Then
+                        lName = lAlias.Groups(1).Value
+                    ElseIf lSpelt.Success Then
+                        lName = lSpelt.Value
+                    ElseIf Spellings.ContainsKey(lName) Then
+                        lName = Spellings(lName)
+                    End If
                     While lTable.Columns.Contains(lName)
                         lName &= "_"
                     End While

@@ -21,7 +21,7 @@ create table modulename (mcaption varchar(50), mvalue varchar(100), str1 varchar
 create table control (branchcode varchar(10) default '', esplcode varchar(10) default '',
     keimedcode int not null default 0, maxordno int not null default 0);
 create table info (dayenddate timestamp, porderdet varchar(1));
-create table billtrackmst (srl varchar(10), altercode varchar(5));
+create table billtrackmst (srl int, altercode varchar(5));
 create table tpsettings (tpname varchar(50), storeid varchar(200), userid varchar(200), pword varchar(200),
     token varchar(500), authtoken varchar(2000), websync varchar(500), admindbname varchar(100),
     stocklessper int, mapby varchar(1), branchname varchar(200));
@@ -49,7 +49,7 @@ create table pordercountupd (like pordercount including defaults);
 create table salepurchase1 (vtyp varchar(3), vdt timestamp, vno int, acno int, amt numeric(18,2) default 0,
     ordno varchar(30), sman int default 0, noofitem int default 0, disamtit numeric(18,2) default 0,
     gstvno varchar(30), rndamt numeric(18,2) default 0, taxamt numeric(18,2) default 0, nop int default 0,
-    stndrecon varchar(1), synctag varchar(10), trfac numeric(18,2) default 0);
+    stndrecon varchar(1), synctag int, trfac numeric(18,2) default 0);
 create table salepurchase2 (vtype varchar(3), vdt timestamp, vno int, srlno int, acno int, itemc int,
     batch varchar(30), batch1 varchar(30), expiry varchar(10), qty numeric(18,2) default 0, fqty numeric(18,2) default 0,
     mrp numeric(18,2) default 0, ntrate numeric(18,2) default 0, ftrate numeric(18,2) default 0,

@@ -92,8 +92,11 @@ Module Partners
                 If lPath.Contains("/api/orders/") Then Return lOrders.ToString
                 If lPath.Contains("/api/orders-response/") Then Forget("WN.json", lOrders, "invoiceNo", Values(lBody, "invoiceNo"))
                 Return "{""status"":""success""}"
+            Case "PROMPT", "KEIMD", "MEDICS", "MEDLEY", "OG"
+                Return "{""status"":""success""}"
         End Select
-        Return "{""status"":""success""}"
+        lStatus = 404
+        Return "{""error"":""not found""}"
     End Function
 
     Private Function Refuse(ByRef lStatus As Integer) As String
