@@ -51,6 +51,11 @@ Partial Public Class frmDownload
     ''' hidden NotifyIcon shows no balloon.
     ''' </summary>
     Sub ShowNotify(ByVal Msg As String, Optional ByVal BallonTip As Integer = 25000)
+        ' A pass calls this from the worker's thread: the balloon belongs to the form's thread.
+        If InvokeRequired Then
+            Invoke(New Action(Of String, Integer)(AddressOf ShowNotify), Msg, BallonTip)
+            Return
+        End If
         NotifyIconAPI.Visible = True
         NotifyIconAPI.BalloonTipTitle = gAppName
         NotifyIconAPI.Text = gAppName
@@ -116,6 +121,7 @@ Partial Public Class frmDownload
         Gb_SettingCtrl.Visible = False
         Gb_ZOMEDS.Visible = False
         GB_Csquare.Visible = False
+        GB_Medics.Visible = False
 
         ' Buttons stay disabled until CheckTpSettings finds a connected partner and enables them.
         btnDownload.Enabled = False

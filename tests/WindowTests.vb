@@ -35,6 +35,7 @@ Public Class WindowTests
         lForm.txtCustId_Medics.Text = "C9" : lForm.txtPassword_Medics.Text = "pw"
         Click(lForm, "btn_SaveSettings_Click")
         Assert.Equal("MEDICS:http://127.0.0.1/MEDICS:grn:C9:pw:N", Scalar("select tpname || ':' || token || ':' || branchname || ':' || userid || ':' || pword || ':' || mapby from tpsettings"))
+        Assert.False(lForm.GB_Medics.Visible)
     End Sub
 
     <Fact>
