@@ -35,12 +35,17 @@ Public Module Harness
              "UserType=" & lUserType, "FtpUrl=ftp://127.0.0.1/", "FtpUser=ftpuser", "FtpPassword=ftppass"}.Concat(lExtra))
     End Sub
 
+    Private mLastForm As frmDownload
+
     ''' <summary>
     ''' The form as the program starts it: Show runs frmDownload_Load. It is never closed (its
     ''' FormClosing kills the process of the program's name, here the runner).
     ''' </summary>
     Public Function StartForm() As frmDownload
+        ' The program has one form; an earlier test's form keeps no timer running passes beside this one.
+        If mLastForm IsNot Nothing Then mLastForm.TimerAPI.Stop()
         Dim lForm As New frmDownload
+        mLastForm = lForm
         ' Mono's tray icon finalizer talks to an X connection that is gone at exit, and crashes.
         ' (The runtime's GC, by reflection: WeldaTix's Mono stand-in hides System.GC here.)
         GetType(Object).Assembly.GetType("System.GC").GetMethod("SuppressFinalize").Invoke(Nothing, {lForm.NotifyIconAPI})
