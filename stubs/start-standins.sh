@@ -33,6 +33,8 @@ if ! cmp -s "$tls/ca.crt" /usr/local/share/ca-certificates/weldatix-standin-ca.c
     cert-sync --quiet /etc/ssl/certs/ca-certificates.crt >/dev/null
 fi
 
+# The servers keep the folder they start in as their own: start them in the state folder, which stays.
+cd "$state"
 running() { pgrep -f "$1" >/dev/null; }
 if ! running "Partners.exe"; then
     dotnet build -v q -nologo "$here/partners/Partners.vbproj" -o "$state/bin" >/dev/null
