@@ -305,11 +305,11 @@ Namespace Global.System.Data.OleDb
         ''' Where a keyword stands outside any parentheses, from lFrom on; -1 when it does not.
         ''' </summary>
         Private Function FindTopLevel(ByVal lText As String, ByVal lWord As String, ByVal lFrom As Integer) As Integer
-            Dim lDepth As Integer = 0
+            Dim lDepth As Integer = 0, lKeyword As New Regex("\G(?<!\w)" & lWord & "\b", RegexOptions.IgnoreCase)
             For i As Integer = 0 To lText.Length - 1
                 If lText(i) = "(" Then lDepth += 1
                 If lText(i) = ")" Then lDepth -= 1
-                If i >= lFrom AndAlso lDepth = 0 AndAlso Regex.IsMatch(lText.Substring(i), "^(?<!\w)" & lWord & "\b", RegexOptions.IgnoreCase) AndAlso (i = 0 OrElse Not Char.IsLetterOrDigit(lText(i - 1))) Then Return i
+                If i >= lFrom AndAlso lDepth = 0 AndAlso lKeyword.IsMatch(lText, i) Then Return i
             Next
             Return -1
         End Function
