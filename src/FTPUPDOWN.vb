@@ -24,7 +24,8 @@ Module FTPUPDOWN
 
 
         ' Lists RootFolder, downloads each .txt entry that resolves inside gDownFilePath, and
-        ' deletes it from the server. If the remote delete fails, the local copy is removed, so a
+        ' deletes it from the server once it is downloaded. A failed download leaves the server's
+        ' file for the next run. If the remote delete fails, the local copy is removed, so a
         ' file is kept locally only once the server no longer has it.
         If IO.Directory.Exists(DestinationPath) = False Then
             IO.Directory.CreateDirectory(DestinationPath)
@@ -55,8 +56,7 @@ Module FTPUPDOWN
                 ' are fetched.
                 Dim extension As String = System.IO.Path.GetExtension(gDownFilePath & "\" & lFilename)
                 If extension.ToUpper = ".TXT" AndAlso IsInsideDownloadFolder(lFilename) Then
-                    DownloadFile(lFilename, RootFolder)
-                    If deletefile(FTPUrl + RootFolder, lFilename) = False Then System.IO.File.Delete(gDownFilePath & "\" & lFilename)
+                    If DownloadFile(lFilename, RootFolder, EnableSsl) AndAlso deletefile(FTPUrl + RootFolder, lFilename, EnableSsl) = False Then System.IO.File.Delete(gDownFilePath & "\" & lFilename)
                 End If
 
 
@@ -111,16 +111,16 @@ Module FTPUPDOWN
 
             Dim response As FtpWebResponse = request.GetResponse()
             Dim ftpStream As Stream = response.GetResponseStream()
-            Dim outFile As FileStream = File.Create(gDownFilePath & "\" & CurrFilename)
-            ' A VB array bound of 32768 gives 32769 bytes. The loop ends when Read returns 0, and
-            ' writing 0 bytes is harmless.
-            Dim buffer(32768) As Byte
-            Dim read As Integer = 1
-            While read > 0
-                read = ftpStream.Read(buffer, 0, buffer.Length)
-                outFile.Write(buffer, 0, read)
-            End While
-            outFile.Close()
+            Using outFile As FileStream = File.Create(gDownFilePath & "\" & CurrFilename)
+                ' A VB array bound of 32768 gives 32769 bytes. The loop ends when Read returns 0, and
+                ' writing 0 bytes is harmless.
+                Dim buffer(32768) As Byte
+                Dim read As Integer = 1
+                While read > 0
+                    read = ftpStream.Read(buffer, 0, buffer.Length)
+                    outFile.Write(buffer, 0, read)
+                End While
+            End Using
             ftpStream.Close()
             response.Close()
             request.Abort()
@@ -212,9 +212,9 @@ Module FTPUPDOWN
         memstream.Read(filebytes, 0, CInt(filebytes.Length))
         memstream.Close()
 
-        Dim ftpstream As Stream = request.GetRequestStream()
-        ftpstream.Write(filebytes, 0, filebytes.Length)
-        ftpstream.Close()
+        Using ftpstream As Stream = request.GetRequestStream()
+            ftpstream.Write(filebytes, 0, filebytes.Length)
+        End Using
 
         Return True
 

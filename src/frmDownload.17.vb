@@ -26,6 +26,7 @@ Partial Public Class frmDownload
 
         Dim mOrdType As String = "PROMPT"
         Dim dOrdno As String = ""
+        Dim lInsertFailed As Boolean = False
 
         lBatchid = ""
         lRate2 = ""
@@ -166,13 +167,14 @@ Partial Public Class frmDownload
                             Catch ex As Exception
                                 If trans IsNot Nothing Then trans.Rollback()
                                 CreateTextFile("Errlog_PROMPT4.txt", ex.Message)
+                                lInsertFailed = True
                             End Try
                         End If
                     End If
                 End If
             Next
 
-            If dgroup.Count > 0 AndAlso cBatchid.ToString <> "" Then
+            If dgroup.Count > 0 AndAlso cBatchid.ToString <> "" AndAlso Not lInsertFailed Then
                 mStrResponse = PostRequest(mUrlPROMPT & "/api/v2/Sync/confirmdownload" & lparams & "&BatchID=" & cBatchid.ToString, "", "PROMPT")
 
                 If isErrPrompt Then CreateTextFile("OrdDetails\Order_" + cBatchid.ToString + ".json", mStrResponse & dgroup.Count)

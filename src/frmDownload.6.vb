@@ -179,6 +179,7 @@ Partial Public Class frmDownload
         Dim lOrderDate As String
         Dim recordCount As Integer = 0
         Dim OrderUrl As String
+        Dim lInsertFailed As Boolean = False
 
         lReqString = String.Format("?DeveloperID={0}&UserID={1}&Password={2}", mDeveloperID, mUserID, mPassword)
         OrderUrl = "http://api.smartstockist.in/api/SmartDownloads/SalesOrders" & lReqString
@@ -302,12 +303,13 @@ Partial Public Class frmDownload
                         Catch ex As Exception
                             If Trans IsNot Nothing Then Trans.Rollback()
                             CreateTextFile("Errlog_AIOCD4.txt", ex.Message)
+                            lInsertFailed = True
 
                         End Try
                     End If
                 Next
 
-                If buyList.Count() > 0 AndAlso LBatchNo.ToString <> "" Then
+                If buyList.Count() > 0 AndAlso LBatchNo.ToString <> "" AndAlso Not lInsertFailed Then
                     mStrResponse = PostRequest("http://api.smartstockist.in/api/SmartDownloads/ConfirmDownload?BatchID=" & LBatchNo.ToString, "", "")
                     If CheckStatusErr() Then
                         CreateTextFile("Errlog_AIOCD5_" + mStatusCode.ToString + ".txt", mStrResponse)

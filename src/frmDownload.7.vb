@@ -12,7 +12,7 @@ Partial Public Class frmDownload
         Dim Odate As Date, ConfirmCode As String = ""
         Dim rd As OleDbDataReader, Tran As OleDb.OleDbTransaction = Nothing, StrIns As String = ""
         Dim Qty As Double = 0, Fqty As Double = 0, mRate As String = "", mMrp As String = ""
-        Dim Odt As String = "", mUid As String = "AIOCD"
+        Dim Odt As String = "", mUid As String = "AIOCD", lInsertFailed As Boolean = False
         Dim reqParam As String = String.Format("?DeveloperID={0}&UserID={1}&Password={2}", mDeveloperID, mUserID, mPassword)
         Dim strFileName As String = "http://api.smartstockist.in/api/SmartDownloads/SalesOrders" & reqParam
 
@@ -80,13 +80,14 @@ Partial Public Class frmDownload
                             Catch exp As Exception
                                 If Tran IsNot Nothing Then Tran.Rollback()
                                 CreateTextFile("Errlog_AIOCD4.txt", exp.Message)
+                                lInsertFailed = True
                             End Try
                         End If
                     End If
 
                 Next dc
 
-                If distinctOrdno.Count > 0 AndAlso ConfirmCode.ToString <> "" Then
+                If distinctOrdno.Count > 0 AndAlso ConfirmCode.ToString <> "" AndAlso Not lInsertFailed Then
                     ''First ACK Batch_Id
                     mStrResponse = PostRequest("http://api.smartstockist.in/api/SmartDownloads/ConfirmDownload?BatchID=" & ConfirmCode.ToString, "", "")
                     If CheckStatusErr() Then

@@ -70,6 +70,12 @@ Public Class AiocdTests
         Assert.Equal("1:ORD-1:5001:10.00,1:ORD-1:5002:2.00,2:ORD-2:5002:3.00",
                      String.Join(",", Rows("select ordno || ':' || porderno || ':' || itemc || ':' || qty from porder order by ordno, itemc").AsEnumerable.Select(Function(r) r(0))))
         Assert.Equal(Header.Trim, File.ReadAllText(Path.Combine(PartnerDir, "AIOCD.txt")).Trim)
+
+        ' An order that can't be written (its item has no sale rate) keeps its batch unconfirmed.
+        Exec("insert into item(code, name, srate) values (5003, 'No rate', null)")
+        GiveOrders("AIOCD.txt", Header & "101|ORD-3|7|5003|2026-12-15|1|0|B2|third" & vbLf)
+        RunPass(lForm)
+        Assert.Contains("|ORD-3|", File.ReadAllText(Path.Combine(PartnerDir, "AIOCD.txt")))
     End Sub
 
     <Fact>

@@ -37,9 +37,13 @@ Public Class FtpTests
             Directory.CreateDirectory(Path.Combine(FtpDir, lFolder))
             File.WriteAllText(Path.Combine(FtpDir, lFolder, "order1.txt"), "order of " & lFolder)
         Next
+        ' A file whose download fails (its local copy can't be written) stays on the server.
+        File.WriteAllText(Path.Combine(FtpDir, "ORD_000123_RB01", "order2.txt"), "second order")
+        Directory.CreateDirectory(Path.Combine(lLocal, "ORD_000123_RB01", "order2.txt"))
         RunPass(StartForm())
         Assert.Equal("order of ORD_000123_RB01", File.ReadAllText(Path.Combine(lLocal, "ORD_000123_RB01", "order1.txt")))
         Assert.False(File.Exists(Path.Combine(FtpDir, "ORD_000123_RB01", "order1.txt")))
+        Assert.True(File.Exists(Path.Combine(FtpDir, "ORD_000123_RB01", "order2.txt")))
         Assert.True(File.Exists(Path.Combine(FtpDir, "ORD_000123_RB02", "order1.txt")))
         Assert.False(Directory.Exists(Path.Combine(lLocal, "ORD_000123_RB02")))
         Assert.True(File.Exists(Path.Combine(Application.StartupPath, "ErrLog", "OrdDetails", "ORD_000123_RB01", "order1.txt")))
