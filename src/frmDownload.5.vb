@@ -438,7 +438,9 @@ Partial Public Class frmDownload
 
 
             ' Error replies (4xx, 5xx) land here. Their body is returned just like a success body,
-            ' so only CheckStatusErr on mStatusCode tells the two apart.
+            ' so only CheckStatusErr on mStatusCode tells the two apart. Without a reply (timeout,
+            ' refused connection) the WebException itself goes to the caller.
+            If ex.Response Is Nothing Then Throw
             mStatusCode = CType(ex.Response, HttpWebResponse).StatusCode
             mResError = True
 
@@ -519,6 +521,7 @@ Partial Public Class frmDownload
                 End Try
             End Using
         Catch ex As System.Net.WebException
+            If ex.Response Is Nothing Then Throw
             mStatusCode = CType(ex.Response, HttpWebResponse).StatusCode
             mResError = True
 

@@ -63,6 +63,8 @@ Partial Public Class frmDownload
                 End Using
             End Using
         Catch ex As WebException
+            ' Without a reply (timeout, refused connection) the WebException itself goes to the caller.
+            If ex.Response Is Nothing Then Throw
             Dim response As HttpWebResponse = TryCast(ex.Response, HttpWebResponse)
             mStatusCode = response.StatusCode
             mResError = True
@@ -149,7 +151,7 @@ Partial Public Class frmDownload
             End If
             Return dt
         Catch ex As Exception
-            dt = Nothing
+            Throw
         End Try
         Return dt
     End Function

@@ -120,4 +120,14 @@ Public Class UploadTests
         Assert.Equal("", Received("MEDICS"))
     End Sub
 
+    <Fact>
+    Public Sub APartnerThatDoesNotAnswerIsLoggedWithTheConnectionError()
+        SetUpErp("MEDLEY,MEDICS", "('MEDLEY', '', '', '', 'MTOKEN', 'http://127.0.0.1:9/MEDLEY', '', '', 'N'), ('MEDICS', '', 'C9', 'pw', 'http://127.0.0.1:9/MEDICS', '', '', 'grn', 'N')")
+        Invoiced("MEDLEY", 6, "ML-1", ", tag", ", 'P'")
+        RunPass(StartForm())
+        Assert.Contains("WebException", ErrLog("Errlog_Medic_Token.txt"))
+        Assert.Contains("refused", ErrLog("InvStatus_MEDLEYLast.txt"))
+        Assert.Equal("ML-1:N", Marks())
+    End Sub
+
 End Class
