@@ -166,7 +166,7 @@ Partial Public Class frmDownload
                         ' the same value.
                         odt = Now.ToString(DateFormat)
 
-                        Dim dtItems = mJArr(j)("OrderDetails")
+                        Dim dtItems = If(mJArr(j)("OrderDetails"), New JArray)
 
                         For k = 0 To dtItems.Count - 1
                             itemcode = 0
@@ -462,7 +462,7 @@ Partial Public Class frmDownload
 
                         ordr = Truncate(mJArr(j)("OrderNo").ToString, 20)
                         Dim sqlOrdr As String = ordr.Replace("'", "''")
-                        i = mJArr(j)("VendorCode") 'vCode
+                        Long.TryParse(mJArr(j)("VendorCode"), i) 'vCode
 
                         ' The vendor code is placed in the SQL without quotes.
                         mStrsql = "select * from acm with(nolock) where slcd='CL' and code=" & i
@@ -480,7 +480,7 @@ Partial Public Class frmDownload
                         vsql = ""
                         odt = Now.ToString(DateFormat)
 
-                        Dim dtItems = mJArr(j)("OrderDetails")
+                        Dim dtItems = If(mJArr(j)("OrderDetails"), New JArray)
 
 
                         For k = 0 To dtItems.Count - 1
@@ -488,7 +488,7 @@ Partial Public Class frmDownload
                             OrdQty = 0
                             amt = 0.0
 
-                            cnt = dtItems(k)("Itemcode")
+                            Long.TryParse(dtItems(k)("Itemcode"), cnt)
                             OrdQty = dtItems(k)("Qty")
                             mStrsql = "select * from item with(nolock) where code=" & cnt
 
@@ -501,6 +501,7 @@ Partial Public Class frmDownload
                                 OrdStatus.Status = False
                                 OrdStatus.Reason = "Item (" & cnt & ") does not exists."
                                 lstZomedOrder.Add(OrdStatus)
+                                OrdStatus = New DataMember.OrdersZOMEDS
                                 dr.Close()
                                 Continue For
                             End If

@@ -288,7 +288,7 @@ NewSOExists:
 
                             ' Each item becomes one VALUES tuple. "$$$$" stands in for the order
                             ' number, which is only allocated inside the transaction.
-                            For k As Integer = 0 To mJArr.Item(i)("orderItems").Count - 1
+                            For k As Integer = 0 To If(mJArr.Item(i)("orderItems"), New JArray).Count - 1
                                 mItemc = mJArr.Item(i)("orderItems")(k)("distributorItemCode")
                                 mQty = mJArr.Item(i)("orderItems")(k)("orderedQuantity")
 
@@ -299,7 +299,7 @@ NewSOExists:
                                 dtRead = gda.ExecuteDataReader(String.Format(mStrsql, mSQL))
 
                                 If dtRead.HasRows = False Then
-' The item is reported back as bounced with its ordered quantity.
+' The item is reported back as bounced with its ordered quantity, and the order is not saved.
 NewSOExists2:
                                     ord.uniqueId = mPordNo
                                     ord.erpReferenceId = Nothing
@@ -313,7 +313,7 @@ NewSOExists2:
                                     ord.bouncedItems = templistBouncedItems.ToList()
                                     tempList.Add(ord)
                                     dtRead.Close()
-                                    Continue For
+                                    GoTo NextSO
                                 End If
                                 dtRead.Read()
 
@@ -403,7 +403,7 @@ NewSOExists2:
                                     End Try
                                 End If
                             End If
-
+NextSO:
                         Next
 
 

@@ -321,7 +321,7 @@ Partial Public Class frmDownload
                         Dim deleteDt As Date = mJArr(i)("Doc_Date")
                         mOrderDate = deleteDt.ToString(DateFormat)
 
-                        Dim jordd As JToken = mJArr(i)("OrderDetails")
+                        Dim jordd As JToken = If(mJArr(i)("OrderDetails"), New JArray)
 
                         For j As Integer = 0 To jordd.Count() - 1
 

@@ -113,16 +113,15 @@ Partial Public Class frmDownload
                         jObjItm = jObjItm.GetValue("response")
                         jObjItm = jObjItm.GetValue("result")
 
-                        jValuesItm = jObjItm.GetValue("validOrders")
-                        If jValuesItm Is Nothing Then
+                        Dim jValidOrders As JArray = jObjItm.GetValue("validOrders")
+                        If jValidOrders Is Nothing Then
                             Continue For
                         End If
-                        For lCNTItem = 0 To jValuesItm.Count - 1
+                        itmValues = ""
+                        itmRows = 0
+                        For lCNTItem = 0 To jValidOrders.Count - 1
 
-                            itmValues = ""
-                            itmRows = 0
-
-                            jValuesItm = jValuesItm(lCNTItem).SelectToken("itemDetails")
+                            jValuesItm = If(jValidOrders(lCNTItem).SelectToken("itemDetails"), New JArray)
                             lGoNext = False
 
                             For itmCNT = 0 To jValuesItm.Count - 1

@@ -119,7 +119,7 @@ Partial Public Class frmDownload
                             dr.Close()
                             sdtdt = CDate(mJArr(i)("invoiceDate"))
                             DqDate = sdtdt.ToString(DateFormat)
-                            mProductDetail = mJArr(i)("orderLineList")
+                            mProductDetail = If(mJArr(i)("orderLineList"), New JArray)
 
                             For j = 0 To (mProductDetail.Count - 1)
 

@@ -96,7 +96,7 @@ Partial Public Class frmDownload
                                 lOrderDate = mydate.ToString(DateFormat)
                                 lApolloRefNo = mJArr(j)("ApolloRefNo").ToString.Trim().Replace("'", "''")
                                 Dim jOrdDetail As JToken
-                                jOrdDetail = mJArr(j)("OrderDetails")
+                                jOrdDetail = If(mJArr(j)("OrderDetails"), New JArray)
 
                                 For i As Integer = 0 To jOrdDetail.Count - 1 Step 1
 

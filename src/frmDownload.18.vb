@@ -112,10 +112,9 @@ Partial Public Class frmDownload
                         ordstatusList.Add(ordStatus) : dR.Close() : GoTo Nx
 CustFound:
                         dR.Close()
-                        ' If orderItemList is absent, mList is Nothing and the loop throws. The
-                        ' outer Catch then ends the whole run, and statuses gathered so far are
-                        ' not posted.
-                        Dim mList As JToken = mJArr(i)("orderItemList")
+                        ' An order without orderItemList has no lines and is reported as all
+                        ' items not found.
+                        Dim mList As JToken = If(mJArr(i)("orderItemList"), New JArray)
                         For k = 0 To mList.Count - 1
                             itc = CStr(mList(k)("itemcode"))
                             Qty = CInt(mList(k)("orderqty"))
@@ -130,7 +129,7 @@ CustFound:
                             dR.Close() : ordStatus.order_id = orderNo
                             ordStatus.order_status = String.Format("Item [{0}] Does Not Exists.", itc)
                             ordStatus.UpdateStatus = "F" : ordStatus.delivery_date = CDate(orderdt).ToString("yyyy-dd-MM HH:mm:ss.ffff")
-                            ordstatusList.Add(ordStatus) : GoTo Nx1
+                            ordstatusList.Add(ordStatus) : ordStatus = New DataMember.OrdStatusDORSARIO : GoTo Nx1
 ItemFound:
                             dR.Read() : rate = dR("Srate").ToString
                             mrp = dR("Mrp").ToString : dR.Close()
@@ -299,7 +298,7 @@ Nx:
                         ordStatus.UpdateStatus = "G" : ordStatus.order_status = "Invoice is Generated."
                     ElseIf WODelFound Then
                         ordStatus.UpdateStatus = "D" : ordStatus.order_status = "Entire Order is Deleted."
-                    Else
+                    ElseIf ordStatus.UpdateStatus <> "F" Then
                         ordStatus.order_status = "Order is Processed."
                     End If
                 End If

@@ -269,7 +269,7 @@ Partial Public Class frmDownload
 
                         odate = Now.ToString(DateFormat)
 
-                        oDetails = mJArr(i)("OrderDetails")
+                        oDetails = If(mJArr(i)("OrderDetails"), New JArray)
 
                         For j As Integer = 0 To oDetails.Count() - 1
 

@@ -101,7 +101,7 @@ Partial Public Class frmDownload
                             OrdDt = IIf(lUrl <> "", Convert.ToDateTime(mJArr(i)("OrderDate")).ToString(DateFormat), Now.ToString(DateFormat))
                             lRemarks = mJArr(i)("Remarks").ToString()
                             mSmanCode = If(mJArr(i)("SalesmanCode").ToString() = "", 0, mJArr(i)("SalesmanCode"))
-                            Dim mitems As JToken = mJArr(i)("OrderDetails")
+                            Dim mitems As JToken = If(mJArr(i)("OrderDetails"), New JArray)
                             For mD = 0 To mitems.Count - 1
                                 mitm = IIf(lUrl <> "", mitems(mD)("ItemDetailId"), mitems(mD)("Itemcode"))
                                 lQty = mitems(mD)("Qty")

@@ -26,9 +26,11 @@ Public Class CSquareWnTests
         Assert.Contains("type=orderDownloadUpdate", Received("C2"))
         Assert.Equal("[]", File.ReadAllText(Path.Combine(PartnerDir, "C2.json")))
 
-        GiveOrders("C2.json", "[" & lOrder & "]")
+        ' The same order again, and one that comes as two valid orders: their lines make one order.
+        Dim lSplit As String = "{""c2RefNo"":""C2-2"",""orderDate"":""2026-12-14"",""custCode"":""ALT1"",""itemDetails"":[{""itemCode"":""5001"",""itemQty"":{0}}]}"
+        GiveOrders("C2.json", "[" & lOrder & "," & lSplit.Replace("{0}", "1") & "," & lSplit.Replace("{0}", "2") & "]")
         RunPass(lForm)
-        Assert.Equal(1L, CLng(Scalar("select count(*) from porder")))
+        Assert.Equal("C2-1:4.00,C2-2:1.00,C2-2:2.00", String.Join(",", Rows("select porderno || ':' || qty from porder order by porderno, qty").AsEnumerable.Select(Function(r) r(0))))
     End Sub
 
     <Fact>
