@@ -96,7 +96,7 @@ Partial Public Class frmDownload
                         mStrsql = "select '" & Replace(mCustOrdNo, "'", "''") & "' [OrderNo],convert(nvarchar,s2.acno) as [Custcode],(s2.vtype +'/'+ convert(nvarchar,s2.vno)) as [Billno],convert(nvarchar,s2.Itemc) as [Code]  ,convert(decimal(18,2),isnull(s2.Mrp,0)) as [Mrp],convert(decimal(18,2),s2.Ntrate) as [Srate] ,convert(int,s2.Qty) as [Qty]  ,convert(decimal(18,2),isnull(s2.CGSTAmt,0)) as [Cgst] ,convert(decimal(18,2),isnull(s2.SGSTAmt,0)) as [Sgst]  ,convert(decimal(18,2),isnull(s2.DisAmt,0)) as [Discount] ,convert(decimal(18,2),s2.NetAmt) as [Total]  ,case when i.scm1<>0 then convert(nvarchar,i.scm1) + ',' + convert(nvarchar,i.scm2) else '' End as [Scheme]  ,i.pack as [Pack], s2.Batch as [BatchNo],s2.Expiry,isnull(i.HSNCode,'') as [Hsncode]  from salepurchase2 s2  with(nolock) left join item i with(nolock) on i.code=s2.itemc  where s2.vtype='" & Replace(mVtype, "'", "''") & "' and s2.vno=" & mVno & " and s2.Vdt='" & mVdt & "'"
                         dtPI = gda.GetDataTable(mStrsql)
                         If dtPI.Rows.Count > 0 Then
-                            mJsonStrFIN = mJsonStrFIN & JsonConvert.SerializeObject(dtPI)
+                            mJsonStrFIN = mJsonStrFIN & If(mJsonStrFIN = "", "", ",") & JsonConvert.SerializeObject(dtPI).Trim("["c, "]"c)
 
                             ' The order number is recorded once for each voucher that returned
                             ' lines, so it can appear more than once in the IN list.
@@ -111,7 +111,7 @@ Partial Public Class frmDownload
                 ' lines were collected. With 25 orders this posts at i = 10, 20 and 25. The
                 ' threshold moves up by ten only after a post.
                 If (i = IncCountSO Or i >= mCount) And mJsonStrFIN <> "" And mOrdNOIN <> "" Then
-                    mJsonStr = "did=" & mDeveloperID & "&outstandingItemsDetail= {  ""OutstandingItems"" :" & mJsonStrFIN & "}"
+                    mJsonStr = "did=" & mDeveloperID & "&outstandingItemsDetail= {  ""OutstandingItems"" :[" & mJsonStrFIN & "]}"
                     mStrResponse = methodRequest(lUrl, mJsonStr, "POST", "")
                     mJsonStrFIN = ""
                     mJsonStr = ""

@@ -87,7 +87,7 @@ Partial Public Class frmDownload
                 lOrd.uniqueId = CInt(row("CustOrdNo"))
                 lOrd.erpReferenceId = row("ordno")
                 ' Every order number is collected here, including orders with no Porder lines, so
-                ' those are also marked 'Y' when their batch is posted.
+                ' those are also marked 'Y' with their batch.
                 updateOrderNo = updateOrderNo & row("ordno").ToString().Trim & ","
                 dr = gda.ExecuteDataReader(String.Format("select isnull(PurVno,0) as invoiceNumber,tag,qtyrecd,qty,(qty-qtyrecd) as diff,itemc,isnull(remarks,'') as [remarks] from {0}Porder with(nolock)  where uid='" & mOrderType & "' and  OrdNo=" & row("ordno"), lDbName))
                 If dr.HasRows Then
@@ -132,8 +132,8 @@ Partial Public Class frmDownload
                 End If
 
                 ' Posts when the count reaches the batch boundary or the last row, and only if the
-                ' batch holds at least one order.
-                If lOrdList.Count > 0 And (mOrdCount = mMaxLimit Or mOrdCount = mNumOfRecs) Then
+                ' batch holds at least one order. The boundary moves on either way.
+                If mOrdCount = mMaxLimit Or mOrdCount = mNumOfRecs Then
                     If lOrdList.Count > 0 Then
                         ' Ignoring nulls drops reason and bouncedItems from orders that never set
                         ' them.

@@ -258,7 +258,7 @@ Partial Public Class frmDownload
         Dim mData As String
         Dim mJobj As JObject
         mData = "?username={0}&password={1}&client_id={2}&client_secret={3}&grant_type={4}"
-        Dim param As String = String.Format(mData, mUserID, mPassword, mToken, mAuth, "password")
+        Dim param As String = String.Format(mData, Uri.EscapeDataString(mUserID), Uri.EscapeDataString(mPassword), Uri.EscapeDataString(mToken), Uri.EscapeDataString(mAuth), "password")
         mData = ""
 
         Try
@@ -343,17 +343,17 @@ Partial Public Class frmDownload
 
 
             If mAdminDbName <> "" And mCentralSaleUnit.ToUpper = "B00" Then
-                dtOrd = gda.GetDataTable("select po.ordno,po.custordno,po.odt from pordercount Po with(nolock) " & _
+                dtOrd = gda.GetDataTable("select distinct po.ordno,po.custordno,po.odt from pordercount Po with(nolock) " & _
                 " inner join Salepurchase1 s on s.ordno = convert(nvarchar,po.OrdNo) " & _
                 " where OrdType = 'WN' " & _
                 " and isnull(s.TrfAc,'') = '' and (updatestatus = 'P' or (updatestatus <> 'Y' and tag='P')) " & lStrVdt)
             ElseIf mAdminDbName <> "" And mCentralSaleUnit <> "" Then
-                mUrlPO = "select po.ordno,po.custordno,po.odt from {0}pordercount Po with(nolock)  " & _
+                mUrlPO = "select distinct po.ordno,po.custordno,po.odt from {0}pordercount Po with(nolock)  " & _
                   " inner join Salepurchase1 s on SUBSTRING(s.OrdNo,4,LEN(s.OrdNo)) =  convert(nvarchar,po.CustOrdNo) " & _
                   " where Po.OrdType = 'WN' and (s.stndRecon <>  'Y' or isnull(s.stndRecon,'') = '' ) "
                 dtOrd = gda.GetDataTable(String.Format(mUrlPO, "[" & mAdminDbName & "]" & ".dbo."))
             Else
-                dtOrd = gda.GetDataTable("select po.ordno,po.custordno,po.odt from pordercount Po with(nolock) " & _
+                dtOrd = gda.GetDataTable("select distinct po.ordno,po.custordno,po.odt from pordercount Po with(nolock) " & _
                 " inner join Salepurchase1 s on s.ordno = convert(nvarchar,po.OrdNo) " & _
                 " where OrdType = 'WN' " & _
                 "  and (updatestatus = 'P' or (updatestatus <> 'Y' and tag='P')) " & lStrVdt)

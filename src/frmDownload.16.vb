@@ -204,7 +204,7 @@ Partial Public Class frmDownload
 
         lSalesOrReturnBill = ""
         Dim lInvdate As String = ""
-        Dim lSubUrl As String = String.Format("?Username={0}&Userkey={1}", mUserID, mToken)
+        Dim lSubUrl As String = String.Format("?Username={0}&Userkey={1}", Uri.EscapeDataString(mUserID), Uri.EscapeDataString(mToken))
         TimerAPI.Interval = mInterval
         Try
             If Not CheckForInternetConnection() Then
@@ -222,7 +222,7 @@ Partial Public Class frmDownload
                 lSyncFilter = " and s.NOP > 0  "
             End If
 
-            dt = gda.GetDataTable(" select po.ordno,po.custordno,po.odt from pordercount Po with(nolock)  " &
+            dt = gda.GetDataTable(" select distinct po.ordno,po.custordno,po.odt from pordercount Po with(nolock)  " &
                " inner join Salepurchase1 s on s.ordno = convert(nvarchar,po.OrdNo)  " &
                " where OrdType = 'PROMPT' and (Po.UpdateStatus ='P' or po.Tag <> 'Y')")
 
@@ -290,6 +290,7 @@ Partial Public Class frmDownload
                     CreateTextFile("InvStatus_PROMPT.json", mStrResponse & vbNewLine & mJsonStr)
                 End If
                 mInvAll = ""
+                lJsonStr = mJsonStr
                 mJsonStr = ""
             End If
             If CheckStatusErr() Then

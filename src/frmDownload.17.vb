@@ -33,7 +33,7 @@ Partial Public Class frmDownload
         lMrp = ""
         cBatchid = ""
 
-        Dim lparams As String = String.Format("?Username={0}&Userkey={1}", mUserID, mToken)
+        Dim lparams As String = String.Format("?Username={0}&Userkey={1}", Uri.EscapeDataString(mUserID), Uri.EscapeDataString(mToken))
         Dim recCount As Integer = 0
 
         TimerAPI.Interval = mInterval

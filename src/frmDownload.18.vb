@@ -60,8 +60,8 @@ Partial Public Class frmDownload
         End If
         dR.Close()
 
-        tmpurl = lUrl & "/GetOrders?partnercode=" & mPartnerCode & "&key=" & mAuth
-        tmpUpdUrl = lUrl & "/UpdateOrders?key=" & mAuth
+        tmpurl = lUrl & "/GetOrders?partnercode=" & mPartnerCode & "&key=" & Uri.EscapeDataString(mAuth)
+        tmpUpdUrl = lUrl & "/UpdateOrders?key=" & Uri.EscapeDataString(mAuth)
         Try
             If Not CheckForInternetConnection() Then
                 CreateTextFile("Errlog_Ord_" & imeiVal & "1.txt", "No Internet Connectivity !!! Try later !") : Exit Sub

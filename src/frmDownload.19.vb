@@ -62,13 +62,13 @@ Partial Public Class frmDownload
 
             ' The pack size column (item.Pic or item.Pack) is chosen by trade name and inserted as
             ' raw text into the item query.
-            If Strings.Left(mTradename, 6) = "CYNODEX" Or mTradename = "CYNOREX" Or mTradename = "ELNOREL" Then
+            If Strings.Left(mTradename, 7) = "CYNODEX" Or mTradename = "CYNOREX" Or mTradename = "ELNOREL" Then
                 JsonPackQRY = " isnull(i.Pic,'')"
             Else
                 JsonPackQRY = " isnull(i.Pack,'')"
             End If
 
-            dtOrdLists = gda.GetDataTable("select po.ordno,po.odt,po.Acno,po.custordno from pordercount Po with(nolock)  " &
+            dtOrdLists = gda.GetDataTable("select distinct po.ordno,po.odt,po.Acno,po.custordno from pordercount Po with(nolock)  " &
                                                          " left join Salepurchase1 s with(nolock) on s.ordno = convert(nvarchar,po.OrdNo) " &
                                                          " where OrdType = '" & PName & "'  and (updatestatus = 'P' or (updatestatus <> 'Y' and tag='P')) ")
 
@@ -80,9 +80,6 @@ Partial Public Class frmDownload
                 lOrder2 = Convert.ToDateTime(drrow("odt"))
                 Asql4 = lOrder2.ToString("yyyy-MMM-dd")
 
-                ' Every listed order is added here, including orders with no invoice row, so all
-                ' of them move to 'Y' below.
-                ordList = ordList & SqlNumber(drrow("ordno").ToString) & ","
                 ' TotalAmount is Amt plus disamtit. For example, Amt 950 and disamtit 50 give
                 ' TotalAmount 1000.00, NetAmount 950.00 and Discountamount 50.00.
                 sql = "select s1.Vno,s1.Vtyp,s1.Sman as [Salesman_id],s1.Acno as [customer_id],s1.NoOfItem," & mPartnerCode & " as [partnercode],po.CustOrdNo as [order_id] ,'' as [id],s1.GSTVno as [Invoice_No]," & _
@@ -91,6 +88,8 @@ Partial Public Class frmDownload
 
                 dtOrdDet = gda.GetDataTable(sql)
                 If dtOrdDet.Rows.Count > 0 Then
+                    ' Only orders with an invoice row are sent, and only they move to 'Y' below.
+                    ordList = ordList & SqlNumber(drrow("ordno").ToString) & ","
                     ' Only the first invoice row is used, both for the item lookup and for the
                     ' Invoice_No copied into each item.
                     Vno = dtOrdDet.Rows(0)("Vno").ToString
@@ -128,6 +127,8 @@ Partial Public Class frmDownload
                         ' This closes the order object opened above and adds a trailing comma, so
                         ' every order becomes "{...,"InvoiceItemList":[...]},".
                         InvoiceItemListJsonStr = ",""InvoiceItemList"":" & JsonConvert.SerializeObject(dtOrdDet) & "},"
+                    Else
+                        InvoiceItemListJsonStr = ",""InvoiceItemList"":[]},"
                     End If
                     mJsonStr = mJsonStr & OrdStatusListJsonStr & InvoiceItemListJsonStr
                 End If
@@ -160,8 +161,6 @@ Partial Public Class frmDownload
                 End If
             End If
 
-            ' This runs even when nothing was posted, because mJsonStr is empty when no order had
-            ' an invoice row.
             If ordList <> "" Then
 
                 ' The substring drops the trailing comma, so "12,15," becomes "12,15". Each value
@@ -232,14 +231,14 @@ Partial Public Class frmDownload
 
         Try
 
-            If Strings.Left(mTradename, 6) = "CYNODEX" Or mTradename = "CYNOREX" Or mTradename = "ELNOREL" Then
+            If Strings.Left(mTradename, 7) = "CYNODEX" Or mTradename = "CYNOREX" Or mTradename = "ELNOREL" Then
                 JsonPackQRY = " isnull(i.Pic,'')"
             Else
                 JsonPackQRY = " isnull(i.Pack,'')"
             End If
 
 
-            dtOrdLists = gda.GetDataTable("select po.ordno,po.odt,po.Acno,po.custordno from pordercount Po with(nolock)  " &
+            dtOrdLists = gda.GetDataTable("select distinct po.ordno,po.odt,po.Acno,po.custordno from pordercount Po with(nolock)  " &
                                            " left join Salepurchase1 s with(nolock) on s.ordno = convert(nvarchar,po.OrdNo) " &
                                            " where OrdType = '" & PName & "' " &
                                                           " and s.synctag = " & mStoreOut & " " &
@@ -286,6 +285,8 @@ Partial Public Class frmDownload
 
                     If dtOrdDet.Rows.Count > 0 Then
                         InvoiceItemListJsonStr = ",""InvoiceItemList"":" & JsonConvert.SerializeObject(dtOrdDet) & "},"
+                    Else
+                        InvoiceItemListJsonStr = ",""InvoiceItemList"":[]},"
                     End If
 
                     mJsonStr = mJsonStr & OrdStatusListJsonStr & InvoiceItemListJsonStr
@@ -376,13 +377,13 @@ Partial Public Class frmDownload
 
         Try
 
-            If Strings.Left(mTradename, 6) = "CYNODEX" Or mTradename = "CYNOREX" Or mTradename = "ELNOREL" Then
+            If Strings.Left(mTradename, 7) = "CYNODEX" Or mTradename = "CYNOREX" Or mTradename = "ELNOREL" Then
                 JsonPackQRY = " isnull(i.Pic,'')"
             Else
                 JsonPackQRY = " isnull(i.Pack,'')"
             End If
 
-            dtOrdLists = gda.GetDataTable("select po.ordno,po.odt,po.Acno,po.custordno from pordercount Po with(nolock)  " &
+            dtOrdLists = gda.GetDataTable("select distinct po.ordno,po.odt,po.Acno,po.custordno from pordercount Po with(nolock)  " &
                                            " left join Salepurchase1 s with(nolock) on s.ordno = convert(nvarchar,po.OrdNo) " &
                                            " where OrdType = '" & PName & "' " &
                                                           " and s.synctag = " & mSyncTag & " " &
@@ -428,6 +429,8 @@ Partial Public Class frmDownload
 
                     If dtOrdDet.Rows.Count > 0 Then
                         InvoiceItemListJsonStr = ",""InvoiceItemList"":" & JsonConvert.SerializeObject(dtOrdDet) & "},"
+                    Else
+                        InvoiceItemListJsonStr = ",""InvoiceItemList"":[]},"
                     End If
 
                     mJsonStr = mJsonStr & OrdStatusListJsonStr & InvoiceItemListJsonStr
@@ -489,7 +492,7 @@ Partial Public Class frmDownload
         Dim strAprh As String
 
         ' The scope, customer id and password are sent in the query string.
-        strAprh = String.Format("?scope={0}&customerId={1}&password={2}", mScopeId, mUserID, mPassword)
+        strAprh = String.Format("?scope={0}&customerId={1}&password={2}", Uri.EscapeDataString(mScopeId), Uri.EscapeDataString(mUserID), Uri.EscapeDataString(mPassword))
         mStkID = ""
         lurl = lurl & strAprh
         Try

@@ -50,7 +50,7 @@ Partial Public Class frmDownload
 
         Try
             ' The trade name decides which item column is sent as purchaseUOM.
-            If Strings.Left(mTradename, 6) = "CYNODEX" Or mTradename = "CYNOREX" Or mTradename = "ELNOREL" Then
+            If Strings.Left(mTradename, 7) = "CYNODEX" Or mTradename = "CYNOREX" Or mTradename = "ELNOREL" Then
                 oOrd = "isnull(i.Pic,'') "
             Else
                 oOrd = "isnull(i.Pack,'') "
@@ -58,7 +58,7 @@ Partial Public Class frmDownload
             ' This picks orders of this type that still need an invoice post: UpdateStatus P, or
             ' Tag P with UpdateStatus not yet Y. Only orders that have a matching Salepurchase1
             ' voucher for the same account are included.
-            mTable = gda.GetDataTable("select po.OrdNo,po.CustOrdNo,Replace(convert(nvarchar,po.Odt,106),' ','-') as [Odt],po.PurVtype as [Vtype],po.PurVno as [Vno],replace(convert(nvarchar,po.PurVdt,106),' ','-') as [Vdt],po.Acno,po.SMan,isnull(po.Remarks,'') as [Remarks] from pordercount Po with(nolock) inner join Salepurchase1 s on s.ordno = convert(nvarchar,po.OrdNo) and po.acno=s.acno  where OrdType = '" & mCustomer & "' and (updatestatus = 'P' or (updatestatus <> 'Y' and tag='P'))")
+            mTable = gda.GetDataTable("select distinct po.OrdNo,po.CustOrdNo,Replace(convert(nvarchar,po.Odt,106),' ','-') as [Odt],po.PurVtype as [Vtype],po.PurVno as [Vno],replace(convert(nvarchar,po.PurVdt,106),' ','-') as [Vdt],po.Acno,po.SMan,isnull(po.Remarks,'') as [Remarks] from pordercount Po with(nolock) inner join Salepurchase1 s on s.ordno = convert(nvarchar,po.OrdNo) and po.acno=s.acno  where OrdType = '" & mCustomer & "' and (updatestatus = 'P' or (updatestatus <> 'Y' and tag='P'))")
 
             For Each MRow As DataRow In mTable.Rows
                 Oamount = MRow("OrdNo")
@@ -361,7 +361,7 @@ Partial Public Class frmDownload
                             medleyDorretraOrder.MedleyOrderId = mCustOrdNo
                             medleyDorretraOrder.EasysolOrderId = ""
                             ' This is reached when none of the order's items matched.
-                            medleyDorretraOrder.Remarks = String.Format("Items not found. Order No.: {0}", itemc)
+                            medleyDorretraOrder.Remarks = String.Format("Items not found. Order No.: {0}", mCustOrdNo)
                             medledOrder.Add(medleyDorretraOrder)
                         End If
                     Next i

@@ -96,13 +96,13 @@ Partial Public Class frmDownload
             End If
 
 
-            dtOrd = gda.GetDataTable("select po.ordno,po.custordno,po.odt,po.Remarks from pordercount Po with(nolock)  inner join Salepurchase1 s on s.ordno = convert(nvarchar,po.OrdNo)  where OrdType = 'MEDLEY' and (Po.updatestatus = 'P' or (Po.updatestatus <> 'Y' and tag='P'))") 'pendding
+            dtOrd = gda.GetDataTable("select distinct po.ordno,po.custordno,po.odt,po.Remarks from pordercount Po with(nolock)  inner join Salepurchase1 s on s.ordno = convert(nvarchar,po.OrdNo)  where OrdType = 'MEDLEY' and (Po.updatestatus = 'P' or (Po.updatestatus <> 'Y' and tag='P'))") 'pendding
 
 
             For Each row As DataRow In dtOrd.Rows
                 Ordno = row("ordno")
                 CustOrdno = row("custordno")
-                lRemarks = row("Remarks")
+                lRemarks = row("Remarks").ToString
 
 
                 ' Single quotes in Ordno are doubled so the value stays inside its SQL literal.

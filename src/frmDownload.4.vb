@@ -266,12 +266,12 @@ Partial Public Class frmDownload
                         OrderImport_DORSARIO(mUrl)
                         ProgressBar1.Value = 0
                         lblUploadText.Text = "Please Wait Update Order..."
-                        OrdStatus_DORSARIO(mUrl & "/UpdateOrders?key= " & mAuth & "")
+                        OrdStatus_DORSARIO(mUrl & "/UpdateOrders?key=" & Uri.EscapeDataString(mAuth) & "")
                         ProgressBar1.Value = 0
                         lblUploadText.Text = "Please Wait Update Invoices..."
-                        InvoiceDetails_DORSARIO(mUrl & "/UpdateInvoiceDetail?key= " & mAuth & "")
-                        InvoiceDetails_Completed_DORSARIO(mUrl & "/UpdateInvoiceDetail?key= " & mAuth & "")
-                        InvoiceDetails_DisPatched_DORSARIO(mUrl & "/UpdateInvoiceDetail?key= " & mAuth & "")
+                        InvoiceDetails_DORSARIO(mUrl & "/UpdateInvoiceDetail?key=" & Uri.EscapeDataString(mAuth) & "")
+                        InvoiceDetails_Completed_DORSARIO(mUrl & "/UpdateInvoiceDetail?key=" & Uri.EscapeDataString(mAuth) & "")
+                        InvoiceDetails_DisPatched_DORSARIO(mUrl & "/UpdateInvoiceDetail?key=" & Uri.EscapeDataString(mAuth) & "")
                     ElseIf tpName.ToUpper = "MEDICS" Then
                         ProgressBar1.Value = 0
                         lblUploadText.Text = "Please Wait Uploading Invoices..."

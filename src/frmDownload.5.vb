@@ -367,7 +367,7 @@ Partial Public Class frmDownload
                 Dim compressedData As Byte()
                 Using inputData As New MemoryStream(Encoding.ASCII.GetBytes(ReqString))
                     Dim compressedStream As Stream = Compress(inputData)
-                    compressedData = New Byte(CInt(compressedStream.Length)) {}
+                    compressedData = New Byte(CInt(compressedStream.Length) - 1) {}
                     compressedStream.Read(compressedData, 0, compressedData.Length)
                 End Using
                 ReqString = "{""Content"":""" & Convert.ToBase64String(compressedData) & """}"

@@ -183,7 +183,7 @@ Partial Public Class frmDownload
         Dim OrderUrl As String
         Dim lInsertFailed As Boolean = False
 
-        lReqString = String.Format("?DeveloperID={0}&UserID={1}&Password={2}", mDeveloperID, mUserID, mPassword)
+        lReqString = String.Format("?DeveloperID={0}&UserID={1}&Password={2}", Uri.EscapeDataString(mDeveloperID), Uri.EscapeDataString(mUserID), Uri.EscapeDataString(mPassword))
         OrderUrl = "http://api.smartstockist.in/api/SmartDownloads/SalesOrders" & lReqString
 
         Dim dt As New DataTable

@@ -13,7 +13,7 @@ Partial Public Class frmDownload
         Dim rd As OleDbDataReader, Tran As OleDb.OleDbTransaction = Nothing, StrIns As String = ""
         Dim Qty As Double = 0, Fqty As Double = 0, mRate As String = "", mMrp As String = ""
         Dim Odt As String = "", mUid As String = "AIOCD", lInsertFailed As Boolean = False
-        Dim reqParam As String = String.Format("?DeveloperID={0}&UserID={1}&Password={2}", mDeveloperID, mUserID, mPassword)
+        Dim reqParam As String = String.Format("?DeveloperID={0}&UserID={1}&Password={2}", Uri.EscapeDataString(mDeveloperID), Uri.EscapeDataString(mUserID), Uri.EscapeDataString(mPassword))
         Dim strFileName As String = "http://api.smartstockist.in/api/SmartDownloads/SalesOrders" & reqParam
 
         TimerAPI.Interval = mInterval
@@ -111,7 +111,7 @@ Partial Public Class frmDownload
         Dim CustPartyCode As String = "", SqlStr As String = ""
         Dim TotalAmt As String
         Dim rd As OleDbDataReader, rd2 As OleDbDataReader
-        Dim reqParam As String = String.Format("?DeveloperID={0}&UserID={1}&Password={2}", mDeveloperID, mUserID, mPassword)
+        Dim reqParam As String = String.Format("?DeveloperID={0}&UserID={1}&Password={2}", Uri.EscapeDataString(mDeveloperID), Uri.EscapeDataString(mUserID), Uri.EscapeDataString(mPassword))
         Dim strApiUploadInvoice As String = "http://api.smartstockist.in/api/SmartUploads/Invoices" & reqParam
 
         Dim UpdSql As String

@@ -7,7 +7,7 @@ Partial Public Class frmDownload
 
     Private Sub ALLInvoiceAIOCD()
         Dim urlFormat As String = "?DeveloperID={0}&UserID={1}&Password={2}"
-        Dim mParams As String = String.Format(urlFormat, mDeveloperID, mUserID, mPassword)
+        Dim mParams As String = String.Format(urlFormat, Uri.EscapeDataString(mDeveloperID), Uri.EscapeDataString(mUserID), Uri.EscapeDataString(mPassword))
         Dim urlBL2 As String = "http://api.smartstockist.in/api/SmartUploads/Invoices" & mParams
         Dim mStrHead As String
         Dim dt_Header As New DataTable
@@ -78,7 +78,7 @@ Partial Public Class frmDownload
                      "isnull(po.odt,'') as [odt],Case when po.ordtype='" & mUID & "' then po.CustOrdNo else '' End as [custordno] " & _
                      " from Salepurchase1 s1 with(nolock) left join InvoiceExportedAIOCD inv with(nolock) " & _
                      "on( s1.vtyp=inv.vtype  and s1.vdt=inv.vdt and s1.vno=inv.vno) " & _
-                     " left join PorderCount po with(nolock) on isnull(s1.OrdNo,'')=convert(nvarchar,po.OrdNo) " & _
+                     " left join PorderCount po with(nolock) on (isnull(s1.OrdNo,'')=convert(nvarchar,po.OrdNo) and s1.Acno=po.Acno) " & _
                      "  where inv.vtype is null and s1.Vtyp like 'S[0-9B]' " & _
                      " and s1.vdt >'" & LastDate & "' order by s1.Vno"
 
@@ -175,7 +175,7 @@ Partial Public Class frmDownload
     Private Sub AccessInvoiceAIOCD()
 
         Dim urlFormat As String = "?DeveloperID={0}&UserID={1}&Password={2}"
-        Dim mParams As String = String.Format(urlFormat, mDeveloperID, mUserID, mPassword)
+        Dim mParams As String = String.Format(urlFormat, Uri.EscapeDataString(mDeveloperID), Uri.EscapeDataString(mUserID), Uri.EscapeDataString(mPassword))
         Dim urlBL2 As String = "http://api.smartstockist.in/api/SmartUploads/Invoices" & mParams
         Dim mStrHead As String
         Dim dt_Header As New DataTable
@@ -244,7 +244,7 @@ Partial Public Class frmDownload
                   "ueDate|OrderNumber|OrderDate|Remarks|CompanyName|LastTransactionDate" & vbNewLine
 
 
-            dt_Header = gda.GetDataTable("select distinct acno,porderno as [custordno],odt,0 as [ordno] from porder where UID = '" & mUID & "'")
+            dt_Header = gda.GetDataTable("select distinct acno,porderno as [custordno],odt,ordno from porder where UID = '" & mUID & "'")
             For Each dr As DataRow In dt_Header.Rows
                 acno = CLng(dr("acno"))
                 maxOrd = CInt(dr("ordno"))
@@ -262,9 +262,10 @@ Partial Public Class frmDownload
                                  " ,val(s2.Qty) as [Qty],val(s2.fqty) as [FQty],format(s2.Ntrate,'Fixed') as [Rate],format(s2.NetAmt,'Fixed') as [Amount] " & _
                                  "  ,s2.Dis as [Discount] ,format(s2.Disamt,'Fixed') as [DisAmt],format(iif(isnull(s2.GSTCessAmt),0,s2.GSTCessAmt),'Fixed') as [CST] " & _
                                  " ,format(iif(isnull(s2.CGSTAmt),0,s2.CGSTAmt),'Fixed') as [CGST],format(iif(isnull(s2.SGSTAmt),0,s2.SGSTAmt),'Fixed') as [SGST],format(iif(isnull(s2.IGSTAmt),0,s2.IGSTAmt),'Fixed') as [IGST] " & _
+                                 " ,'' as [HSN],format(iif(isnull(s2.SGSTAmt),0,s2.SGSTAmt),'Fixed') as [SGSTAmt],format(iif(isnull(s2.CGSTAmt),0,s2.CGSTAmt),'Fixed') as [CGSTAmt],format(iif(isnull(s2.IGSTAmt),0,s2.IGSTAmt),'Fixed') as [IGSTAmt],'' as [Cess],format(iif(isnull(s2.GSTCessAmt),0,s2.GSTCessAmt),'Fixed') as [CessAmt] " & _
                                  " ,'' as ChDate,'' as ChNo,'' as Reason,'' as AddScheme, '' as AddSchAmt,'' as AddDis,'' as AddDisAmt,'' as DeductAmt,'' as MrpInclusive " & _
                                  " ,'' as VatApp,'' as [Vat],'' as AddlTax,'' as BSchQty,'' as BSchFqty,'' as PayDueDt,'' as Remarks,c.name as [CompName],'' as Ldate  " & _
-                                 " from (salepurchase2 s2  left join item i on i.code=s2.itemc ( left join company c on  c.code=i.compcode and i.code=s2.Itemc ) ) " & _
+                                 " from (salepurchase2 s2  left join item i on i.code=s2.itemc) left join company c on (c.code=i.compcode and i.code=s2.Itemc) " & _
                                  " where s2.vtype='" & vtyp & "' and s2.vno=" & vno & " and s2.Vdt='" & InvDt & "'"
                         rdrDt = gda.ExecuteDataReader(strqry)
                         While rdrDt.Read

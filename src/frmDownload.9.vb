@@ -181,6 +181,7 @@ Partial Public Class frmDownload
                             If isErrPHR Then CreateTextFile("Ord_PHR_" & i & ".json", mStrResponse + vbCrLf + mJsonStr)
                             mStrResponse = PostRequest(mUrlPHR & "/UpdateOrderStatus", mJsonStr, mTag)
                             mJsonStr = ""
+                            lsORD.Clear()
                             If CheckStatusErr() Then
                                 CreateTextFile("Errlog_Ord_" + mTag + "6_" + mStatusCode.ToString + ".txt", mStrResponse)
                             End If

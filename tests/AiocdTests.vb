@@ -41,7 +41,8 @@ Public Class AiocdTests
     Public Sub InvoicesOfTheLastDaysAreUploadedOnceAndRecorded()
         SetUpErp()
         Dim lVdt As String = Now.AddDays(-1).ToString("yyyy-MM-dd")
-        Exec("insert into pordercount(ordno, odt, acno, ordtype, custordno) values (1, '2026-12-10', 101, 'AIOCD', 'ORD-1');
+        ' Order 1 of another account and partner does not belong to the invoice.
+        Exec("insert into pordercount(ordno, odt, acno, ordtype, custordno) values (1, '2026-12-10', 101, 'AIOCD', 'ORD-1'), (1, '2026-12-11', 102, 'C2', 'C2-1');
               insert into salepurchase1(vtyp, vdt, vno, acno, amt, ordno) values ('S1', '" & lVdt & "', 11, 101, 120, '1'), ('P1', '" & lVdt & "', 12, 101, 50, '');
               insert into salepurchase2(vtype, vdt, vno, srlno, acno, itemc, batch, qty, mrp, ntrate, netamt) values
                 ('S1', '" & lVdt & "', 11, 1, 101, 5001, 'BT1', 4, 15, 10, 40), ('S1', '" & lVdt & "', 11, 2, 101, 5002, 'BT2', 2, 55, 40, 80)")
@@ -50,7 +51,7 @@ Public Class AiocdTests
 
         Dim lUpload As String = Received("AIOCD")
         Assert.Contains("POST /api/SmartUploads/Invoices?DeveloperID=DEV1&UserID=U1&Password=P1", lUpload)
-        Assert.Matches("(?m)^101\|[^|]+\|\|11\|\|5001\|\|\|15.00\|BT1\|[^|]*\|4\|0\|10.00\|40.00\|", lUpload)
+        Assert.Single(Text.RegularExpressions.Regex.Matches(lUpload, "(?m)^101\|[^|]+\|\|11\|\|5001\|\|\|15.00\|BT1\|[^|]*\|4\|0\|10.00\|40.00\|"))
         Assert.Matches("(?m)^101\|[^|]+\|\|11\|\|5002\|", lUpload)
         Assert.Contains("|ORD-1|10-Dec-2026|", lUpload)
         Assert.DoesNotContain("|12|", lUpload)

@@ -15,6 +15,14 @@ Public Class UploadTests
               lOrdType, lOrdNo, lCustOrdNo, lSyncTag, lOrderColumns, lOrderValues, Day))
     End Sub
 
+    ''' <summary>
+    ''' A second sale invoice (number ordno & 1) for the same order.
+    ''' </summary>
+    Private Sub SecondInvoice(ByVal lOrdNo As Integer)
+        Exec(String.Format("insert into salepurchase1(vtyp, vdt, vno, acno, ordno, nop, gstvno, sman, amt, synctag) values ('S1', '{1}', {0}1, 101, '{0}', 1, 'GST{0}1', 7, 40, 0);
+              insert into salepurchase2(vtype, vdt, vno, srlno, acno, itemc, batch, batch1, qty, mrp, ntrate, netamt, hsncode, expiry) values ('S1', '{1}', {0}1, 1, 101, 5001, 'BT', 'BT', 4, 15, 10, 40, '3004', '06/28')", lOrdNo, Day))
+    End Sub
+
     Private Sub SetUpErp(ByVal lUserType As String, ByVal lSettings As String)
         Fresh(lUserType)
         Exec("insert into tpsettings(tpname, storeid, userid, pword, token, authtoken, websync, branchname, mapby) values " & lSettings & ";
@@ -32,10 +40,12 @@ Public Class UploadTests
         SetUpErp("PROMPT", "('PROMPT', 'DEVP', 'PU', '', 'PK', 'PAUTH', 'http://127.0.0.1/PROMPT', '', 'N')")
         GiveOrders("PROMPT.auth", "Username=PU" & vbLf & "Userkey=PK" & vbLf & "X-Developer-Id=DEVP" & vbLf & "X-Developer-Key=PAUTH")
         Invoiced("PROMPT", 8, "PR-1", "", "")
+        SecondInvoice(8)
         RunPass(StartForm())
         Dim lBody As String = Received("PROMPT")
         Assert.Contains("POST /PROMPT/api/v2/Sync/Invoices?Username=PU&Userkey=PK", lBody)
-        Assert.Contains("""BillNumber"":""80"",""BillDate"":""2026-12-12""", lBody)
+        Assert.Single(Text.RegularExpressions.Regex.Matches(lBody, """BillNumber"":""80"",""BillDate"":""2026-12-12"""))
+        Assert.Single(Text.RegularExpressions.Regex.Matches(lBody, """BillNumber"":""81"""))
         Assert.Contains("""Expiry"":""2028-06-01""", lBody)
         Assert.Contains("""OrderNumber"":""PR-1""", lBody)
         Assert.Equal("PR-1:Y", Marks())
@@ -49,6 +59,7 @@ Public Class UploadTests
         Invoiced("KEIMD", 1, "K-1", ", tag", ", 'P'", 1)
         Invoiced("KEIMD", 2, "K-2", ", updatestatus", ", 'Y'", 2)
         Invoiced("KEIMD", 3, "K-3", ", updatestatus", ", 'C'", 3)
+        Exec("insert into pordercount(ordno, odt, acno, ordtype, custordno, tag) values (4, '2026-12-10', 101, 'KEIMD', 'K-4', 'P')")
         RunPass(StartForm())
         Dim lBody As String = Received("KEIMD")
         Assert.Contains("""order_id"":""K-1"",""id"":"""",""Invoice_No"":""GST1"",""Invoice_date"":""2026-12-12""", lBody)
@@ -57,13 +68,14 @@ Public Class UploadTests
         Assert.Contains("""order_status"":""Completed""", lBody)
         Assert.Contains("""order_id"":""K-3""", lBody)
         Assert.Contains("""order_status"":""Delivered""", lBody)
-        Assert.Equal("K-1:Y,K-2:C,K-3:F", Marks())
+        Assert.Equal("K-1:Y,K-2:C,K-3:F,K-4:N", Marks())
     End Sub
 
     <Fact>
     Public Sub MedicsGetsATokenAndUploadsTheGrn()
-        SetUpErp("MEDICS", "('MEDICS', '', 'C9', 'pw', 'http://127.0.0.1/MEDICS', '', '', 'grn', 'N')")
-        GiveOrders("MEDICS.auth", "scope=grn" & vbLf & "customerId=C9" & vbLf & "password=pw")
+        SetUpErp("MEDICS", "('MEDICS', '', 'C9', 'p&w 1', 'http://127.0.0.1/MEDICS', '', '', 'grn', 'N')")
+        GiveOrders("MEDICS.auth", "scope=grn" & vbLf & "customerId=C9" & vbLf & "password=p&w 1")
+        Exec("insert into modulename(mcaption, mvalue) values ('TRADENAME', 'Cynodex Life'); update item set pic = 'STRIP'")
         Invoiced("MEDICS", 4, "MD-1", ", tag, purvtype, purvno, purvdt", ", 'P', 'S1', 40, '" & Day & "'")
         RunPass(StartForm())
         Dim lBody As String = Received("MEDICS")
@@ -71,16 +83,18 @@ Public Class UploadTests
         Assert.NotEqual("", lToken)
         Assert.Contains("POST /MEDICS/grn?authToken=" & lToken, lBody)
         Assert.Contains("""poNumber"":""MD-1"",""grnId"":40,""invoiceNumber"":""GST4"",""invoiceDate"":""12/12/2026"",""customerCode"":""ALT1""", lBody)
-        Assert.Contains("""items"":[{""poLineId"":1,""itemCode"":5001,""itemName"":""Paracetamol"",""purchaseUOM"":""10"",""conversionFactor"":""10""", lBody)
+        Assert.Contains("""items"":[{""poLineId"":1,""itemCode"":5001,""itemName"":""Paracetamol"",""purchaseUOM"":""STRIP"",""conversionFactor"":""10""", lBody)
         Assert.Equal("MD-1:Y", Marks())
     End Sub
 
     <Fact>
     Public Sub MedleyInvoiceStatusIsPostedAndTheOrderMarked()
         SetUpErp("MEDLEY", "('MEDLEY', '', '', '', 'MTOKEN', 'http://127.0.0.1/MEDLEY', '', '', 'N')")
-        Invoiced("MEDLEY", 6, "ML-1", ", tag, remarks", ", 'P', ''")
+        Invoiced("MEDLEY", 6, "ML-1", ", tag", ", 'P'")
+        SecondInvoice(6)
         RunPass(StartForm())
         Dim lBody As String = Received("MEDLEY")
+        Assert.Equal(2, Text.RegularExpressions.Regex.Matches(lBody, """MedleyOrderId"" :""ML-1""").Count)
         Assert.Contains("POST /MEDLEY/order/integration/es/order-status/", lBody)
         Assert.Contains("{""MedleyId"" :""MTOKEN"",""ProcessedOrders"": [ {""MedleyOrderId"" :""ML-1"",""items"": [ {""OrderNo"":""6"",""VendorCode"":""101"",""itemcode"":""5001""", lBody)
         Assert.Contains("""hsncode"":3004", lBody)

@@ -110,7 +110,7 @@ Module Partners
         For Each lLine As String In File.ReadAllLines(lFile).Where(Function(l) l.Contains("="))
             Dim lName As String = lLine.Substring(0, lLine.IndexOf("=")).Trim, lValue As String = lLine.Substring(lLine.IndexOf("=") + 1).Trim
             Dim lGiven As String = If(lRequest.QueryString(lName), lRequest.Headers(lName))
-            If lGiven IsNot Nothing AndAlso lGiven.Trim <> lValue Then Return False
+            If lGiven IsNot Nothing AndAlso lGiven <> lValue Then Return False
         Next
         Return True
     End Function
