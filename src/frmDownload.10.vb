@@ -269,7 +269,7 @@ Partial Public Class frmDownload
                             Catch ex As Exception
                                 If Not IsDBNull(tran) Then
                                     CreateTextFile("ErrlogSELTEVEL_Ord_" & pname & "4_Err.txt", mStrsql & vbNewLine & ordr & vbNewLine & ex.Message)
-                                    tran.Rollback()
+                                    If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
                                 End If
                             End Try
 
@@ -577,7 +577,7 @@ Partial Public Class frmDownload
                             Catch ex As Exception
                                 If Not IsDBNull(tran) Then
                                     CreateTextFile("ErrlogZOMEDS4_Err.txt", mStrsql & vbNewLine & ordr & vbNewLine & ex.Message)
-                                    tran.Rollback()
+                                    If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
                                 End If
                                 CreateTextFile("Errlog_ZOMEDS5.txt", ex.Message)
                             End Try

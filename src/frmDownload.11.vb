@@ -397,7 +397,7 @@ NewSOExists2:
 
                                         If Not IsDBNull(TRAN) Then
                                             CreateTextFile("Errlog" & mSONo & "4_Err.txt", mPordNo & vbCrLf & mStrsql & vbCrLf & ex.Message)
-                                            TRAN.Rollback()
+                                            If TRAN IsNot Nothing AndAlso TRAN.Connection IsNot Nothing Then TRAN.Rollback()
                                         End If
                                         CreateTextFile("Errlog_" & mSONo & "5.txt", ex.Message)
                                     End Try

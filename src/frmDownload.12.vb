@@ -421,7 +421,7 @@ Partial Public Class frmDownload
                                 ' rolled back, and no status entry is added for it.
                                 If Not IsDBNull(tran) Then
                                     CreateTextFile("Errlog_Ord_" & mType & "4_Err.txt", mStrsql & vbCrLf & lCustOrdNo & vbCrLf & ex.Message)
-                                    tran.Rollback()
+                                    If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
                                 End If
                             End Try
                         End If

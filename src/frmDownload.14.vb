@@ -202,7 +202,8 @@ Partial Public Class frmDownload
                                     lGoNext = True
 
                                 Catch ex As Exception
-                                    If Not IsDBNull(trn) Then CreateTextFile("Errlog_Insert" & mID & ".txt", mStrsql) : trn.Rollback()
+                                    If Not IsDBNull(trn) Then CreateTextFile("Errlog_Insert" & mID & ".txt", mStrsql)
+                                    If trn IsNot Nothing AndAlso trn.Connection IsNot Nothing Then trn.Rollback()
                                 End Try
 
                                 itmValues = ""

@@ -225,7 +225,7 @@ jmpIgnr:
                                     Catch ex As Exception
                                         If Not IsDBNull(lCmd) Then
                                             CreateTextFile("Errlog_Ord_" & mOrdType & "4_Err.txt", mStrsql & vbCrLf & saChalno & vbCrLf & ex.Message)
-                                            lCmd.Rollback()
+                                            If lCmd IsNot Nothing AndAlso lCmd.Connection IsNot Nothing Then lCmd.Rollback()
                                         End If
                                     End Try
                                 Else

@@ -157,7 +157,7 @@ Partial Public Class frmDownload
                                     Catch ex As Exception
                                         If Not IsDBNull(DBTrans) Then
                                             CreateTextFile("Errlog_Ord_" & lOrdType & "4_Err.txt", mStrsql & vbNewLine & lCustOrdNo & vbNewLine & ex.Message)
-                                            DBTrans.Rollback()
+                                            If DBTrans IsNot Nothing AndAlso DBTrans.Connection IsNot Nothing Then DBTrans.Rollback()
                                             lOrdStatus = False
                                         End If
                                     End Try

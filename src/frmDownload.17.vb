@@ -165,7 +165,7 @@ Partial Public Class frmDownload
 
                                 trans.Commit()
                             Catch ex As Exception
-                                If trans IsNot Nothing Then trans.Rollback()
+                                If trans IsNot Nothing AndAlso trans.Connection IsNot Nothing Then trans.Rollback()
                                 CreateTextFile("Errlog_PROMPT4.txt", ex.Message)
                                 lInsertFailed = True
                             End Try

@@ -354,7 +354,7 @@ Partial Public Class frmDownload
                             Catch ex As Exception
                                 If Not IsDBNull(mTrans) Then
                                     CreateTextFile("ErrlogMEDLEY_Ord_" & mCustomer & "4_Err.txt", mStrsql & vbCrLf & mCustOrdNo & vbCrLf & ex.Message)
-                                    mTrans.Rollback()
+                                    If mTrans IsNot Nothing AndAlso mTrans.Connection IsNot Nothing Then mTrans.Rollback()
                                 End If
                             End Try
                         Else

@@ -303,7 +303,7 @@ Partial Public Class frmDownload
                             Trans.Commit()
 
                         Catch ex As Exception
-                            If Trans IsNot Nothing Then Trans.Rollback()
+                            If Trans IsNot Nothing AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback()
                             CreateTextFile("Errlog_AIOCD4.txt", ex.Message)
                             lInsertFailed = True
 

@@ -78,7 +78,7 @@ Partial Public Class frmDownload
                                 gda.InsertUpdateDeleteRecord(mStrsql, Tran)
                                 Tran.Commit()
                             Catch exp As Exception
-                                If Tran IsNot Nothing Then Tran.Rollback()
+                                If Tran IsNot Nothing AndAlso Tran.Connection IsNot Nothing Then Tran.Rollback()
                                 CreateTextFile("Errlog_AIOCD4.txt", exp.Message)
                                 lInsertFailed = True
                             End Try

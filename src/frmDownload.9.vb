@@ -167,7 +167,7 @@ Partial Public Class frmDownload
                                     Catch ex1 As Exception
                                         If Not IsDBNull(mst) Then
                                             CreateTextFile("Errlog_" + mTag + "Err.txt", mStrsql + vbCrLf + CustOrdNo + vbCrLf + ex1.Message)
-                                            mst.Rollback()
+                                            If mst IsNot Nothing AndAlso mst.Connection IsNot Nothing Then mst.Rollback()
                                         End If
                                         CreateTextFile("Errlog_" + mTag + "1.txt", ex1.Message)
                                     End Try
