@@ -76,6 +76,7 @@ Partial Public Class frmDownload
             dr.Close()
             Exit Sub
         End If
+        dr.Close()
 
         Try
             If CheckForInternetConnection() = False Then
@@ -397,6 +398,7 @@ Partial Public Class frmDownload
 
             Exit Sub
         End If
+        dr.Close()
 
         Try
             If CheckForInternetConnection() = False Then

@@ -40,6 +40,7 @@ Partial Public Class frmDownload
             dr.Close()
             Return
         End If
+        dr.Close()
         Try
             If CheckForInternetConnection() = False Then
                 CreateTextFile("Errlog_ZOMEDSInv1.txt", "No Internet Connectivity !!! Try later !")
@@ -54,8 +55,8 @@ Partial Public Class frmDownload
             If dr.HasRows = True Then
                 dr.Read()
                 mToken = dr("Token").ToString()
-                dr.Close()
             End If
+            dr.Close()
 
         Catch ex As Exception
             CreateTextFile("ErrlogInvZOMEDS.txt", ex.Message)
@@ -104,8 +105,8 @@ Partial Public Class frmDownload
                         End If
                         dtPI.Dispose()
                     End While
-                    dr.Close()
                 End If
+                dr.Close()
 
                 ' A post happens when i reaches the threshold or on the last row, and only if
                 ' lines were collected. With 25 orders this posts at i = 10, 20 and 25. The
@@ -196,6 +197,7 @@ Partial Public Class frmDownload
             dtRead.Close()
             Return
         End If
+        dtRead.Close()
 
         ' Only the first 200 pending orders are fetched per run. Others wait for later runs.
         lSOUrl = lBaseUrl & "/api/integrations/distributor-integration/fetchOrders?status=Pending&limit=200&offset=0"

@@ -49,6 +49,7 @@ Partial Public Class frmDownload
             dr.Close()
             Exit Sub
         End If
+        dr.Close()
         Try
 
             If Not CheckForInternetConnection() Then
@@ -130,6 +131,7 @@ Partial Public Class frmDownload
                     lOrd.orderStatus = IIf(isInvoice, "Invoiced", IIf(isProcess And isFail, "Failed", "Processed"))
                     lOrdList.Add(lOrd)
                 End If
+                dr.Close()
 
                 ' Posts when the count reaches the batch boundary or the last row, and only if the
                 ' batch holds at least one order. The boundary moves on either way.
@@ -252,6 +254,7 @@ Partial Public Class frmDownload
             dr.Close()
             Exit Sub
         End If
+        dr.Close()
 
         url = lUrl & "/api/ERP_Services/GetOrders/" & mStkID
         lConfirmUrl = lUrl & "/api/ERP_Services/UpdateOGOrderStatusAfterImport"

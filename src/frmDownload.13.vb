@@ -41,6 +41,7 @@ Partial Public Class frmDownload
             oleDbDReader.Close()
             Return
         End If
+        oleDbDReader.Close()
         Try
             If CheckForInternetConnection() = False Then
                 CreateTextFile("Errlog_" & lOgCaption & "Status1.txt", "No Internet Connectivity !!! Try later !")
@@ -90,6 +91,7 @@ Partial Public Class frmDownload
                         mOrders.Status = 3
                     End If
                 End If
+                oleDbDReader.Close()
                 objects.Add(mOrders)
             Next
             If objects.Count > 0 Then

@@ -378,7 +378,7 @@ Partial Public Class frmDownload
 
                 dr = gda.ExecuteDataReader(mUrlPO)
 
-                If dr.HasRows = False Then Continue For
+                If dr.HasRows = False Then dr.Close() : Continue For
 
                 Do While dr.Read
 

@@ -275,8 +275,8 @@ Partial Public Class frmDownload
                         End If
                         dT1.Dispose()
                     End While
-                    dr.Close()
                 End If
+                dr.Close()
             Next
 
             dt.Dispose()

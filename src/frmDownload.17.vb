@@ -44,6 +44,7 @@ Partial Public Class frmDownload
             dr.Close()
             Exit Sub
         End If
+        dr.Close()
 
         Try
             If CheckForInternetConnection() = False Then
@@ -93,6 +94,7 @@ Partial Public Class frmDownload
                 mStrsql = "select * from acm where SLCD='CL' and (altercode='" & lOrderId.Replace("'", "''") & "' or convert(nvarchar,code) ='" & lOrderId.Replace("'", "''") & "') and convert(int,code) > 0 "
                 dtr = gda.ExecuteDataReader(mStrsql)
                 If dtr.HasRows = False Then
+                    dtr.Close()
                 Else
                     dtr.Read()
                     sAcno = dtr("Code").ToString
@@ -102,7 +104,7 @@ Partial Public Class frmDownload
                     mStrsql = "select * from porder where uid='" & mOrdType & "' and Porderno='" & dOrdno.Replace("'", "''") & "' and acno=" & sAcno
                     dtr = gda.ExecuteDataReader(mStrsql)
                     If dtr.HasRows Then
-
+                        dtr.Close()
                     Else
                         dtr.Close()
 

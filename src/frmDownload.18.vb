@@ -252,6 +252,7 @@ Nx:
         If Not dR.HasRows Then
             CreateTextFile("ErrlogREGISKEI.txt", "You are not Registered with DorreTra.") : dR.Close() : Exit Sub
         End If
+        dR.Close()
         Try
             If Not CheckForInternetConnection() Then
                 CreateTextFile("Errlog_" & imeiVal & "Status1.txt", "No Internet Connectivity !!! Try later !") : Exit Sub
@@ -302,6 +303,7 @@ Nx:
                         ordStatus.order_status = "Order is Processed."
                     End If
                 End If
+                dR.Close()
                 ordstatusList.Add(ordStatus)
             Next
             If ordstatusList.Count > 0 Then

@@ -154,10 +154,8 @@ Partial Public Class frmDownload
                     End While
 
 
-                    dr.Close()
-
-
                 End If
+                dr.Close()
 
             Next
 

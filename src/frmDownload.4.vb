@@ -128,9 +128,10 @@ Partial Public Class frmDownload
                     End If
                 Catch ex As Exception
                     ' A failure reading settings logs the message and ends the whole pass, not
-                    ' just this platform. The connection close at the end of the method is then
-                    ' skipped.
+                    ' just this platform. The reader and the connection are closed first.
                     CreateTextFile("Errlog.txt", ex.Message)
+                    If dr IsNot Nothing Then dr.Close()
+                    db.Close()
                     Exit Sub
                 End Try
                 If tpName.ToUpper <> "FTP" Or gGarrolinCode <> "" Then

@@ -214,6 +214,7 @@ Partial Public Class frmDownload
                     End If
 
                     If lReader.HasRows = False Then
+                        lReader.Close()
                         Me.BackgroundWorker1.CancelAsync()
                         lConnected = False
                         If lUtype.ToString.ToUpper = "ZOMEDS" Then
@@ -230,6 +231,7 @@ Partial Public Class frmDownload
 
                         Exit For
                     Else
+                        lReader.Close()
                         lConnected = True
                     End If
 

@@ -233,6 +233,7 @@ Partial Public Class frmDownload
                     mStrsql = "select * from acm where SLCD='CL' and code=" & lBuyerCode
                     dr1 = gda.ExecuteDataReader(mStrsql)
                     If Not dr1.HasRows Then
+                        dr1.Close()
                         Continue For
                     End If
                     dr1.Close()
@@ -240,6 +241,7 @@ Partial Public Class frmDownload
                     mStrsql = "select * from porder where uid='" & uId & "' and Porderno='" & lCustODNo.Replace("'", "''") & "' and acno=" & lBuyerCode
                     dr1 = gda.ExecuteDataReader(mStrsql)
                     If dr1.HasRows Then
+                        dr1.Close()
                         Continue For
                     End If
                     dr1.Close()

@@ -125,8 +125,8 @@ Partial Public Class frmDownload
                         msg = msg & "|" & totamt.ToString & "|" & rdr("PayDueDt").ToString & "|" & mCustOrdno & "|" & ChallanDate & "|" & rdr("Remarks").ToString & _
                         "|" & rdr("CompName").ToString & "|" & rdr("Ldate").ToString & vbNewLine
                     End While
-                    rdr.Close()
                 End If
+                rdr.Close()
                 ValuesStr = ValuesStr & "," & "('" & vtyp & "','" & Vdt & "'," & vno & ")"
             Next
 

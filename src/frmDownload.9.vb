@@ -48,6 +48,7 @@ Partial Public Class frmDownload
             dr.Close()
             Return
         End If
+        dr.Close()
         Try
             If Not Directory.Exists(Application.StartupPath + "\\PO") Then
                 Directory.CreateDirectory(Application.StartupPath + "\\PO")
@@ -228,6 +229,7 @@ Partial Public Class frmDownload
             dr.Close()
             Exit Sub
         End If
+        dr.Close()
         Try
             If Not CheckForInternetConnection() Then
                 CreateTextFile("Errlog_" + mTag + "Inv1.txt", "No Internet Connectivity !!! Try later !")
@@ -292,7 +294,9 @@ Partial Public Class frmDownload
                             orderStatus.OrderDetails = lsItm
                         End If
                     Loop
+                    dr.Close()
                 Else
+                    dr.Close()
                     Continue For
                 End If
                 orderStatus.Status = IIf(mIsPartial, "Invoiced", IIf(mIsPending, "Pending", "Deleted"))
