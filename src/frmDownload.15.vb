@@ -349,8 +349,8 @@ jmpSkip:
                 Next
             End If
 
-            ' Scans gFilePath itself, not lFilePath.
-            mDirectory = Directory.GetDirectories(gFilePath)
+            ' Scans the folders the downloads went to.
+            mDirectory = Directory.GetDirectories(lFilePath)
             For Each mDir In mDirectory
                 Dim mFolderName() As String = Path.GetFileName(mDir).Split("_")
                 mEspl = mFolderName(mFolderName.Count - 1).ToUpper

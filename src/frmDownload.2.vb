@@ -8,12 +8,15 @@ Partial Public Class frmDownload
     Protected Sub Switch(ByVal [bool] As Boolean, Optional lMessage As String = "")
         If lblGreen.InvokeRequired Then
             lblGreen.Invoke(New SwitchDelegate(AddressOf Switch), [bool], lMessage)
+            Return
         End If
         If lblRed.InvokeRequired Then
             lblRed.Invoke(New SwitchDelegate(AddressOf Switch), [bool], lMessage)
+            Return
         End If
         If Label2.InvokeRequired Then
             Label2.Invoke(New SwitchDelegate(AddressOf Switch), [bool], lMessage)
+            Return
         End If
         ' False shows the red indicator and puts lMessage in Label2. True shows green and always
         ' writes "Connected", ignoring lMessage.

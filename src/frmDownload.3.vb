@@ -98,9 +98,8 @@ Partial Public Class frmDownload
                         Exit Sub
                     End If
 
-                    ' The existence check matches any TPName beginning with C2. The update writes
-                    ' only the row named exactly C2.
-                    dr = gda.ExecuteDataReader("select * from tpsettings where TPName like 'C2%'")
+                    ' The existence check and the update both take the row named exactly C2.
+                    dr = gda.ExecuteDataReader("select * from tpsettings where TPName='C2'")
                     If dr.HasRows = True Then
                         SQRY = "Update TPSettings set UserID='" & SqlText(txtC2BranchCode.Text.Trim()) & "' where TPName='C2';"
                     Else
@@ -182,6 +181,7 @@ Partial Public Class frmDownload
             ' copy is already running and this one closes.
             If ProcessName.Length > 1 Then
                 Me.Close()
+                Exit Sub
             End If
         Catch ex As Exception
 

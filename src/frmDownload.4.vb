@@ -33,12 +33,15 @@ Partial Public Class frmDownload
             If (mManualSync = True And mManualDownload = False) Or (tpName.ToUpper = "FTP") Then
             Else
                 ' After this line mManualSync is False for the rest of the pass, so every
-                ' "mManualSync = False" test below holds. Only mUrl and mStkID are cleared here.
-                ' The other credentials keep the previous platform's values when tpsettings has no
-                ' row for this one.
+                ' "mManualSync = False" test below holds. mUrl, mStkID and the credentials that
+                ' the checks below test are cleared here. The other settings keep the previous
+                ' platform's values when tpsettings has no row for this one.
                 mManualSync = False
                 mUrl = ""
                 mStkID = ""
+                mDeveloperID = ""
+                mUserID = ""
+                mPassword = ""
 
                 Try
                     ' ZOMEDS and SELTEVEL match TPName with LIKE, so several rows can be read, for
@@ -327,12 +330,16 @@ Partial Public Class frmDownload
         mError = False
     End Sub
     Private Sub NotifyIconAPI_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles NotifyIconAPI.DoubleClick
+        ' The user brings the window up: Activated and Resize leave it up until the user minimizes
+        ' it again.
+        mUpdateSettings = True
         Me.Show()
         Me.WindowState = FormWindowState.Normal
 
     End Sub
     Private Sub NotifyIconAPI_MouseDoubleClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles NotifyIconAPI.MouseDoubleClick
 
+        mUpdateSettings = True
         Me.Show()
         Me.WindowState = FormWindowState.Normal
 
@@ -385,10 +392,12 @@ Partial Public Class frmDownload
 
     Private Sub frmDownload_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Resize
 
-        ' Any resize, not only minimizing, shows the balloon and hides the form. 25000 is the
-        ' balloon timeout in milliseconds.
-        ShowNotify(gAppName & " Minimized", 25000)
-        Me.Hide()
+        ' Minimizing shows the balloon and hides the form. 25000 is the balloon timeout in
+        ' milliseconds. A window the user brought up from the tray stays shown.
+        If Me.WindowState = FormWindowState.Minimized And Not mUpdateSettings Then
+            ShowNotify(gAppName & " Minimized", 25000)
+            Me.Hide()
+        End If
 
     End Sub
 
@@ -405,6 +414,7 @@ Partial Public Class frmDownload
 
 
     Private Sub btnMinimize_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnMinimize.Click
+        mUpdateSettings = False
         Me.WindowState = FormWindowState.Minimized
     End Sub
 

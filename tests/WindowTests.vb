@@ -39,6 +39,18 @@ Public Class WindowTests
     End Sub
 
     <Fact>
+    Public Sub ATrayDoubleClickBringsTheWindowBack()
+        Fresh("AIOCD")
+        Exec("insert into tpsettings(tpname, storeid, userid, pword) values ('AIOCD', 'D', 'U', 'P')")
+        Dim lForm As frmDownload = StartForm()
+        lForm.Hide()
+        Click(lForm, "NotifyIconAPI_DoubleClick")
+        ' The window manager reports the restore as a resize.
+        Click(lForm, "frmDownload_Resize")
+        Assert.True(lForm.Visible)
+    End Sub
+
+    <Fact>
     Public Sub ManualSyncIsSavedLoadedAtStartAndOnlyTheDownloadButtonRunsAPass()
         Fresh("AIOCD")
         Exec("insert into tpsettings(tpname, storeid, userid, pword) values ('AIOCD', 'D', 'U', 'P');
