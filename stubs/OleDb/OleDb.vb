@@ -247,6 +247,7 @@ Namespace Global.System.Data.OleDb
             lText = Regex.Replace(lText, "\bN(?=" & Mark & ")", "", RegexOptions.IgnoreCase)
             lText = Regex.Replace(lText, "IF\s+NOT\s+EXISTS\s*\(.*?sys\.objects.*?\)\s*BEGIN\s+CREATE\s+TABLE\s+(.*)\bEND\s*$", "CREATE TABLE IF NOT EXISTS $1", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             lText = Regex.Replace(lText, "\bwith\s*\(\s*(nolock|tablockx)\s*\)", "", RegexOptions.IgnoreCase)
+            lText = Regex.Replace(lText, "(?<=\w)\[", " [")
             lText = Regex.Replace(lText, "\[(\w+)\]", "$1")
             lText = Regex.Replace(lText, "\bdbo\.", "", RegexOptions.IgnoreCase)
             lText = Regex.Replace(lText, "\bnvarchar\b", "varchar", RegexOptions.IgnoreCase)
