@@ -59,16 +59,22 @@ Public Class UploadTests
         Invoiced("KEIMD", 1, "K-1", ", tag", ", 'P'", 1)
         Invoiced("KEIMD", 2, "K-2", ", updatestatus", ", 'Y'", 2)
         Invoiced("KEIMD", 3, "K-3", ", updatestatus", ", 'C'", 3)
-        Exec("insert into pordercount(ordno, odt, acno, ordtype, custordno, tag) values (4, '2026-12-10', 101, 'KEIMD', 'K-4', 'P')")
+        ' K-4 has no invoice yet; K-5's invoice has no lines.
+        Exec("insert into pordercount(ordno, odt, acno, ordtype, custordno, tag) values (4, '2026-12-10', 101, 'KEIMD', 'K-4', 'P'), (5, '2026-12-10', 101, 'KEIMD', 'K-5', 'P');
+              insert into salepurchase1(vtyp, vdt, vno, acno, ordno, nop, gstvno) values ('S1', '2026-12-12', 50, 101, '5', 1, 'GST5')")
         RunPass(StartForm())
         Dim lBody As String = Received("KEIMD")
+        For Each lPosted As String In lBody.Split({vbLf}, StringSplitOptions.None).Where(Function(l) l.StartsWith("["))
+            Newtonsoft.Json.Linq.JArray.Parse(lPosted)
+        Next
         Assert.Contains("""order_id"":""K-1"",""id"":"""",""Invoice_No"":""GST1"",""Invoice_date"":""2026-12-12""", lBody)
         Assert.Contains("""UpdateStatus"":""G"",""order_status"":""Invoice is Generated."",""InvoiceItemList"":[{""Invoice_No"":""GST1"",""itemcode"":5001", lBody)
         Assert.Contains("""order_id"":""K-2""", lBody)
         Assert.Contains("""order_status"":""Completed""", lBody)
         Assert.Contains("""order_id"":""K-3""", lBody)
         Assert.Contains("""order_status"":""Delivered""", lBody)
-        Assert.Equal("K-1:Y,K-2:C,K-3:F,K-4:N", Marks())
+        Assert.Contains("""order_id"":""K-5""", lBody)
+        Assert.Equal("K-1:Y,K-2:C,K-3:F,K-4:N,K-5:Y", Marks())
     End Sub
 
     <Fact>
