@@ -357,8 +357,9 @@ Partial Public Class frmDownload
 
 
     Private Sub frmDownload_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Activated
-        ' When no settings group is visible and settings are not being updated, the form goes
-        ' straight to the tray. Otherwise focus moves to the first field of the visible group.
+        ' When no settings group is visible and the user has not brought the window up from the
+        ' tray (mUpdateSettings), the form goes straight to the tray. Otherwise focus moves to the
+        ' first field of the visible group.
         If Gb_ZOMEDS.Visible = False And GB_Csquare.Visible = False And gbSyncType.Visible = False And Not mUpdateSettings And GB_Medics.Visible = False Then
             Me.WindowState = FormWindowState.Minimized
             ' Calling the Resize handler directly shows the balloon and hides the window.
