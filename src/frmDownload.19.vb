@@ -84,7 +84,7 @@ Partial Public Class frmDownload
                 ' TotalAmount 1000.00, NetAmount 950.00 and Discountamount 50.00.
                 sql = "select s1.Vno,s1.Vtyp,s1.Sman as [Salesman_id],s1.Acno as [customer_id],s1.NoOfItem," & mPartnerCode & " as [partnercode],po.CustOrdNo as [order_id] ,'' as [id],s1.GSTVno as [Invoice_No]," & _
                                                      "convert(nvarchar,s1.Vdt,23) as [Invoice_date],convert(decimal(18,2),isnull(s1.Amt,0) + isnull(s1.disamtit,0)) as [TotalAmount],convert(decimal(18,2),isnull(s1.Amt,0)) as [NetAmount],s1.Taxamt as [TaxAmount],convert(decimal(18,2),isnull(s1.disamtit,0)) as [Discountamount]," & _
-                                                     "Po.remarks as [Remarks],'G' as [UpdateStatus],'Invoice is Generated.' as order_status from Salepurchase1 s1 with(nolock) inner join PorderCount po with(nolock) on s1.OrdNo =convert(nvarchar,po.OrdNo) where s1.OrdNo='" & SqlText(ordNo) & "' and s1.Acno=" & SqlNumber(acno)
+                                                     "Po.remarks as [Remarks],'G' as [UpdateStatus],'Invoice is Generated.' as order_status from Salepurchase1 s1 with(nolock) inner join PorderCount po with(nolock) on (s1.OrdNo =convert(nvarchar,po.OrdNo) and s1.Acno=po.Acno) where s1.OrdNo='" & SqlText(ordNo) & "' and s1.Acno=" & SqlNumber(acno)
 
                 dtOrdDet = gda.GetDataTable(sql)
                 If dtOrdDet.Rows.Count > 0 Then
@@ -256,7 +256,7 @@ Partial Public Class frmDownload
                 ordList = ordList & SqlNumber(drrow("ordno").ToString) & ","
                 sql = "select s1.Vno,s1.Vtyp,s1.Sman as [Salesman_id],s1.Acno as [customer_id],s1.NoOfItem," & mPartnerCode & " as [partnercode],po.CustOrdNo as [order_id] ,'' as [id],s1.GSTVno as [Invoice_No]," & _
                                                      "convert(nvarchar,s1.Vdt,23) as [Invoice_date],convert(decimal(18,2),isnull(s1.Amt,0) + isnull(s1.disamtit,0)) as [TotalAmount],convert(decimal(18,2),isnull(s1.Amt,0)) as [NetAmount],s1.Taxamt as [TaxAmount],convert(decimal(18,2),isnull(s1.disamtit,0)) as [Discountamount]," & _
-                                                     "Po.remarks as [Remarks],'C' as [UpdateStatus],'Completed' as order_status from Salepurchase1 s1 with(nolock) inner join PorderCount po with(nolock) on s1.OrdNo =convert(nvarchar,po.OrdNo) where s1.OrdNo='" & SqlText(ordNo) & "' and s1.Acno=" & SqlNumber(acno)
+                                                     "Po.remarks as [Remarks],'C' as [UpdateStatus],'Completed' as order_status from Salepurchase1 s1 with(nolock) inner join PorderCount po with(nolock) on (s1.OrdNo =convert(nvarchar,po.OrdNo) and s1.Acno=po.Acno) where s1.OrdNo='" & SqlText(ordNo) & "' and s1.Acno=" & SqlNumber(acno)
 
 
                 dtOrdDet = gda.GetDataTable(sql)
@@ -400,7 +400,7 @@ Partial Public Class frmDownload
                 ordList = ordList & SqlNumber(drrow("ordno").ToString) & ","
                 sql = "select s1.Vno,s1.Vtyp,s1.Sman as [Salesman_id],s1.Acno as [customer_id],s1.NoOfItem," & mPartnerCode & " as [partnercode],po.CustOrdNo as [order_id] ,'' as [id],s1.GSTVno as [Invoice_No]," & _
                                                      "convert(nvarchar,s1.Vdt,23) as [Invoice_date],convert(decimal(18,2),isnull(s1.Amt,0) + isnull(s1.disamtit,0)) as [TotalAmount],convert(decimal(18,2),isnull(s1.Amt,0)) as [NetAmount],s1.Taxamt as [TaxAmount],convert(decimal(18,2),isnull(s1.disamtit,0)) as [Discountamount]," & _
-                                                     "Po.remarks as [Remarks],'F' as [UpdateStatus],'Delivered' as order_status from Salepurchase1 s1 with(nolock) inner join PorderCount po with(nolock) on s1.OrdNo =convert(nvarchar,po.OrdNo) where s1.OrdNo='" & SqlText(ordNo) & "' and s1.Acno=" & SqlNumber(acno)
+                                                     "Po.remarks as [Remarks],'F' as [UpdateStatus],'Delivered' as order_status from Salepurchase1 s1 with(nolock) inner join PorderCount po with(nolock) on (s1.OrdNo =convert(nvarchar,po.OrdNo) and s1.Acno=po.Acno) where s1.OrdNo='" & SqlText(ordNo) & "' and s1.Acno=" & SqlNumber(acno)
 
 
                 dtOrdDet = gda.GetDataTable(sql)
