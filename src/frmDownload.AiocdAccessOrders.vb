@@ -24,7 +24,7 @@ Partial Public Class frmDownload
             dtOrderTbl = AiocdOrderData()
             If dtOrderTbl.Rows.Count > 0 Then
 
-                Dim distinctOrdno = dtOrderTbl.AsEnumerable().[Select](Function(r) r.Field(Of String)("OrderNo")).Distinct()
+                Dim distinctOrdno = dtOrderTbl.AsEnumerable().Select(Function(r) r.Field(Of String)("OrderNo")).Distinct()
                 For Each dc In distinctOrdno
 
                     PorderNo = dc

@@ -107,7 +107,7 @@ Partial Public Class frmDownload
                 Return False
             End If
             mStrResponse = mStrResponse.Replace("-", "+").Replace("_", "/")
-            mStrResponse = JsonConvert.DeserializeObject(Of [String])(mStrResponse)
+            mStrResponse = JsonConvert.DeserializeObject(Of String)(mStrResponse)
             Dim array As Byte()
             array = Convert.FromBase64String(mStrResponse)
             Using stream As MemoryStream = New MemoryStream(array)

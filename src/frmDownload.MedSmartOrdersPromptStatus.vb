@@ -44,7 +44,7 @@ Partial Public Class frmDownload
                 Directory.CreateDirectory(MedSmartDir)
             End If
 
-            lFilePath = DownloadFTPFile_MedsMart(lUrl, lOrdType)
+            lFilePath = DownloadFTPFile_MedSmart(lUrl, lOrdType)
 
             If lFilePath.Count > 0 Then
 

@@ -328,7 +328,7 @@ Partial Public Class frmDownload
             Dim dtLfil As DateTime
             ' Formatting to a date string and parsing it back drops the time, so the cutoff is
             ' midnight two days earlier. A run at 10:30 removes files older than 58.5 hours.
-            Dim delDt As DateTime = Convert.ToDateTime(DateTime.Now.AddDays(-2).ToString("dd-MMM-yyyy"))
+            Dim delDt As DateTime = Convert.ToDateTime(DateTime.Now.AddDays(-2).ToString(DateFormat))
 
             For Each Type As String In FileExtList
                 ' If ErrLog does not exist, GetFiles throws and the outer Catch ends the cleanup
@@ -430,7 +430,7 @@ Partial Public Class frmDownload
                 responseText = New StreamReader(response.GetResponseStream)
                 Try
                     mStrResponse = responseText.ReadToEnd().Trim()
-                Catch generatedExceptionName As Exception
+                Catch
 
                 Finally
                     responseText.Close()
@@ -449,7 +449,7 @@ Partial Public Class frmDownload
             Dim responseServerReader As StreamReader = New StreamReader(ex.Response.GetResponseStream())
             Try
                 mStrResponse = responseServerReader.ReadToEnd()
-            Catch generatedExceptionName As Exception
+            Catch
 
             Finally
                 responseServerReader.Close()

@@ -13,9 +13,6 @@ Imports System.Web.Script.Serialization
 Partial Public Class frmDownload
     Inherits System.Windows.Forms.Form
 
-#Region "Variables"
-#End Region
-
 #Region "PHR Order"
     Public Sub OrderImportPHR(Optional ByVal lUrl As String = "")
         Dim mInsStr As String = ""
@@ -130,7 +127,7 @@ Partial Public Class frmDownload
                             Dim OrdDt1 As String = ""
                             If dr.HasRows Then
                                 dr.Read()
-                                OrdDt1 = (Convert.ToDateTime(dr("Odt")).ToString("dd-MMM-yyyy"))
+                                OrdDt1 = (Convert.ToDateTime(dr("Odt")).ToString(DateFormat))
                                 mFirmFound = True
                                 dr.Close()
                             End If

@@ -244,9 +244,7 @@ Partial Public Class frmDownload
                                 ''////////////// INSERTING DATA
                                 Dim insSql As String = "Insert into porder (Ordno,PorderNo,odt,Slcd,Acno,Itemc,Qty,FQty,Mrp,rate" & _
                                         ",Uid,Tag,Orderdt,mTime,Remarks) values " & vsql.Substring(1)
-10:
                                 Dim iRet As Long = gda.InsertUpdateDeleteRecord(insSql, tran)
-20:
 
                                 mStrsql = "insert into pordercount(OrdNo,Odt,Acno,SMan,Tag,Ordtype,mTime,CustOrdNo,DayEndDate,DownloadDate,Remarks) " & _
                                             " values(" & ordno & ",'" & odt & "'," & i & "," & SManId & ",'N','" & pname & "','" & Format(Now, "hh:mm tt") & "','" & _
@@ -554,9 +552,7 @@ Partial Public Class frmDownload
                                 mStrsql = "Insert into porder (Ordno,PorderNo,odt,Slcd,Acno,Itemc,Qty,FQty,Mrp,rate" & _
                                     ",Uid,Tag,Orderdt,mTime,Remarks) values " & vsql.Substring(0, Len(vsql) - 1)
 
-10:
                                 gda.InsertUpdateDeleteRecord(mStrsql, tran)
-20:
 
                                 mStrsql = "insert into PorderCount(OrdNo,Odt,Acno,SMan,Tag,Ordtype,mTime,CustOrdNo,DayEndDate,DownloadDate,Remarks) " & _
                                             " values(" & ordno & ",'" & odt & "'," & i & "," & SManId & ",'N','" & pname & "','" & Format(Now, "hh:mm tt") & "','" & _

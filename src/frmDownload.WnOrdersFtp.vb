@@ -7,8 +7,6 @@ Imports Newtonsoft.Json.Linq
 Partial Public Class frmDownload
     Inherits System.Windows.Forms.Form
 
-    Public MidaZaDir As String
-
     ''' <summary>
     ''' Fetches pending orders from the service and checks each one's customer code and item codes
     ''' against the database. Orders already recorded are skipped. Each new order is saved as porder
@@ -386,7 +384,7 @@ jmpSkip:
     ''' both mDeveloperID and lUtype as whole underscore-separated parts. Returns the matched names,
     ''' including any collected before an error.
     ''' </summary>
-    Private Function DownloadFTPFile_MedsMart(lUrl As String, lUtype As String) As List(Of String)
+    Private Function DownloadFTPFile_MedSmart(lUrl As String, lUtype As String) As List(Of String)
         Dim mSubfolderInfo As New List(Of String)
 
         Dim ftp As FtpWebRequest = CType(WebRequest.Create(FTPUPDOWN.FTPUrl.ToString & lUrl & "/"), FtpWebRequest)

@@ -1,4 +1,3 @@
-Imports TaskbarNotifier
 Imports System.Data.SqlClient
 Imports System.Data.OleDb
 Imports Newtonsoft.Json.Linq
