@@ -9,19 +9,13 @@ Partial Public Class frmDownload
         Dim urlFormat As String = "?DeveloperID={0}&UserID={1}&Password={2}"
         Dim mParams As String = String.Format(urlFormat, Uri.EscapeDataString(mDeveloperID), Uri.EscapeDataString(mUserID), Uri.EscapeDataString(mPassword))
         Dim urlBL2 As String = "http://api.smartstockist.in/api/SmartUploads/Invoices" & mParams
-        Dim mStrHead As String
         Dim dt_Header As New DataTable
-        Dim i As Integer
         Dim cnt As Integer = 0
         Dim n As Integer = 1
         Dim ordno As Long = 0
-        Dim lastupdate As String
-        Dim p_ordno As Integer
         Dim mUID As String = "AIOCD"
         Dim mCustOrdno As String = ""
         Dim rdr As OleDbDataReader
-        Dim rdrDt As OleDbDataReader
-        Dim mStrRespIDtl As String
         Dim strqry As String = ""
         Dim Vdt As String
         Dim FinalStr As String = ""
@@ -36,8 +30,6 @@ Partial Public Class frmDownload
         Dim totamt As String = ""
         Dim rowcnt As Integer = 0
         Dim n2 As Integer = 50
-        Dim str1 As String
-        Dim str2 As String
         Dim ValuesStr As String = ""
         Dim slsno As Integer = 0
         Dim ChallanDate As String
@@ -177,21 +169,16 @@ Partial Public Class frmDownload
         Dim urlFormat As String = "?DeveloperID={0}&UserID={1}&Password={2}"
         Dim mParams As String = String.Format(urlFormat, Uri.EscapeDataString(mDeveloperID), Uri.EscapeDataString(mUserID), Uri.EscapeDataString(mPassword))
         Dim urlBL2 As String = "http://api.smartstockist.in/api/SmartUploads/Invoices" & mParams
-        Dim mStrHead As String
         Dim dt_Header As New DataTable
-        Dim i As Integer
         Dim cnt As Integer = 0
         Dim n As Integer = 1
         Dim n2 As Integer = 50
         Dim ordno As Long = 0
         Dim maxOrd As Integer = 0
-        Dim lastupdate As String
-        Dim p_ordno As Integer
         Dim mUID As String = "AIOCD"
         Dim mCustOrdno As String = ""
         Dim rdr As OleDbDataReader
         Dim rdrDt As OleDbDataReader
-        Dim mStrRespIDtl As String
         Dim strqry As String = ""
         Dim trn As OleDbTransaction = Nothing
         Dim InvDt As String
@@ -199,20 +186,14 @@ Partial Public Class frmDownload
         Dim acno As Long = 0
         Dim vno As String
         Dim vtyp As String
-        Dim tottaxable As String
-        Dim oRptDate As String
-        Dim LDate As String
         Dim msg As String
         Dim PorderCnt As Integer = 0
-        Dim cntinv As Integer
         Dim LastDate As String = ""
         Dim usebuyer As String = ""
         Dim emptybuyer As String = ""
         Dim MReason As String = ""
         Dim totamt As String = ""
         Dim rowcnt As Integer = 0
-        Dim str1 As String
-        Dim str2 As String
         Dim strDeleteOrder As String = ""
         Dim ChallanDate As String
 

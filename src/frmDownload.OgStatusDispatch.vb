@@ -125,8 +125,7 @@ Partial Public Class frmDownload
     ''' </summary>
     Private Sub SyncDispatchStmt_OG(ByVal lUrl As String)
         Dim drpCount As DataTable = New DataTable
-        Dim objects As List(Of DataMember.DispatchStmt)
-        Dim sSQL, qry, ordervnos As String
+        Dim qry, ordervnos As String
         Dim rcount As Integer
         Dim i As Integer = 800
         Dim iKount As Integer

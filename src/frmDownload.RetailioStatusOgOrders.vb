@@ -18,7 +18,6 @@ Partial Public Class frmDownload
         Dim lUrl As String = lBaseUrl & "/api/integrations/distributor-integration/updateOrderStatus"
         Dim dt As New DataTable
         Dim dr As OleDb.OleDbDataReader
-        Dim rowData() As String
         Dim rowCount As Integer = 0
         Dim data As String = ""
         Dim OrdStatusRow As String = ""
@@ -31,8 +30,7 @@ Partial Public Class frmDownload
         Dim mMaxLimit As Integer = 50
         Dim mOrdCount As Integer = 1
         Dim mNumOfRecs As Integer = 0
-        Dim lStr() As String
-        Dim lTag, lOrdStatus, lReason As String
+        Dim lTag As String
         Dim lRemarks As String = ""
         Dim mOrderDt As String = ""
         Dim lTable As String = ""
@@ -195,21 +193,17 @@ Partial Public Class frmDownload
         Dim lFQty As Double
         Dim lRate, lSrate, lMrp As String
         Dim newOrdNo As Integer = 0
-        Dim lRefId, lRowData, lcreateOrdId, lttl, lDesc, lMobile, lEmailid, lAddress, lDeliveryDt As String
+        Dim lDesc, lMobile, lEmailid As String
         Dim lErrStr As Integer = 0
-        Dim lLastOrdNo As String
         Dim lOrdNo As Long
-        Dim ltttlamt, lOrderChangesFlag, ldivc, lOrderTag, msrate, mcreditclient, mDC, mcustchk, mtot, mUserTotal, mCmpCode, mCurQty As String
+        Dim ltttlamt As String
         Dim newRecord As Integer = 0
         Dim mBillDiscount As Integer = 0
         Dim exstOrdNo As Integer = 0
         Dim mFreeDiscAmtOrder As Double = 0
         Dim lDivcCustSame As String = "N"
-        Dim mFlagLeadTimeMrp As Boolean
-        Dim mCurStkQty As Double
         Dim mOrderDate As String = ""
         Dim mDayEndDate As Date
-        Dim mvalExst As Integer
         Dim mType As String = "OG"
         Dim mOSchemeWise As String = ""
         Dim lOrdDate As String = ""
@@ -219,9 +213,8 @@ Partial Public Class frmDownload
         Dim mOsQty As Integer = 0
         Dim mSchemeWise As String = ""
         Dim lOrderDetail As String = ""
-        Dim mApiUrl() As String
         Dim lcomment As String = ""
-        Dim lAlterCode, lErrOrdNo As String
+        Dim lAlterCode As String
         Dim mSchemeCd As String = ""
         Dim lSMCode As Integer = 0
         Dim mOrdpending As Integer = 0

@@ -12,13 +12,12 @@ Partial Public Class frmDownload
     Inherits System.Windows.Forms.Form
 
     Public Sub OrderImportSELTEVEL(Optional lUrl As String = "")
-        Const mFunName As String = "OrderImportSELTEVEL"
 
         Dim dtbl As DataTable = New DataTable
         Dim dr As OleDbDataReader
         Dim i, cnt As String
         Dim j As Integer = 0
-        Dim tday, ENDDAY As Date
+        Dim tday As Date
         Dim vsql As String = ""
         Dim itemcode As Integer = 0
         Dim amt As Double = 0.0
@@ -26,7 +25,6 @@ Partial Public Class frmDownload
         Dim ordno As Integer = 0
         Dim dono, ordr, xsup, cssup, mcode, cstate As String
         Dim OrdQty As Integer = 0
-        Dim ordQ As Long
         Dim cdiscount, custItemId, subId, Subject, Body As String
         Dim cgstType, sgstType, igstType As String
         Dim cgstrate, sgstrate, igstrate As String
@@ -325,14 +323,13 @@ Partial Public Class frmDownload
 
 
     Public Sub OrderImportZOMEDS(ByVal lUrl As String, ByVal lStatusUrl As String)
-        Const mFunName As String = "OrderImportZOMEDS"
 
         Dim dtbl As DataTable = New DataTable
         Dim dr As OleDbDataReader
         Dim i As Long
         Dim cnt As Long
         Dim j As Integer = 0
-        Dim tday, ENDDAY As Date
+        Dim tday As Date
         Dim vsql As String = ""
         Dim itemcode As Long = 0
         Dim amt As Double = 0.0
@@ -378,7 +375,6 @@ Partial Public Class frmDownload
         Body = ""
 
         Dim mBillNo As String = ""
-        Dim mStatus As Boolean
         Dim mCustRefNo As String = ""
 
         SManId = 0
