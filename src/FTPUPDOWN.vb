@@ -196,8 +196,7 @@ Module FTPUPDOWN
         ' does not stop the upload.
         deletefile(sourcefile, Filename)
 
-        Dim request As FtpWebRequest = WebRequest.Create(sourcefile)
-        request = FtpWebRequest.Create(sourcefile + "/" + Filename)
+        Dim request As FtpWebRequest = FtpWebRequest.Create(sourcefile + "/" + Filename)
         request.Credentials = New NetworkCredential(FTPUsername, FTPPassword)
         request.Method = WebRequestMethods.Ftp.UploadFile
         If EnableSsl = True Then

@@ -87,9 +87,9 @@ Partial Public Class frmDownload
 
                 Next dc
 
-                If distinctOrdno.Count > 0 AndAlso ConfirmCode.ToString <> "" AndAlso Not lInsertFailed Then
+                If distinctOrdno.Count > 0 AndAlso ConfirmCode <> "" AndAlso Not lInsertFailed Then
                     ''First ACK Batch_Id
-                    mStrResponse = PostRequest("http://api.smartstockist.in/api/SmartDownloads/ConfirmDownload?BatchID=" & ConfirmCode.ToString, "", "")
+                    mStrResponse = PostRequest("http://api.smartstockist.in/api/SmartDownloads/ConfirmDownload?BatchID=" & ConfirmCode, "", "")
                     If CheckStatusErr() Then
                         CreateTextFile("Errlog_AIOCD5_" & mStatusCode.ToString & ".txt", mStrResponse)
                         Exit Sub
@@ -107,7 +107,7 @@ Partial Public Class frmDownload
     Private Sub InvoiceAIOCD()
         Dim AcType As String = "AIOCD"
         Dim OrderDate As String
-        Dim BillDate, Ostr, strJsonfile As String
+        Dim BillDate, Ostr As String
         Dim CustPartyCode As String = "", SqlStr As String = ""
         Dim TotalAmt As String
         Dim rd As OleDbDataReader, rd2 As OleDbDataReader
@@ -228,7 +228,7 @@ Partial Public Class frmDownload
                             Ostr = Ostr & "|" & rd2.Item("BSchQty").ToString
 
                             Ostr = Ostr & "|" & rd2.Item("BSchFqty").ToString
-                            Ostr = Ostr & "|" & TotalAmt.ToString
+                            Ostr = Ostr & "|" & TotalAmt
                             Ostr = Ostr & "|" & rd2.Item("PayDueDt").ToString
 
                             Ostr = Ostr & "|" & CustPartyCode
@@ -249,11 +249,8 @@ Partial Public Class frmDownload
             Next
 
             dtOrdTbl.Dispose()
-            strJsonfile = Ostr
-
-            If strJsonfile <> "" Then
-                mStrResponse = PostRequest(strApiUploadInvoice, strJsonfile, AcType)
-                strJsonfile = ""
+            If Ostr <> "" Then
+                mStrResponse = PostRequest(strApiUploadInvoice, Ostr, AcType)
             End If
 
             If CheckStatusErr() Then

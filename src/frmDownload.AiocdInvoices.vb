@@ -6,8 +6,7 @@ Partial Public Class frmDownload
 
 
     Private Sub ALLInvoiceAIOCD()
-        Dim urlFormat As String = "?DeveloperID={0}&UserID={1}&Password={2}"
-        Dim mParams As String = String.Format(urlFormat, Uri.EscapeDataString(mDeveloperID), Uri.EscapeDataString(mUserID), Uri.EscapeDataString(mPassword))
+        Dim mParams As String = String.Format("?DeveloperID={0}&UserID={1}&Password={2}", Uri.EscapeDataString(mDeveloperID), Uri.EscapeDataString(mUserID), Uri.EscapeDataString(mPassword))
         Dim urlBL2 As String = "http://api.smartstockist.in/api/SmartUploads/Invoices" & mParams
         Dim dt_Header As New DataTable
         Dim cnt As Integer = 0
@@ -18,7 +17,6 @@ Partial Public Class frmDownload
         Dim rdr As OleDbDataReader
         Dim strqry As String = ""
         Dim Vdt As String
-        Dim FinalStr As String = ""
         Dim vno As String
         Dim vtyp As String
         Dim msg As String
@@ -114,7 +112,7 @@ Partial Public Class frmDownload
                         msg = msg & "|" & rdr("CST").ToString & "|" & rdr("HSN").ToString & "|" & rdr("SGST").ToString & "|" & rdr("SGSTAmt").ToString
                         msg = msg & "|" & rdr("CGST").ToString & "|" & rdr("CGSTAmt").ToString & "|" & rdr("IGST").ToString & "|" & rdr("IGSTAmt").ToString
                         msg = msg & "|" & rdr("Cess").ToString & "|" & rdr("CessAmt").ToString & "|" & rdr("BSchQty").ToString & "|" & rdr("BSchFqty").ToString
-                        msg = msg & "|" & totamt.ToString & "|" & rdr("PayDueDt").ToString & "|" & mCustOrdno & "|" & ChallanDate & "|" & rdr("Remarks").ToString & _
+                        msg = msg & "|" & totamt & "|" & rdr("PayDueDt").ToString & "|" & mCustOrdno & "|" & ChallanDate & "|" & rdr("Remarks").ToString & _
                         "|" & rdr("CompName").ToString & "|" & rdr("Ldate").ToString & vbNewLine
                     End While
                 End If
@@ -124,13 +122,10 @@ Partial Public Class frmDownload
 
             dt_Header.Dispose()
 
-            FinalStr = msg
-
-            If FinalStr <> "" And ValuesStr <> "" Then
+            If msg <> "" And ValuesStr <> "" Then
 
 
-                mStrResponse = PostRequest(urlBL2, FinalStr, mUID)
-                FinalStr = ""
+                mStrResponse = PostRequest(urlBL2, msg, mUID)
 
                 If CheckStatusErr() = True Then
                     CreateTextFile("Errlog_Inv" & mStatusCode & ".txt", mStrResponse)
@@ -166,8 +161,7 @@ Partial Public Class frmDownload
 
     Private Sub AccessInvoiceAIOCD()
 
-        Dim urlFormat As String = "?DeveloperID={0}&UserID={1}&Password={2}"
-        Dim mParams As String = String.Format(urlFormat, Uri.EscapeDataString(mDeveloperID), Uri.EscapeDataString(mUserID), Uri.EscapeDataString(mPassword))
+        Dim mParams As String = String.Format("?DeveloperID={0}&UserID={1}&Password={2}", Uri.EscapeDataString(mDeveloperID), Uri.EscapeDataString(mUserID), Uri.EscapeDataString(mPassword))
         Dim urlBL2 As String = "http://api.smartstockist.in/api/SmartUploads/Invoices" & mParams
         Dim dt_Header As New DataTable
         Dim cnt As Integer = 0
@@ -182,7 +176,6 @@ Partial Public Class frmDownload
         Dim strqry As String = ""
         Dim trn As OleDbTransaction = Nothing
         Dim InvDt As String
-        Dim FinalStr As String = ""
         Dim acno As Long = 0
         Dim vno As String
         Dim vtyp As String
@@ -260,7 +253,7 @@ Partial Public Class frmDownload
                             msg = msg & "|" & rdrDt("CST").ToString & "|" & rdrDt("HSN").ToString & "|" & rdrDt("SGST").ToString & "|" & rdrDt("SGSTAmt").ToString
                             msg = msg & "|" & rdrDt("CGST").ToString & "|" & rdrDt("CGSTAmt").ToString & "|" & rdrDt("IGST").ToString & "|" & rdrDt("IGSTAmt").ToString
                             msg = msg & "|" & rdrDt("Cess").ToString & "|" & rdrDt("CessAmt").ToString & "|" & rdrDt("BSchQty").ToString & "|" & rdrDt("BSchFqty").ToString
-                            msg = msg & "|" & totamt.ToString & "|" & rdrDt("PayDueDt").ToString & "|" & mCustOrdno & "|" & ChallanDate & "|" & rdrDt("Remarks").ToString & _
+                            msg = msg & "|" & totamt & "|" & rdrDt("PayDueDt").ToString & "|" & mCustOrdno & "|" & ChallanDate & "|" & rdrDt("Remarks").ToString & _
                             "|" & rdrDt("CompName").ToString & "|" & rdrDt("Ldate").ToString & vbNewLine
                         End While
                         rdrDt.Close()
@@ -272,11 +265,8 @@ Partial Public Class frmDownload
             dt_Header.Dispose()
 
 
-            FinalStr = msg
-
-            If FinalStr <> "" Then
-                mStrResponse = PostRequest(urlBL2, FinalStr, mUID)
-                FinalStr = ""
+            If msg <> "" Then
+                mStrResponse = PostRequest(urlBL2, msg, mUID)
             End If
 
             If CheckStatusErr() = True Then

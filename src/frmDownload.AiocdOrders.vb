@@ -313,8 +313,8 @@ Partial Public Class frmDownload
                     End If
                 Next
 
-                If buyList.Count() > 0 AndAlso LBatchNo.ToString <> "" AndAlso Not lInsertFailed Then
-                    mStrResponse = PostRequest("http://api.smartstockist.in/api/SmartDownloads/ConfirmDownload?BatchID=" & LBatchNo.ToString, "", "")
+                If buyList.Count() > 0 AndAlso LBatchNo <> "" AndAlso Not lInsertFailed Then
+                    mStrResponse = PostRequest("http://api.smartstockist.in/api/SmartDownloads/ConfirmDownload?BatchID=" & LBatchNo, "", "")
                     If CheckStatusErr() Then
                         CreateTextFile("Errlog_AIOCD5_" + mStatusCode.ToString + ".txt", mStrResponse)
                         Exit Sub

@@ -144,7 +144,7 @@ Partial Public Class frmDownload
             If mJsonStr <> "" Then
                 ' This drops the last trailing comma and wraps the orders in an array. For
                 ' example, "{...},{...}," becomes "[{...},{...}]".
-                mJsonStr = "[" & CStr(mJsonStr).Substring(0, Len(mJsonStr) - 1) & "]"
+                mJsonStr = "[" & mJsonStr.Substring(0, Len(mJsonStr) - 1) & "]"
 
                 mStrResponse = PostRequest(lUrl, mJsonStr, PName)
                 ' When isErrDORSARIO is set, the response and the exact payload are written to a file.
@@ -165,7 +165,7 @@ Partial Public Class frmDownload
 
                 ' The substring drops the trailing comma, so "12,15," becomes "12,15". Each value
                 ' has passed through SqlNumber, so the IN list holds only numbers.
-                sql = "update pordercount set UpdateStatus = 'Y' where OrdType = '" & PName & "' and Ordno in (" & CStr(ordList).Substring(0, Len(ordList) - 1) & ")"
+                sql = "update pordercount set UpdateStatus = 'Y' where OrdType = '" & PName & "' and Ordno in (" & ordList.Substring(0, Len(ordList) - 1) & ")"
                 gda.InsertUpdateDeleteRecord(sql, 0)
 
             End If
@@ -300,7 +300,7 @@ Partial Public Class frmDownload
             dtOrdLists.Dispose()
 
             If mJsonStr <> "" Then
-                mJsonStr = "[" & CStr(mJsonStr).Substring(0, Len(mJsonStr) - 1) & "]"
+                mJsonStr = "[" & mJsonStr.Substring(0, Len(mJsonStr) - 1) & "]"
 
                 mStrResponse = PostRequest(lUrl, mJsonStr, PName)
                 If isErrDORSARIO = True Then
@@ -314,7 +314,7 @@ Partial Public Class frmDownload
                 End If
             End If
             If ordList <> "" Then
-                sql = "update pordercount set UpdateStatus = 'C' where OrdType = '" & PName & "' and Ordno in (" & CStr(ordList).Substring(0, Len(ordList) - 1) & ")"
+                sql = "update pordercount set UpdateStatus = 'C' where OrdType = '" & PName & "' and Ordno in (" & ordList.Substring(0, Len(ordList) - 1) & ")"
                 gda.InsertUpdateDeleteRecord(sql, 0)
             End If
 
@@ -444,7 +444,7 @@ Partial Public Class frmDownload
             dtOrdLists.Dispose()
 
             If mJsonStr <> "" Then
-                mJsonStr = "[" & CStr(mJsonStr).Substring(0, Len(mJsonStr) - 1) & "]"
+                mJsonStr = "[" & mJsonStr.Substring(0, Len(mJsonStr) - 1) & "]"
 
                 mStrResponse = PostRequest(lUrl, mJsonStr, PName)
                 If isErrDORSARIO = True Then
@@ -457,7 +457,7 @@ Partial Public Class frmDownload
                 End If
             End If
             If ordList <> "" Then
-                sql = "update pordercount set UpdateStatus = 'F' where OrdType = '" & PName & "' and Ordno in (" & CStr(ordList).Substring(0, Len(ordList) - 1) & ")"
+                sql = "update pordercount set UpdateStatus = 'F' where OrdType = '" & PName & "' and Ordno in (" & ordList.Substring(0, Len(ordList) - 1) & ")"
                 gda.InsertUpdateDeleteRecord(sql, 0)
             End If
 

@@ -177,7 +177,7 @@ Nx1:
                                 tmpsql = "Insert into porder (Ordno,PorderNo,odt,Slcd,Acno,Itemc,Qty,FQty,Mrp,rate,Uid,Tag,Orderdt,mTime,Remarks) " &
                                     " select " & maxordNo & ",PorderNo,odt,'CL',Acno,Itemc,sum(Qty),sum(FQty),Mrp,rate,Uid,Tag,Orderdt,mTime,Remarks from  zzTmpPOrderDORSARIO " &
                                     " group by Ordno,PorderNo,odt,Acno,Itemc,Mrp,rate,Uid,Tag,Orderdt,mTime,Remarks "
-                                Dim id As Long = gda.InsertUpdateDeleteRecord(tmpsql, dbTrans)
+                                gda.InsertUpdateDeleteRecord(tmpsql, dbTrans)
 
                                 mStrsql = "insert into pordercount(OrdNo,Odt,Acno,SMan,Tag,Ordtype,mTime,CustOrdNo,DayEndDate,DownloadDate,Remarks) " &
                                 " values(" & maxordNo & ",'" & orderdt & "'," & custcode & "," & smanCd & ",'N','" & imeiVal & "','" & Format(Now, "hh:mm tt") & "','" & sqlOrderNo & "','" & Format(DayendDate, "dd-MMM-yy") & "','" & Format(Now(), "dd-MMM-yy") & "','" & customerdetails & "')"

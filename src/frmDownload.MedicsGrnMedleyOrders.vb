@@ -338,13 +338,13 @@ Partial Public Class frmDownload
                                 msql2 = "Insert into porder (Ordno,PorderNo,odt,Slcd,Acno,Itemc,Qty,FQty,Mrp,rate,Uid,Tag,Orderdt,mTime,Remarks) values " & bss.Substring(1)
                                 ordno = gda.InsertUpdateDeleteRecord(msql2, mTrans)
 
-                                mStrsql = "insert into pordercount(OrdNo,Odt,Acno,SMan,Tag,Ordtype,mTime,CustOrdNo,DayEndDate,DownloadDate,Remarks)  values(" & CStr(Cnt) & ",'" & odate & "'," & ocode & "," & delvti & ",'N','" & mCustomer & "','" & Format(Now, "hh:mm tt") & "','" & sqlCustOrdNo & "','" & Format(regDt, "dd-MMM-yy") & "','" & Format(Now, "dd-MMM-yy") & "','" & ordRemarks & "')"
+                                mStrsql = "insert into pordercount(OrdNo,Odt,Acno,SMan,Tag,Ordtype,mTime,CustOrdNo,DayEndDate,DownloadDate,Remarks)  values(" & Cnt & ",'" & odate & "'," & ocode & "," & delvti & ",'N','" & mCustomer & "','" & Format(Now, "hh:mm tt") & "','" & sqlCustOrdNo & "','" & Format(regDt, "dd-MMM-yy") & "','" & Format(Now, "dd-MMM-yy") & "','" & ordRemarks & "')"
                                 gda.InsertUpdateDeleteRecord(mStrsql, mTrans)
 
 
                                 ' The header amount is the sum of qty times rate over the lines
                                 ' just inserted. For example, 2 x 10.50 plus 1 x 4 gives 25.
-                                gda.InsertUpdateDeleteRecord("update po set po.amt = isnull((select sum(qty*rate) from porder p where (po.OrdNo = p.Ordno and po.odt = p.odt)),0) from pordercount po where po.OrdNo=" & CStr(Cnt) & " and po.odt='" & odate & "' and po.Ordtype='" & mCustomer & "'", mTrans)
+                                gda.InsertUpdateDeleteRecord("update po set po.amt = isnull((select sum(qty*rate) from porder p where (po.OrdNo = p.Ordno and po.odt = p.odt)),0) from pordercount po where po.OrdNo=" & Cnt & " and po.odt='" & odate & "' and po.Ordtype='" & mCustomer & "'", mTrans)
                                 mTrans.Commit()
 
                                 medleyDorretraOrder.MedleyOrderId = mCustOrdNo

@@ -135,12 +135,12 @@ Partial Public Class frmDownload
         HideGroupBox()
         Try
             ' PHR has no saved settings to load, so it returns before any query.
-            If lUtype.ToString.ToUpper = "PHR" Then
+            If lUtype.ToUpper = "PHR" Then
                 lConnected = True
                 Return True
             End If
 
-            If lUtype.ToString.ToUpper = "ZOMEDS" Then
+            If lUtype.ToUpper = "ZOMEDS" Then
                 lReader = gda.ExecuteDataReader("select * from tpsettings where TPName in ('ZOMEDSOrder','ZOMEDSOrderStatus','ZOMEDSInvoice') ")
             Else
                 ' Quotes are doubled to keep the SQL literal intact. Any TPName containing the
@@ -172,9 +172,9 @@ Partial Public Class frmDownload
                 End While
             End If
             lReader.Close()
-            If lUtype.ToString.ToUpper = "ZOMEDS" Then
+            If lUtype.ToUpper = "ZOMEDS" Then
                 ZomedsSettings()
-            ElseIf lUtype.ToString.ToUpper = "C2" Then
+            ElseIf lUtype.ToUpper = "C2" Then
                 CSquareSettings()
             End If
             Application.DoEvents()
@@ -183,7 +183,7 @@ Partial Public Class frmDownload
             Me.BringToFront()
             Return True
         Catch ex As Exception
-            CreateTextFile("Errlog_" & lUtype.ToString & ".txt", ex.Message)
+            CreateTextFile("Errlog_" & lUtype & ".txt", ex.Message)
             Return False
         End Try
     End Function
@@ -202,12 +202,12 @@ Partial Public Class frmDownload
             For Each lUtype As String In gUserType.Split(",")
                 Try
                     ' PHR and FTP need no tpsettings row and always count as connected.
-                    If lUtype.ToString.ToUpper = "PHR" Or lUtype.ToString.ToUpper = "FTP" Then
+                    If lUtype.ToUpper = "PHR" Or lUtype.ToUpper = "FTP" Then
                         lConnected = True
                         Continue For
                     End If
 
-                    If lUtype.ToString.ToUpper = "ZOMEDS" Then
+                    If lUtype.ToUpper = "ZOMEDS" Then
                         lReader = gda.ExecuteDataReader("select * from tpsettings where TPName in ('ZOMEDSOrder','ZOMEDSOrderStatus','ZOMEDSInvoice') ")
                     Else
                         lReader = gda.ExecuteDataReader("select * from tpsettings where TPName like '%" & lUtype.Replace("'", "''") & "%'")
@@ -217,11 +217,11 @@ Partial Public Class frmDownload
                         lReader.Close()
                         Me.BackgroundWorker1.CancelAsync()
                         lConnected = False
-                        If lUtype.ToString.ToUpper = "ZOMEDS" Then
+                        If lUtype.ToUpper = "ZOMEDS" Then
                             ZomedsSettings()
-                        ElseIf lUtype.ToString.ToUpper = "C2" Then
+                        ElseIf lUtype.ToUpper = "C2" Then
                             CSquareSettings()
-                        ElseIf lUtype.ToString.ToUpper = "MEDICS" Then
+                        ElseIf lUtype.ToUpper = "MEDICS" Then
                             MedicsSettings()
                         End If
                         Application.DoEvents()
@@ -238,7 +238,7 @@ Partial Public Class frmDownload
                 Catch ex As Exception
                     ' A failing partner is logged and skipped; lConnected keeps the value from the
                     ' partner before it.
-                    CreateTextFile("Errlog_" & lUtype.ToString & ".txt", ex.Message)
+                    CreateTextFile("Errlog_" & lUtype & ".txt", ex.Message)
                 End Try
             Next
         End If

@@ -175,7 +175,7 @@ Partial Public Class frmDownload
                         Next
                         If lsORD.Count > 0 And lUrl <> "" Then
                             'Submit API
-                            mJsonStr = JsonConvert.SerializeObject(CObj(lsORD), Formatting.None, New JsonSerializerSettings With {.NullValueHandling = NullValueHandling.Ignore})
+                            mJsonStr = JsonConvert.SerializeObject(lsORD, Formatting.None, New JsonSerializerSettings With {.NullValueHandling = NullValueHandling.Ignore})
                             If isErrPHR Then CreateTextFile("Ord_PHR_" & i & ".json", mStrResponse + vbCrLf + mJsonStr)
                             mStrResponse = PostRequest(mUrlPHR & "/UpdateOrderStatus", mJsonStr, mTag)
                             mJsonStr = ""
@@ -307,7 +307,7 @@ Partial Public Class frmDownload
                 lsInv.Add(orderStatus)
             Next
             If lsInv.Count > 0 Then
-                mJsonStr2 = JsonConvert.SerializeObject(CObj(lsInv), Formatting.None, New JsonSerializerSettings With {.NullValueHandling = NullValueHandling.Ignore})
+                mJsonStr2 = JsonConvert.SerializeObject(lsInv, Formatting.None, New JsonSerializerSettings With {.NullValueHandling = NullValueHandling.Ignore})
                 mStrResponse = PostRequest(lUrl, mJsonStr2, mTag)
                 If isErrPHR Then CreateTextFile("OrdStatus_" + mTag + "_" & lsInv.Count & ".json", mStrResponse + vbCrLf + mJsonStr)
                 mJsonStr2 = ""

@@ -176,10 +176,10 @@ Partial Public Class frmDownload
                 End If
             Next
 
-            If dgroup.Count > 0 AndAlso cBatchid.ToString <> "" AndAlso Not lInsertFailed Then
-                mStrResponse = PostRequest(mUrlPROMPT & "/api/v2/Sync/confirmdownload" & lparams & "&BatchID=" & cBatchid.ToString, "", "PROMPT")
+            If dgroup.Count > 0 AndAlso cBatchid <> "" AndAlso Not lInsertFailed Then
+                mStrResponse = PostRequest(mUrlPROMPT & "/api/v2/Sync/confirmdownload" & lparams & "&BatchID=" & cBatchid, "", "PROMPT")
 
-                If isErrPrompt Then CreateTextFile("OrdDetails\Order_" + cBatchid.ToString + ".json", mStrResponse & dgroup.Count)
+                If isErrPrompt Then CreateTextFile("OrdDetails\Order_" + cBatchid + ".json", mStrResponse & dgroup.Count)
                 If CheckStatusErr() = True Then
                     CreateTextFile("Errlog_PROMPT5_" & mStatusCode.ToString & ".txt", mStrResponse)
                     Exit Sub

@@ -195,7 +195,6 @@ Partial Public Class frmDownload
         Dim newOrdNo As Integer = 0
         Dim lDesc, lMobile, lEmailid As String
         Dim lErrStr As Integer = 0
-        Dim lOrdNo As Long
         Dim ltttlamt As String
         Dim newRecord As Integer = 0
         Dim mBillDiscount As Integer = 0
@@ -394,7 +393,7 @@ Partial Public Class frmDownload
                                 ' one multi-row insert.
                                 mOStock = "Insert into porder (Ordno,PorderNo,odt,Slcd,Acno,Itemc,Qty,FQty,Mrp,rate,Uid,Tag,Orderdt,mTime,Remarks) values " & lMemberValue.Substring(1)
 
-                                lOrdNo = gda.InsertUpdateDeleteRecord(mOstock, tran)
+                                gda.InsertUpdateDeleteRecord(mOstock, tran)
 
                                 mStrsql = "insert into pordercount(OrdNo,Odt,Acno,SMan,Tag,Ordtype,mTime,CustOrdNo,DayEndDate,DownloadDate,Remarks)  values(" & newOrdNo & ",'" & mOrderDate & "'," & lcode & "," & lSMCode & ",'N','" & mType & "','" & Format(Now(), "hh:mm tt") & "','" & lCustOrdNo.Replace("'", "''") & "','" & Format(mDayEndDate, "dd-MMM-yy") & "','" & Format(Now(), "dd-MMM-yy") & "','" & lOrdStatus.Replace("'", "''") & "')"
                                 gda.InsertUpdateDeleteRecord(mStrsql, tran)

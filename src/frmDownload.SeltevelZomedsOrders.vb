@@ -88,7 +88,6 @@ Partial Public Class frmDownload
 
         Try
 
-            mStrResponse = ""
             mStrResponse = methodRequestGet(lUrl, "", pname, "GET")
 
             If CheckStatusErr() Then
@@ -242,7 +241,7 @@ Partial Public Class frmDownload
                                 ''////////////// INSERTING DATA
                                 Dim insSql As String = "Insert into porder (Ordno,PorderNo,odt,Slcd,Acno,Itemc,Qty,FQty,Mrp,rate" & _
                                         ",Uid,Tag,Orderdt,mTime,Remarks) values " & vsql.Substring(1)
-                                Dim iRet As Long = gda.InsertUpdateDeleteRecord(insSql, tran)
+                                gda.InsertUpdateDeleteRecord(insSql, tran)
 
                                 mStrsql = "insert into pordercount(OrdNo,Odt,Acno,SMan,Tag,Ordtype,mTime,CustOrdNo,DayEndDate,DownloadDate,Remarks) " & _
                                             " values(" & ordno & ",'" & odt & "'," & i & "," & SManId & ",'N','" & pname & "','" & Format(Now, "hh:mm tt") & "','" & _
