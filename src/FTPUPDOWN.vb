@@ -204,12 +204,12 @@ Module FTPUPDOWN
         End If
 
 
-        Dim memstream As Stream = File.OpenRead(sourcefilepath)
+        Dim srcStream As Stream = File.OpenRead(sourcefilepath)
         ' An upper bound of Length-1 sizes the array to the exact file length. An empty file gives
         ' a zero-length array.
-        ReDim filebytes(CInt(memstream.Length - 1))
-        memstream.Read(filebytes, 0, CInt(filebytes.Length))
-        memstream.Close()
+        ReDim filebytes(CInt(srcStream.Length - 1))
+        srcStream.Read(filebytes, 0, filebytes.Length)
+        srcStream.Close()
 
         Using ftpstream As Stream = request.GetRequestStream()
             ftpstream.Write(filebytes, 0, filebytes.Length)
@@ -226,19 +226,19 @@ Module FTPUPDOWN
         Dim serverUri As String = FTPUrl & folderName & "/" & shortName
 
         ' New Uri throws for a malformed serverUri before any request is made.
-        Dim requestUriS As FtpWebRequest = TryCast(FtpWebRequest.Create(New Uri(serverUri)), FtpWebRequest)
+        Dim request As FtpWebRequest = TryCast(FtpWebRequest.Create(New Uri(serverUri)), FtpWebRequest)
 
         ' Request uploading method. ----------------------------------------------'
-        requestUriS.Method = WebRequestMethods.Ftp.UploadFile
+        request.Method = WebRequestMethods.Ftp.UploadFile
 
         ' Request the binary transfer.
-        requestUriS.UseBinary = True
-        requestUriS.UsePassive = True
-        requestUriS.KeepAlive = True
-        requestUriS.Credentials = New NetworkCredential(FTPUsername, FTPPassword)
+        request.UseBinary = True
+        request.UsePassive = True
+        request.KeepAlive = True
+        request.Credentials = New NetworkCredential(FTPUsername, FTPPassword)
 
         If EnableSsl = True Then
-            requestUriS.EnableSsl = True
+            request.EnableSsl = True
         End If
 
 
@@ -254,7 +254,7 @@ Module FTPUPDOWN
 
             ' Create the Stream to upload file.
             '--------------------------------------------------------'
-            Dim reqStream As Stream = requestUriS.GetRequestStream()
+            Dim reqStream As Stream = request.GetRequestStream()
 
             '-------------- Upload File ---------------------------'
             reqStream.Write(buffer, 0, buffer.Length)

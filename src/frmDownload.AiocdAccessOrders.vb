@@ -14,12 +14,12 @@ Partial Public Class frmDownload
         Dim Qty As Double = 0, Fqty As Double = 0, mRate As String = "", mMrp As String = ""
         Dim Odt As String = "", mUid As String = "AIOCD", lInsertFailed As Boolean = False
         Dim reqParam As String = String.Format("?DeveloperID={0}&UserID={1}&Password={2}", Uri.EscapeDataString(mDeveloperID), Uri.EscapeDataString(mUserID), Uri.EscapeDataString(mPassword))
-        Dim strFileName As String = "http://api.smartstockist.in/api/SmartDownloads/SalesOrders" & reqParam
+        Dim strOrderUrl As String = "http://api.smartstockist.in/api/SmartDownloads/SalesOrders" & reqParam
 
         TimerAPI.Interval = mInterval
 
         Try
-            If CreateTextFileAIOCD(strFileName) = False Then Exit Sub
+            If CreateTextFileAIOCD(strOrderUrl) = False Then Exit Sub
 
             dtOrderTbl = AiocdOrderData()
             If dtOrderTbl.Rows.Count > 0 Then

@@ -7,7 +7,7 @@ Partial Public Class frmDownload
 
     Private Sub ALLInvoiceAIOCD()
         Dim mParams As String = String.Format("?DeveloperID={0}&UserID={1}&Password={2}", Uri.EscapeDataString(mDeveloperID), Uri.EscapeDataString(mUserID), Uri.EscapeDataString(mPassword))
-        Dim urlBL2 As String = "http://api.smartstockist.in/api/SmartUploads/Invoices" & mParams
+        Dim urlInvoices As String = "http://api.smartstockist.in/api/SmartUploads/Invoices" & mParams
         Dim dt_Header As New DataTable
         Dim cnt As Integer = 0
         Dim n As Integer = 1
@@ -125,7 +125,7 @@ Partial Public Class frmDownload
             If msg <> "" And ValuesStr <> "" Then
 
 
-                mStrResponse = PostRequest(urlBL2, msg, mUID)
+                mStrResponse = PostRequest(urlInvoices, msg, mUID)
 
                 If CheckStatusErr() = True Then
                     CreateTextFile("Errlog_Inv" & mStatusCode & ".txt", mStrResponse)
@@ -162,7 +162,7 @@ Partial Public Class frmDownload
     Private Sub AccessInvoiceAIOCD()
 
         Dim mParams As String = String.Format("?DeveloperID={0}&UserID={1}&Password={2}", Uri.EscapeDataString(mDeveloperID), Uri.EscapeDataString(mUserID), Uri.EscapeDataString(mPassword))
-        Dim urlBL2 As String = "http://api.smartstockist.in/api/SmartUploads/Invoices" & mParams
+        Dim urlInvoices As String = "http://api.smartstockist.in/api/SmartUploads/Invoices" & mParams
         Dim dt_Header As New DataTable
         Dim cnt As Integer = 0
         Dim n As Integer = 1
@@ -266,7 +266,7 @@ Partial Public Class frmDownload
 
 
             If msg <> "" Then
-                mStrResponse = PostRequest(urlBL2, msg, mUID)
+                mStrResponse = PostRequest(urlInvoices, msg, mUID)
             End If
 
             If CheckStatusErr() = True Then

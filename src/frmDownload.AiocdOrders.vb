@@ -10,7 +10,7 @@ Partial Public Class frmDownload
     Inherits System.Windows.Forms.Form
 
     'region Save Response
-    Public Function methodRequestGet(lurl As String, Optional reqString As String = "", Optional Utype As String = "", Optional requsetData As String = "GET") As String
+    Public Function methodRequestGet(lurl As String, Optional reqString As String = "", Optional Utype As String = "", Optional requestMethod As String = "GET") As String
         mStatusCode = 0
         Dim enc As System.Text.ASCIIEncoding = New System.Text.ASCIIEncoding()
         Try
@@ -18,7 +18,7 @@ Partial Public Class frmDownload
             Dim bytes As Byte() = enc.GetBytes(reqString)
 
             Dim myRequest As HttpWebRequest = DirectCast(WebRequest.Create(lurl), HttpWebRequest)
-            myRequest.Method = requsetData
+            myRequest.Method = requestMethod
             If Utype = "" Then 'normal users
                 myRequest.ContentType = "application/x-www-form-urlencoded"
                 If mToken <> "" Then
@@ -135,8 +135,8 @@ Partial Public Class frmDownload
             Dim linedata As String = System.IO.File.ReadAllLines(Application.StartupPath + "\AIOCDOrder.txt").First
             Dim colorders As String() = Nothing
             dt.Rows.Clear()
-            For Each Me_str As String In linedata.Split("|"c)
-                dt.Columns.Add(Me_str.ToString, GetType(String))
+            For Each colName As String In linedata.Split("|"c)
+                dt.Columns.Add(colName, GetType(String))
             Next
             If lines.Count > 1 Then
                 Dim rowdata As String() = Nothing

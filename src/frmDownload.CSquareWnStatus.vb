@@ -254,7 +254,7 @@ Partial Public Class frmDownload
         Return cmd
     End Function
 
-    Private Sub GETClientInfo_WantedNote(ByVal lURl As String)
+    Private Sub GETClientInfo_WantedNote(ByVal lUrl As String)
 
         Dim mData As String
         Dim mJobj As JObject
@@ -280,7 +280,7 @@ Partial Public Class frmDownload
                 Exit Sub
             End If
 
-            mStrResponse = methodRequestGet(lURl & param, mData, "WN", "GET")
+            mStrResponse = methodRequestGet(lUrl & param, mData, "WN", "GET")
             If CheckStatusErr() Then
                 CreateTextFile("Errlog_WNORD_Info_" & mStatusCode.ToString & ".txt", mStrResponse)
                 Exit Sub

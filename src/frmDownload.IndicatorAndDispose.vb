@@ -5,22 +5,22 @@ Partial Public Class frmDownload
     ''' Updates the connection indicator. Callers may be on the background worker's thread, so each
     ''' label is checked and Switch is re-invoked on the thread that owns it.
     ''' </summary>
-    Protected Sub Switch(ByVal [bool] As Boolean, Optional lMessage As String = "")
+    Protected Sub Switch(ByVal lConnected As Boolean, Optional lMessage As String = "")
         If lblGreen.InvokeRequired Then
-            lblGreen.Invoke(New SwitchDelegate(AddressOf Switch), [bool], lMessage)
+            lblGreen.Invoke(New SwitchDelegate(AddressOf Switch), lConnected, lMessage)
             Return
         End If
         If lblRed.InvokeRequired Then
-            lblRed.Invoke(New SwitchDelegate(AddressOf Switch), [bool], lMessage)
+            lblRed.Invoke(New SwitchDelegate(AddressOf Switch), lConnected, lMessage)
             Return
         End If
         If Label2.InvokeRequired Then
-            Label2.Invoke(New SwitchDelegate(AddressOf Switch), [bool], lMessage)
+            Label2.Invoke(New SwitchDelegate(AddressOf Switch), lConnected, lMessage)
             Return
         End If
         ' False shows the red indicator and puts lMessage in Label2. True shows green and always
         ' writes "Connected", ignoring lMessage.
-        If [bool] = False Then
+        If lConnected = False Then
             lblRed.Visible = True
             lblGreen.Visible = False
             Label2.Text = lMessage

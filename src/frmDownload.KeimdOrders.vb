@@ -20,13 +20,13 @@ Partial Public Class frmDownload
         Dim FQty As Double
         Dim itc, mrp, SAC, orderdt As String
         Dim maxordNo As Integer = 0
-        Dim customerdetails, tmpurl As String
+        Dim customerdetails, ordersUrl As String
         Dim Qty As Integer
         Dim mPack, ErrMsg As String
         Dim smanCd As Integer = 0
-        Dim rate, CustcodeBill, tmpUpdUrl, ordValues, tmpsql As String
+        Dim rate, CustcodeBill, updateUrl, ordValues, tmpsql As String
         Dim ToProcessCnt As Integer = 0
-        Dim imeiVal As String
+        Dim partnerName As String
         Dim ordstatusList As List(Of DataMember.OrdStatusDORSARIO)
         Dim rcd As Integer = 0
         Dim Orddate As Date
@@ -42,11 +42,11 @@ Partial Public Class frmDownload
         mPack = ""
         ordValues = ""
         CustcodeBill = ""
-        imeiVal = "KEIMD"
+        partnerName = "KEIMD"
         orderNo = ""
         SAC = ""
-        tmpUpdUrl = ""
-        tmpurl = ""
+        updateUrl = ""
+        ordersUrl = ""
         rate = ""
         mrp = ""
         ordstatusList = New List(Of DataMember.OrdStatusDORSARIO)
@@ -55,27 +55,27 @@ Partial Public Class frmDownload
         dR = gda.ExecuteDataReader("select * from modulename where upper(mcaption)='KEIMD'")
         ' Without the KEIMD module row, nothing is fetched or posted.
         If Not dR.HasRows Then
-            CreateTextFile(String.Format("ErrlogREGIS{0}.txt", imeiVal), "You are not Registered with DorreTra.")
+            CreateTextFile(String.Format("ErrlogREGIS{0}.txt", partnerName), "You are not Registered with DorreTra.")
             dR.Close() : Exit Sub
         End If
         dR.Close()
 
-        tmpurl = lUrl & "/GetOrders?partnercode=" & mPartnerCode & "&key=" & Uri.EscapeDataString(mAuth)
-        tmpUpdUrl = lUrl & "/UpdateOrders?key=" & Uri.EscapeDataString(mAuth)
+        ordersUrl = lUrl & "/GetOrders?partnercode=" & mPartnerCode & "&key=" & Uri.EscapeDataString(mAuth)
+        updateUrl = lUrl & "/UpdateOrders?key=" & Uri.EscapeDataString(mAuth)
         Try
             If Not CheckForInternetConnection() Then
-                CreateTextFile("Errlog_Ord_" & imeiVal & "1.txt", "No Internet Connectivity !!! Try later !") : Exit Sub
+                CreateTextFile("Errlog_Ord_" & partnerName & "1.txt", "No Internet Connectivity !!! Try later !") : Exit Sub
             End If
         Catch ex As Exception
-            CreateTextFile("Errlog_Ord_" & imeiVal & "2.txt", ex.Message) : Exit Sub
+            CreateTextFile("Errlog_Ord_" & partnerName & "2.txt", ex.Message) : Exit Sub
         End Try
         Try
             If Not Directory.Exists(Application.StartupPath & "\ErrLog\OrdDetails") Then
                 Directory.CreateDirectory(Application.StartupPath & "\ErrLog\OrdDetails")
             End If
-            mStrResponse = methodRequestGet(tmpurl, "", imeiVal, "GET")
+            mStrResponse = methodRequestGet(ordersUrl, "", partnerName, "GET")
             If CheckStatusErr() Then
-                CreateTextFile("Errlog_Ord_" & imeiVal & "3_" & mStatusCode.ToString & ".txt", mStrResponse)
+                CreateTextFile("Errlog_Ord_" & partnerName & "3_" & mStatusCode.ToString & ".txt", mStrResponse)
             Else
                 mJArr = JArray.Parse(mStrResponse)
 
@@ -136,7 +136,7 @@ ItemFound:
                             ' $$$$ stands in for the order number, which is not allocated until
                             ' the transaction opens. The porder insert below writes maxordNo
                             ' directly, so the value stored in the temp table is never copied.
-                            ordValues = ordValues & ",($$$$,'" & sqlOrderNo & "','" & orderdt & "','CL'," & custcode & "," & itc & " ," & Qty & "," & FQty & "," & mrp & "," & rate & ",'" & imeiVal & "','N','" & orderdt & "','" & Format(Now, "hh:mm tt") & "','" & mPack & "')"
+                            ordValues = ordValues & ",($$$$,'" & sqlOrderNo & "','" & orderdt & "','CL'," & custcode & "," & itc & " ," & Qty & "," & FQty & "," & mrp & "," & rate & ",'" & partnerName & "','N','" & orderdt & "','" & Format(Now, "hh:mm tt") & "','" & mPack & "')"
 Nx1:
                         Next
                         ' Empty means no line of the order had a valid item. Each missing item was
@@ -163,7 +163,7 @@ Nx1:
                                 ' The duplicate check runs inside the same transaction, after the
                                 ' number is taken. A duplicate rolls back both the number and the
                                 ' order, so no gap is left in maxordno.
-                                mStrsql = "select ordno from PorderCount with(nolock) where OrdType='" & imeiVal & "' and CustOrdNo='" & sqlOrderNo & "' Union  select ordno from PorderCountUPD with(nolock) where OrdType='" & imeiVal & "' and CustOrdNo='" & sqlOrderNo & "' "
+                                mStrsql = "select ordno from PorderCount with(nolock) where OrdType='" & partnerName & "' and CustOrdNo='" & sqlOrderNo & "' Union  select ordno from PorderCountUPD with(nolock) where OrdType='" & partnerName & "' and CustOrdNo='" & sqlOrderNo & "' "
                                 dR = gda.ExecuteDataReader(mStrsql, dbTrans)
                                 If dR.HasRows Then
                                     ordStatus.order_id = orderNo : ordStatus.UpdateStatus = "F" : ordStatus.order_status = "Duplicate Order."
@@ -180,18 +180,18 @@ Nx1:
                                 gda.InsertUpdateDeleteRecord(tmpsql, dbTrans)
 
                                 mStrsql = "insert into pordercount(OrdNo,Odt,Acno,SMan,Tag,Ordtype,mTime,CustOrdNo,DayEndDate,DownloadDate,Remarks) " &
-                                " values(" & maxordNo & ",'" & orderdt & "'," & custcode & "," & smanCd & ",'N','" & imeiVal & "','" & Format(Now, "hh:mm tt") & "','" & sqlOrderNo & "','" & Format(DayendDate, "dd-MMM-yy") & "','" & Format(Now(), "dd-MMM-yy") & "','" & customerdetails & "')"
+                                " values(" & maxordNo & ",'" & orderdt & "'," & custcode & "," & smanCd & ",'N','" & partnerName & "','" & Format(Now, "hh:mm tt") & "','" & sqlOrderNo & "','" & Format(DayendDate, "dd-MMM-yy") & "','" & Format(Now(), "dd-MMM-yy") & "','" & customerdetails & "')"
                                 gda.InsertUpdateDeleteRecord(mStrsql, dbTrans)
                                 ' The order total is summed from the porder rows just inserted, so
                                 ' this must run after that insert in the same transaction.
-                                gda.InsertUpdateDeleteRecord("update po set po.amt = isnull((select sum(qty*rate) from porder p where (po.OrdNo = p.Ordno and po.odt = p.odt)),0) from pordercount po where po.OrdNo=" & maxordNo & " and po.odt='" & orderdt & "' and po.Ordtype='" & imeiVal & "'", dbTrans)
+                                gda.InsertUpdateDeleteRecord("update po set po.amt = isnull((select sum(qty*rate) from porder p where (po.OrdNo = p.Ordno and po.odt = p.odt)),0) from pordercount po where po.OrdNo=" & maxordNo & " and po.odt='" & orderdt & "' and po.Ordtype='" & partnerName & "'", dbTrans)
 
                                 dbTrans.Commit()
                                 ordStatus.order_id = orderNo : ordStatus.UpdateStatus = "P" : ordStatus.order_status = "Order Processed."
                                 ordStatus.delivery_date = CDate(orderdt).ToString("yyyy-dd-MM HH:mm:ss.ffff") : ordstatusList.Add(ordStatus)
                             Catch ex As Exception
                                 If Not IsDBNull(dbTrans) Then
-                                    CreateTextFile("Errlog_Ord_" & imeiVal & "4_Err.txt", mStrsql & vbNewLine & orderNo & vbNewLine & ex.Message)
+                                    CreateTextFile("Errlog_Ord_" & partnerName & "4_Err.txt", mStrsql & vbNewLine & orderNo & vbNewLine & ex.Message)
                                     ' After Commit or Rollback the transaction's Connection is
                                     ' Nothing. This stops a second rollback when the failure comes
                                     ' after Commit, or when dbTrans still holds an earlier order's
@@ -212,19 +212,19 @@ Nx:
                     ' With the flag set, the raw partner response and the outgoing JSON are saved
                     ' together for tracing.
                     If isErrDORSARIO Then CreateTextFile("Ord_KEIMD_" & ordstatusList.Count & ".json", mStrResponse & vbNewLine & mJsonStr)
-                    mStrResponse = PostRequest(tmpUpdUrl, mJsonStr, imeiVal) : mJsonStr = ""
-                    If CheckStatusErr() Then CreateTextFile("Errlog_Ord_" & imeiVal & "6_" & mStatusCode.ToString & ".txt", mStrResponse)
+                    mStrResponse = PostRequest(updateUrl, mJsonStr, partnerName) : mJsonStr = ""
+                    If CheckStatusErr() Then CreateTextFile("Errlog_Ord_" & partnerName & "6_" & mStatusCode.ToString & ".txt", mStrResponse)
                 End If
             End If
 
             ' This counts imported orders that still have tag N and have not been confirmed as Y.
-            ToProcessCnt = gda.GetRecordsCount("select count(*) from pordercount  with(nolock)  where OrdType = '" & imeiVal & "' and updatestatus <> 'Y' and tag='N'")
+            ToProcessCnt = gda.GetRecordsCount("select count(*) from pordercount  with(nolock)  where OrdType = '" & partnerName & "' and updatestatus <> 'Y' and tag='N'")
             If ToProcessCnt > 0 Then
                 ' The run pauses 20 seconds while the notice shows for 25.
-                ShowNotify("Total " & ToProcessCnt & " Order Pending from " & imeiVal, 25000) : Thread.Sleep(20000)
+                ShowNotify("Total " & ToProcessCnt & " Order Pending from " & partnerName, 25000) : Thread.Sleep(20000)
             End If
         Catch ex As Exception
-            CreateTextFile("Errlog_Ord_" & imeiVal & "7.txt", ex.Message)
+            CreateTextFile("Errlog_Ord_" & partnerName & "7.txt", ex.Message)
         Finally
             ' The temp table is dropped on every exit path so the next run can create it again.
             DropTable("zzTmpPOrderDORSARIO") : mJsonStr = "" : mStrResponse = "" : mStatusCode = 0 : mJArr = Nothing
@@ -239,7 +239,7 @@ Nx:
         Dim ordCnt As Integer
         Dim rcordNo As String = ""
         Dim sname As String = ""
-        Dim imeiVal As String : imeiVal = "KEIMD"
+        Dim partnerName As String : partnerName = "KEIMD"
         Dim ordstatusList As List(Of DataMember.OrdStatusDORSARIO)
         Dim cmpOrdNo As String = ""
         Dim JsonErrStr As String = ""
@@ -255,15 +255,15 @@ Nx:
         dR.Close()
         Try
             If Not CheckForInternetConnection() Then
-                CreateTextFile("Errlog_" & imeiVal & "Status1.txt", "No Internet Connectivity !!! Try later !") : Exit Sub
+                CreateTextFile("Errlog_" & partnerName & "Status1.txt", "No Internet Connectivity !!! Try later !") : Exit Sub
             End If
         Catch ex As Exception
-            CreateTextFile("Errlog_" & imeiVal & "Status2.txt", ex.Message) : Exit Sub
+            CreateTextFile("Errlog_" & partnerName & "Status2.txt", ex.Message) : Exit Sub
         End Try
         Try
             ' This picks orders marked P for update, plus unconfirmed orders tagged P or D on the
             ' header.
-            tDt = gda.GetDataTable("select OrdNo,Odt,CustOrdNo from pordercount  with(nolock)  where OrdType = '" & imeiVal & "' and (updatestatus = 'P' or (updatestatus <> 'Y' and tag in('P','D'))) ")
+            tDt = gda.GetDataTable("select OrdNo,Odt,CustOrdNo from pordercount  with(nolock)  where OrdType = '" & partnerName & "' and (updatestatus = 'P' or (updatestatus <> 'Y' and tag in('P','D'))) ")
             ordCnt = tDt.Rows.Count()
             If ordCnt = 0 Then Exit Sub
             For Each tRow As DataRow In tDt.Rows
@@ -275,7 +275,7 @@ Nx:
                 rcordNo = rcordNo & tRow("ordno").ToString.Trim & ","
                 ' Each porder line of the order is read. Any invoiced line (tag Y) or deleted line
                 ' (tag D) sets a flag for the whole order.
-                dR = gda.ExecuteDataReader("select isnull(PurVno,0) as invoiceNumber,tag,qtyrecd,qty,(qty-qtyrecd) as diff,itemc,isnull(remarks,'') as [Remarks] from Porder with(nolock)  where uid='" & imeiVal & "' and  OrdNo=" & tRow("ordno"))
+                dR = gda.ExecuteDataReader("select isnull(PurVno,0) as invoiceNumber,tag,qtyrecd,qty,(qty-qtyrecd) as diff,itemc,isnull(remarks,'') as [Remarks] from Porder with(nolock)  where uid='" & partnerName & "' and  OrdNo=" & tRow("ordno"))
                 If dR.HasRows Then
                     WOInvoiced = False : WODelFound = False
                     While dR.Read
@@ -308,13 +308,13 @@ Nx:
             Next
             If ordstatusList.Count > 0 Then
                 JsonStr = JsonConvert.SerializeObject(ordstatusList)
-                mStrResponse = PostRequest(lUrl, JsonStr, imeiVal)
+                mStrResponse = PostRequest(lUrl, JsonStr, partnerName)
                 If isErrDORSARIO Then CreateTextFile("OrdStatus_DORSARIO_" & ordstatusList.Count & ".json", mStrResponse & vbNewLine & JsonStr)
                 JsonStr = ""
-                If CheckStatusErr() Then CreateTextFile("Errlog_" & imeiVal & "Status_" & mStatusCode.ToString & ".txt", mStrResponse) : Exit Sub
+                If CheckStatusErr() Then CreateTextFile("Errlog_" & partnerName & "Status_" & mStatusCode.ToString & ".txt", mStrResponse) : Exit Sub
             End If
         Catch ex As Exception
-            CreateTextFile("Errlog_" & imeiVal & "Status3.txt", ex.Message)
+            CreateTextFile("Errlog_" & partnerName & "Status3.txt", ex.Message)
         Finally
             tDt.Dispose()
         End Try

@@ -194,7 +194,7 @@ Partial Public Class frmDownload
 
     Private Sub InvoiceStatusPROMPT(ByVal lUrl As String)
         Dim dt As New DataTable, dT1 As New DataTable
-        Dim lVno, lCustOrdno, lQuery As String, lvdt As Date
+        Dim lVno, lOrdNoList, lQuery As String, lvdt As Date
         Dim lSyncFilter As String = ""
         Dim lOrdno As Integer = 0, lAcno As String = "", lCustOrderNo As String = ""
         Dim lJsonStr As String = "", lMsg As String = ""
@@ -271,7 +271,7 @@ Partial Public Class frmDownload
                             mJsonStr = JsonConvert.SerializeObject(dT1)
                             mJsonStr = mJsonStr.Substring(1, mJsonStr.Length - 2)
                             mInvAll = mInvAll & "," & mJsonStr
-                            lCustOrdno = lCustOrdno & dRow("ordno").ToString() & ","
+                            lOrdNoList = lOrdNoList & dRow("ordno").ToString() & ","
                         End If
                         dT1.Dispose()
                     End While
@@ -298,8 +298,8 @@ Partial Public Class frmDownload
                 Exit Sub
             End If
 
-            If Not lCustOrdno = "" Then
-                lQuery = "update pordercount set UpdateStatus = 'Y' where OrdType = '" & mOrdType & "' and Ordno in (" & lCustOrdno.Substring(0, Len(lCustOrdno) - 1) & ")"
+            If Not lOrdNoList = "" Then
+                lQuery = "update pordercount set UpdateStatus = 'Y' where OrdType = '" & mOrdType & "' and Ordno in (" & lOrdNoList.Substring(0, Len(lOrdNoList) - 1) & ")"
                 gda.InsertUpdateDeleteRecord(lQuery, 0)
             End If
 

@@ -3,7 +3,7 @@ Imports Newtonsoft.Json
 Partial Public Class frmDownload
     Inherits System.Windows.Forms.Form
 
-    Private Delegate Sub SwitchDelegate(ByVal bool As Boolean, ByVal lMessage As String)
+    Private Delegate Sub SwitchDelegate(ByVal lConnected As Boolean, ByVal lMessage As String)
 
     ''' <summary>
     ''' Collects pending MEDLEY orders, posts all of their invoiced items in one JSON request, and
@@ -19,41 +19,38 @@ Partial Public Class frmDownload
 
         Dim lRemarks As String = ""
 
-        Dim ss As String = ""
+        Dim vno As String = ""
         Dim vrow As Integer
-        Dim ser1 As String
+        Dim syncFilter As String
 
-        Dim idt As String
-        Dim iscode As String
+        Dim vdt As String
+        Dim vtype As String
 
         Dim Strorder As String
 
-        Dim ooo As Integer
-
         Dim lCustCode As String = ""
 
-        Dim dtMDName As DateTime
+        Dim vDate As DateTime
 
         Dim ErrStr As String
 
         Dim strMedType As String
 
-        Dim UnqMedley As String = ""
+        Dim ordList As String = ""
         Dim mOrdNo As String = ""
         Dim ItemJSon As String = ""
         Dim ItemJSonFinal As String = ""
 
-        ooo = 0
         strMedType = "MEDLEY"
 
-        ss = ""
+        vno = ""
 
         vrow = 0
 
-        ser1 = ""
+        syncFilter = ""
 
-        idt = ""
-        iscode = ""
+        vdt = ""
+        vtype = ""
 
         Strorder = ""
 
@@ -61,7 +58,7 @@ Partial Public Class frmDownload
 
         ErrStr = ""
 
-        UnqMedley = ""
+        ordList = ""
         mOrdNo = ""
 
         ItemJSon = ""
@@ -89,10 +86,10 @@ Partial Public Class frmDownload
             ' With invoice tracking on, only vouchers at or above the current sync tag are sent.
             ' Otherwise only vouchers with NOP above zero are sent.
             If lInvoiceTracking = True Then
-                ser1 = " and s.synctag >=" & mSyncTag & ""
+                syncFilter = " and s.synctag >=" & mSyncTag & ""
 
             Else
-                ser1 = " and s.NOP > 0  "
+                syncFilter = " and s.NOP > 0  "
             End If
 
 
@@ -106,22 +103,22 @@ Partial Public Class frmDownload
 
 
                 ' Single quotes in Ordno are doubled so the value stays inside its SQL literal.
-                Strorder = "select s.Vno,s.Vdt,s.Vtyp,s.amt,isnull(a.AlterCode,'') as [AlterCode] from salepurchase1 s with(nolock) inner join Acm a with(nolock) on a.code=s.Acno and a.slcd='CL' where s.OrdNo='" & Ordno.Replace("'", "''") & "' " & ser1 & ""
+                Strorder = "select s.Vno,s.Vdt,s.Vtyp,s.amt,isnull(a.AlterCode,'') as [AlterCode] from salepurchase1 s with(nolock) inner join Acm a with(nolock) on a.code=s.Acno and a.slcd='CL' where s.OrdNo='" & Ordno.Replace("'", "''") & "' " & syncFilter & ""
                 dr = gda.ExecuteDataReader(Strorder)
                 If dr.HasRows Then
 
                     While dr.Read
-                        ss = dr("Vno").ToString
-                        dtMDName = dr("Vdt")
+                        vno = dr("Vno").ToString
+                        vDate = dr("Vdt")
                         ' The date is formatted with DateFormat because it is compared as text
                         ' against s2.Vdt in the item query.
-                        idt = dtMDName.ToString(DateFormat)
+                        vdt = vDate.ToString(DateFormat)
 
 
-                        iscode = dr("Vtyp").ToString
+                        vtype = dr("Vtyp").ToString
                         lCustCode = dr("AlterCode").ToString.Trim
 
-                        Strorder = "select  '" & Ordno.Replace("'", "''") & "' as [OrderNo],convert(varchar,s2.Acno) as [VendorCode],convert(varchar,s2.itemc) as [itemcode],  convert(int,s2.fqty) as [free],convert(int,s2.Qty) as [qty],convert(int,s2.Ftrate) as [ptr],  convert(decimal(18,2),s2.Dis) as [discount],convert(int,s2.hsncode) as [hsncode],convert(int,i.igst) as [gst],  case when (s2.expiry = '' or s2.expiry is null) then '' else s2.expiry end  as [expiry],s2.Batch1 as [batch],  isnull(s2.Mrp,0) as [MPR],s2.cgst as [cgst],s2.sgst as [sgst],s2.igst as [igst],'" & lRemarks.Replace("'", "''") & "' as [Remarks]  from   salepurchase2 s2  with(nolock) left join item i with(nolock) on i.code=s2.itemc  where s2.vtype='" & iscode.Replace("'", "''") & "' and s2.vno=" & ss & " and s2.Vdt='" & idt & "'"
+                        Strorder = "select  '" & Ordno.Replace("'", "''") & "' as [OrderNo],convert(varchar,s2.Acno) as [VendorCode],convert(varchar,s2.itemc) as [itemcode],  convert(int,s2.fqty) as [free],convert(int,s2.Qty) as [qty],convert(int,s2.Ftrate) as [ptr],  convert(decimal(18,2),s2.Dis) as [discount],convert(int,s2.hsncode) as [hsncode],convert(int,i.igst) as [gst],  case when (s2.expiry = '' or s2.expiry is null) then '' else s2.expiry end  as [expiry],s2.Batch1 as [batch],  isnull(s2.Mrp,0) as [MPR],s2.cgst as [cgst],s2.sgst as [sgst],s2.igst as [igst],'" & lRemarks.Replace("'", "''") & "' as [Remarks]  from   salepurchase2 s2  with(nolock) left join item i with(nolock) on i.code=s2.itemc  where s2.vtype='" & vtype.Replace("'", "''") & "' and s2.vno=" & vno & " and s2.Vdt='" & vdt & "'"
 
                         dtsubOrd = gda.GetDataTable(Strorder)
 
@@ -142,7 +139,7 @@ Partial Public Class frmDownload
                             ItemJSon = ItemJSon & "," & mJsonStr
                             ' An order with several vouchers is listed once per voucher. The
                             ' trailing comma is cut before the update.
-                            UnqMedley = UnqMedley & row("ordno").ToString & ","
+                            ordList = ordList & row("ordno").ToString & ","
 
 
 
@@ -184,10 +181,10 @@ Partial Public Class frmDownload
 
             Else
 
-                If UnqMedley <> "" Then
+                If ordList <> "" Then
 
                     ' Order numbers go into the IN list unquoted, so they must be numeric.
-                    Strorder = "update pordercount set UpdateStatus = 'Y' where OrdType = '" & strMedType & "' and Ordno in (" & UnqMedley.Substring(0, Len(UnqMedley) - 1) & ")"
+                    Strorder = "update pordercount set UpdateStatus = 'Y' where OrdType = '" & strMedType & "' and Ordno in (" & ordList.Substring(0, Len(ordList) - 1) & ")"
                     gda.InsertUpdateDeleteRecord(Strorder)
 
                 End If

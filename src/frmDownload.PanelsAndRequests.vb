@@ -47,20 +47,20 @@ Partial Public Class frmDownload
         File.WriteAllText(My.Application.Info.DirectoryPath & "\ErrLog\" & lFileName, lErrMessage)
     End Sub
     ''' <summary>
-    ''' BallonTip is the balloon timeout in milliseconds. The icon is made visible first because a
+    ''' BalloonTimeout is in milliseconds. The icon is made visible first because a
     ''' hidden NotifyIcon shows no balloon.
     ''' </summary>
-    Sub ShowNotify(ByVal Msg As String, Optional ByVal BallonTip As Integer = 25000)
+    Sub ShowNotify(ByVal Msg As String, Optional ByVal BalloonTimeout As Integer = 25000)
         ' A pass calls this from the worker's thread: the balloon belongs to the form's thread.
         If InvokeRequired Then
-            Invoke(New Action(Of String, Integer)(AddressOf ShowNotify), Msg, BallonTip)
+            Invoke(New Action(Of String, Integer)(AddressOf ShowNotify), Msg, BalloonTimeout)
             Return
         End If
         NotifyIconAPI.Visible = True
         NotifyIconAPI.BalloonTipTitle = gAppName
         NotifyIconAPI.Text = gAppName
         NotifyIconAPI.BalloonTipText = Msg
-        NotifyIconAPI.ShowBalloonTip(BallonTip)
+        NotifyIconAPI.ShowBalloonTip(BalloonTimeout)
     End Sub
     Private Sub ZomedsSettings()
         Gb_SettingCtrl.Visible = True
@@ -285,7 +285,7 @@ Partial Public Class frmDownload
 
         ' leaveOpen is True, so disposing the DeflateStream flushes the last block without closing
         ' outputStream. The result is raw deflate data with no gzip header.
-        Using gzip As New System.IO.Compression.DeflateStream(outputStream, System.IO.Compression.CompressionMode.Compress, True)
+        Using deflate As New System.IO.Compression.DeflateStream(outputStream, System.IO.Compression.CompressionMode.Compress, True)
             ' VB takes the upper bound here, so the array holds BufferSize + 1 bytes (16385).
             ' Reads use only the first 16384.
             Dim buffer As Byte() = New Byte(BufferSize) {}
@@ -294,7 +294,7 @@ Partial Public Class frmDownload
 
             While nRead > 0
                 nRead = inputStream.Read(buffer, 0, BufferSize)
-                gzip.Write(buffer, 0, nRead)
+                deflate.Write(buffer, 0, nRead)
             End While
         End Using
 
@@ -306,12 +306,12 @@ Partial Public Class frmDownload
         Dim outputStream As MemoryStream = New MemoryStream()
 
         ' leaveOpen is True, so the caller's input stream stays open after decompressing.
-        Using gzip As New System.IO.Compression.DeflateStream(inputStream, System.IO.Compression.CompressionMode.Decompress, True)
+        Using deflate As New System.IO.Compression.DeflateStream(inputStream, System.IO.Compression.CompressionMode.Decompress, True)
             Dim buffer As Byte() = New Byte(BufferSize) {}
             Dim nRead As Integer = 1
 
             While nRead > 0
-                nRead = gzip.Read(buffer, 0, BufferSize)
+                nRead = deflate.Read(buffer, 0, BufferSize)
                 outputStream.Write(buffer, 0, nRead)
             End While
         End Using

@@ -188,7 +188,7 @@ Partial Public Class frmDownload
         Dim dr As OleDb.OleDbDataReader
         Dim tran As OleDb.OleDbTransaction
         Dim dt As New DataTable
-        Dim lcode, lItem, lCustordNo, lOrdStatus, lRemarks As String
+        Dim lcode, lItem, lCustOrdNo, lOrdRemarks, lRemarks As String
         Dim lQty As Integer
         Dim lFQty As Double
         Dim lRate, lSrate, lMrp As String
@@ -213,30 +213,30 @@ Partial Public Class frmDownload
         Dim mSchemeWise As String = ""
         Dim lOrderDetail As String = ""
         Dim lcomment As String = ""
-        Dim lAlterCode As String
+        Dim lItemRemarks As String
         Dim mSchemeCd As String = ""
         Dim lSMCode As Integer = 0
         Dim mOrdpending As Integer = 0
-        Dim lMemberValue As String = ""
+        Dim lOrderValues As String = ""
         Dim lConfirmUrl As String = ""
-        Dim mOStock As String
+        Dim lInsertSql As String
 
         Dim mStatus As Integer = 0
-        lOrdStatus = 0
-        lrate = 0
+        lOrdRemarks = 0
+        lRate = 0
         ltttlamt = ""
-        lCode = ""
+        lcode = ""
         lItem = ""
         lCustOrdNo = ""
         lQty = 0
         lFQty = 0
-        lOrdStatus = ""
+        lOrdRemarks = ""
         lRemarks = ""
         lMobile = ""
         lEmailid = ""
         lDesc = ""
-        lAlterCode = ""
-        lComment = ""
+        lItemRemarks = ""
+        lcomment = ""
         Dim OrdStatus = New List(Of DataMember.OrdStatusOG)
         TimerAPI.Interval = mInterval
         ' The import runs only when the OG-PO module row exists.
@@ -288,12 +288,12 @@ Partial Public Class frmDownload
 
                     For i As Integer = 0 To mJArr.Count - 1
                         Dim mOrderList As New DataMember.OrdStatusOG()
-                        lMemberValue = ""
+                        lOrderValues = ""
                         ' Duplicate checks use this truncated value, so transaction numbers that
                         ' share their first 20 characters count as the same order.
                         lCustOrdNo = StringExt.Truncate(mJArr(i)("Transaction_No").ToString(), 20)
                         lcode = mJArr(i)("ERPChemistID")
-                        lOrdStatus = mJArr(i)("Remarks").ToString
+                        lOrdRemarks = mJArr(i)("Remarks").ToString
 
                         Dim lChemistOk As Boolean = False
                         ' The chemist code must parse as an integer and exist as a 'CL' account,
@@ -305,7 +305,7 @@ Partial Public Class frmDownload
                         End If
                         If Not lChemistOk Then
                             mOrderList.Transaction_No = lCustOrdNo
-                            mOrderList.Stockist_Client_id = mStkId
+                            mOrderList.Stockist_Client_id = mStkID
                             mOrderList.Status = 3
                             OrdStatus.Add(mOrderList)
                             dr.Close()
@@ -313,8 +313,8 @@ Partial Public Class frmDownload
                         End If
                         dr.Close()
 
-                        Dim deleteDt As Date = mJArr(i)("Doc_Date")
-                        mOrderDate = deleteDt.ToString(DateFormat)
+                        Dim docDate As Date = mJArr(i)("Doc_Date")
+                        mOrderDate = docDate.ToString(DateFormat)
 
                         Dim jordd As JToken = If(mJArr(i)("OrderDetails"), New JArray)
 
@@ -325,7 +325,7 @@ Partial Public Class frmDownload
 
                             ' The key is read as "Remakrs", exactly as spelled here; its value
                             ' goes into porder.Remarks.
-                            lAlterCode = jordd(j)("Remakrs").ToString()
+                            lItemRemarks = jordd(j)("Remakrs").ToString()
 
                             Dim lItemOk As Boolean = False
                             ' Item lines with a non-numeric or unknown code are dropped without
@@ -348,13 +348,13 @@ Partial Public Class frmDownload
                             ' "$$$$" holds the place of the order number, which is only known
                             ' inside the transaction. Text values have quotes doubled, and lFQty
                             ' is always 0 here.
-                            lMemberValue = lMemberValue & ",(" & "$$$$" & ",'" & lCustOrdNo.Replace("'", "''") & "','" & mOrderDate & "','CL'," & lcode & "," & lItem & " ," & lQty & "," & lFQty &
-                            "," & lMrp & "," & lSrate & ",'" & mType & "','N','" & mOrderDate & "','" & Format(Now(), "hh:mm tt") & "','" & lAlterCode.Replace("'", "''") & "')"
+                            lOrderValues = lOrderValues & ",(" & "$$$$" & ",'" & lCustOrdNo.Replace("'", "''") & "','" & mOrderDate & "','CL'," & lcode & "," & lItem & " ," & lQty & "," & lFQty &
+                            "," & lMrp & "," & lSrate & ",'" & mType & "','N','" & mOrderDate & "','" & Format(Now(), "hh:mm tt") & "','" & lItemRemarks.Replace("'", "''") & "')"
                         Next
 
                         ' An order left with no valid lines opens no transaction and posts no
                         ' status.
-                        If lMemberValue <> "" Then
+                        If lOrderValues <> "" Then
                             Try
                                 If db.State = ConnectionState.Closed Then
                                     Connect()
@@ -366,7 +366,7 @@ Partial Public Class frmDownload
                                 ' example, maxordno 41 gives order 42.
                                 newOrdNo = gda.GetRecordsCount("select isnull(maxordno,0) + 1 from control with (TabLockx)", tran)
                                 gda.InsertUpdateDeleteRecord("update control set maxordno=" & newOrdNo, tran)
-                                lMemberValue = lMemberValue.Replace("$$$$", newOrdNo)
+                                lOrderValues = lOrderValues.Replace("$$$$", newOrdNo)
 
                                 ' Checks both PorderCount and PorderCountUPD for the platform
                                 ' number. Rolling back on a match also undoes the maxordno
@@ -378,11 +378,11 @@ Partial Public Class frmDownload
 
                                 If dr.HasRows Then
                                     mOrderList.Transaction_No = lCustOrdNo
-                                    mOrderList.Stockist_Client_id = mSTKid
+                                    mOrderList.Stockist_Client_id = mStkID
                                     mOrderList.Status = 3
                                     OrdStatus.Add(mOrderList)
                                     dr.Close()
-                                    lMemberValue = ""
+                                    lOrderValues = ""
                                     tran.Rollback()
                                     Continue For
                                 End If
@@ -391,11 +391,11 @@ Partial Public Class frmDownload
 
                                 ' Substring(1) drops the leading comma so that all lines go in as
                                 ' one multi-row insert.
-                                mOStock = "Insert into porder (Ordno,PorderNo,odt,Slcd,Acno,Itemc,Qty,FQty,Mrp,rate,Uid,Tag,Orderdt,mTime,Remarks) values " & lMemberValue.Substring(1)
+                                lInsertSql = "Insert into porder (Ordno,PorderNo,odt,Slcd,Acno,Itemc,Qty,FQty,Mrp,rate,Uid,Tag,Orderdt,mTime,Remarks) values " & lOrderValues.Substring(1)
 
-                                gda.InsertUpdateDeleteRecord(mOstock, tran)
+                                gda.InsertUpdateDeleteRecord(lInsertSql, tran)
 
-                                mStrsql = "insert into pordercount(OrdNo,Odt,Acno,SMan,Tag,Ordtype,mTime,CustOrdNo,DayEndDate,DownloadDate,Remarks)  values(" & newOrdNo & ",'" & mOrderDate & "'," & lcode & "," & lSMCode & ",'N','" & mType & "','" & Format(Now(), "hh:mm tt") & "','" & lCustOrdNo.Replace("'", "''") & "','" & Format(mDayEndDate, "dd-MMM-yy") & "','" & Format(Now(), "dd-MMM-yy") & "','" & lOrdStatus.Replace("'", "''") & "')"
+                                mStrsql = "insert into pordercount(OrdNo,Odt,Acno,SMan,Tag,Ordtype,mTime,CustOrdNo,DayEndDate,DownloadDate,Remarks)  values(" & newOrdNo & ",'" & mOrderDate & "'," & lcode & "," & lSMCode & ",'N','" & mType & "','" & Format(Now(), "hh:mm tt") & "','" & lCustOrdNo.Replace("'", "''") & "','" & Format(mDayEndDate, "dd-MMM-yy") & "','" & Format(Now(), "dd-MMM-yy") & "','" & lOrdRemarks.Replace("'", "''") & "')"
                                 gda.InsertUpdateDeleteRecord(mStrsql, tran)
 
                                 ' The order amount is the sum of qty*rate over its lines. For
@@ -406,7 +406,7 @@ Partial Public Class frmDownload
 
                                 ' Status 1 is recorded only after the commit succeeds.
                                 mOrderList.Transaction_No = lCustOrdNo
-                                mOrderList.Stockist_Client_id = mSTKid
+                                mOrderList.Stockist_Client_id = mStkID
                                 mOrderList.Status = 1
                                 mOrderList.RefOrderID = newOrdNo
                                 OrdStatus.Add(mOrderList)

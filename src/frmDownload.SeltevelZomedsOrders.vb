@@ -15,13 +15,13 @@ Partial Public Class frmDownload
 
         Dim dtbl As DataTable = New DataTable
         Dim dr As OleDbDataReader
-        Dim i, cnt As String
+        Dim vCode, itemCd As String
         Dim j As Integer = 0
         Dim tday As Date
         Dim vsql As String = ""
         Dim itemcode As Integer = 0
         Dim amt As Double = 0.0
-        Dim pname, vitem, mrp As String
+        Dim pname, srate, mrp As String
         Dim ordno As Integer = 0
         Dim dono, ordr, xsup, cssup, mcode, cstate As String
         Dim OrdQty As Integer = 0
@@ -42,8 +42,8 @@ Partial Public Class frmDownload
         cgstType = ""
         sgstType = ""
         igstType = ""
-        i = "0"
-        cnt = "0"
+        vCode = "0"
+        itemCd = "0"
         xsup = ""
         ordr = ""
         subId = ""
@@ -55,7 +55,7 @@ Partial Public Class frmDownload
         cssup = ""
         mcode = ""
         mrp = ""
-        vitem = ""
+        srate = ""
         cdiscount = ""
         Dim Message As String = ""
 
@@ -125,7 +125,7 @@ Partial Public Class frmDownload
 
                         vsql = ""
                         dono = ""
-                        i = ""
+                        vCode = ""
                         ordr = ""
                         ' Duplicate checks and status reports both use the value cut to 20
                         ' characters. Two platform numbers sharing their first 20 characters count
@@ -134,25 +134,25 @@ Partial Public Class frmDownload
                         ' Doubling single quotes lets the order number sit inside SQL string
                         ' literals.
                         Dim sqlOrdr As String = ordr.Replace("'", "''")
-                        i = mJArr(j)("VendorCode")
+                        vCode = mJArr(j)("VendorCode")
                         ' Only numeric vendor codes reach the customer lookup. A non-numeric code
                         ' is reported the same way as an unknown customer.
-                        If Integer.TryParse(i, 0) = False Then
+                        If Integer.TryParse(vCode, 0) = False Then
                             OrdStatus.orderId = ordr
                             OrdStatus.status = "FAILED"
-                            OrdStatus.message = String.Format("Customer Code {0} does not Exist.", i)
+                            OrdStatus.message = String.Format("Customer Code {0} does not Exist.", vCode)
                             lstSeltevelOrder.Add(OrdStatus)
                             dr.Close()
                             Continue For
                         Else
-                            mStrsql = "select * from acm with(nolock) where slcd='CL' and code='" & i & "'"
+                            mStrsql = "select * from acm with(nolock) where slcd='CL' and code='" & vCode & "'"
                             dr = gda.ExecuteDataReader(mStrsql)
                             If dr.HasRows Then
                                 dr.Close()
                             Else
                                 OrdStatus.orderId = ordr
                                 OrdStatus.status = "FAILED"
-                                OrdStatus.message = String.Format("Customer Code {0} does not Exist.", i)
+                                OrdStatus.message = String.Format("Customer Code {0} does not Exist.", vCode)
                                 lstSeltevelOrder.Add(OrdStatus)
                                 dr.Close()
                                 Continue For
@@ -173,17 +173,17 @@ Partial Public Class frmDownload
                             ' item's Srate and Mrp from the item table.
                             amt = 0.0
 
-                            cnt = dtItems(k)("Itemcode")
+                            itemCd = dtItems(k)("Itemcode")
                             OrdQty = dtItems(k)("Qty")
 
                             ' Non-numeric or unknown item codes are skipped without a status
                             ' entry. If every item is skipped, vsql stays empty and the order is
                             ' reported as "Items not found".
-                            If Integer.TryParse(cnt, 0) = False Then
+                            If Integer.TryParse(itemCd, 0) = False Then
                                 dr.Close()
                                 Continue For
                             Else
-                                mStrsql = "select code,isnull(Srate,0) as [Srate],isnull(Mrp,0) as [Mrp] from item with(nolock) where code=" & cnt
+                                mStrsql = "select code,isnull(Srate,0) as [Srate],isnull(Mrp,0) as [Mrp] from item with(nolock) where code=" & itemCd
                                 dr = gda.ExecuteDataReader(mStrsql)
                             End If
 
@@ -193,12 +193,12 @@ Partial Public Class frmDownload
                             End If
 
                             dr.Read()
-                            vitem = dr("Srate").ToString
+                            srate = dr("Srate").ToString
                             mrp = dr("Mrp").ToString
                             dr.Close()
                             ' Every row starts with a comma, and the insert below drops the first
                             ' character. Example: ",(a),(b)" becomes "(a),(b)".
-                            vsql = vsql & ",($$$$,'" & sqlOrdr & "','" & odt & "','CL'," & i & "," & cnt & " ," & OrdQty & "," & amt & "," & mrp & "," & vitem & "," & "'" & pname & "','N','" & odt & "','" & Format(Now, "hh:mm tt") & "','" & mDtlDisc & "')"
+                            vsql = vsql & ",($$$$,'" & sqlOrdr & "','" & odt & "','CL'," & vCode & "," & itemCd & " ," & OrdQty & "," & amt & "," & mrp & "," & srate & "," & "'" & pname & "','N','" & odt & "','" & Format(Now, "hh:mm tt") & "','" & mDtlDisc & "')"
                         Next
 
                         If Not vsql = "" Then
@@ -244,7 +244,7 @@ Partial Public Class frmDownload
                                 gda.InsertUpdateDeleteRecord(insSql, tran)
 
                                 mStrsql = "insert into pordercount(OrdNo,Odt,Acno,SMan,Tag,Ordtype,mTime,CustOrdNo,DayEndDate,DownloadDate,Remarks) " & _
-                                            " values(" & ordno & ",'" & odt & "'," & i & "," & SManId & ",'N','" & pname & "','" & Format(Now, "hh:mm tt") & "','" & _
+                                            " values(" & ordno & ",'" & odt & "'," & vCode & "," & SManId & ",'N','" & pname & "','" & Format(Now, "hh:mm tt") & "','" & _
                                             sqlOrdr & "','" & Format(tday, "dd-MMM-yy") & "','" & Format(Now(), "dd-MMM-yy") & "','" & mDtlDisc & "')"
                                 gda.InsertUpdateDeleteRecord(mStrsql, tran)
 
@@ -325,14 +325,14 @@ Partial Public Class frmDownload
 
         Dim dtbl As DataTable = New DataTable
         Dim dr As OleDbDataReader
-        Dim i As Long
-        Dim cnt As Long
+        Dim vCode As Long
+        Dim itemCd As Long
         Dim j As Integer = 0
         Dim tday As Date
         Dim vsql As String = ""
         Dim itemcode As Long = 0
         Dim amt As Double = 0.0
-        Dim pname, vitem, mrp As String
+        Dim pname, srate, mrp As String
         Dim ordno As Integer = 0
         Dim dono, ordr, xsup, cssup, mcode, cstate As String
         Dim OrdQty As Double = 0.0
@@ -355,7 +355,7 @@ Partial Public Class frmDownload
         cssup = ""
         mcode = ""
         mrp = ""
-        vitem = ""
+        srate = ""
         cdiscount = ""
         ManName = ""
         cgstrate = ""
@@ -365,8 +365,8 @@ Partial Public Class frmDownload
         cgstType = ""
         sgstType = ""
         igstType = ""
-        i = 0
-        cnt = 0
+        vCode = 0
+        itemCd = 0
         xsup = ""
         ordr = ""
         subId = ""
@@ -457,15 +457,15 @@ Partial Public Class frmDownload
 
                         ordr = Truncate(mJArr(j)("OrderNo").ToString, 20)
                         Dim sqlOrdr As String = ordr.Replace("'", "''")
-                        Long.TryParse(mJArr(j)("VendorCode"), i) 'vCode
+                        Long.TryParse(mJArr(j)("VendorCode"), vCode)
 
                         ' The vendor code is placed in the SQL without quotes.
-                        mStrsql = "select * from acm with(nolock) where slcd='CL' and code=" & i
+                        mStrsql = "select * from acm with(nolock) where slcd='CL' and code=" & vCode
                         dr = gda.ExecuteDataReader(mStrsql)
                         If Not dr.HasRows Then
                             OrdStatus.Id = ordr
                             OrdStatus.Status = False
-                            OrdStatus.Reason = "Vendor (" & i & ") does not exists."
+                            OrdStatus.Reason = "Vendor (" & vCode & ") does not exists."
                             lstZomedOrder.Add(OrdStatus)
                             dr.Close()
                             Continue For
@@ -483,9 +483,9 @@ Partial Public Class frmDownload
                             OrdQty = 0
                             amt = 0.0
 
-                            Long.TryParse(dtItems(k)("Itemcode"), cnt)
+                            Long.TryParse(dtItems(k)("Itemcode"), itemCd)
                             OrdQty = dtItems(k)("Qty")
-                            mStrsql = "select * from item with(nolock) where code=" & cnt
+                            mStrsql = "select * from item with(nolock) where code=" & itemCd
 
                             dr = gda.ExecuteDataReader(mStrsql)
                             ' An unknown item adds a failure entry but the loop keeps going. The
@@ -494,18 +494,18 @@ Partial Public Class frmDownload
                             If Not dr.HasRows Then
                                 OrdStatus.Id = ordr
                                 OrdStatus.Status = False
-                                OrdStatus.Reason = "Item (" & cnt & ") does not exists."
+                                OrdStatus.Reason = "Item (" & itemCd & ") does not exists."
                                 lstZomedOrder.Add(OrdStatus)
                                 OrdStatus = New DataMember.OrdersZOMEDS
                                 dr.Close()
                                 Continue For
                             End If
                             dr.Read()
-                            vitem = dr("Srate").ToString
+                            srate = dr("Srate").ToString
                             mrp = dr("Mrp").ToString
                             dr.Close()
                             ' Here each row ends with a comma, which the insert below drops.
-                            vsql = vsql & "($$$$,'" & sqlOrdr & "','" & odt & "','CL'," & i & "," & cnt & " ," & OrdQty & "," & amt & "," & mrp & "," & vitem & "," & "'" & pname & "','N','" & odt & "','" & Format(Now, "hh:mm tt") & "','" & mDtlDisc & "'),"
+                            vsql = vsql & "($$$$,'" & sqlOrdr & "','" & odt & "','CL'," & vCode & "," & itemCd & " ," & OrdQty & "," & amt & "," & mrp & "," & srate & "," & "'" & pname & "','N','" & odt & "','" & Format(Now, "hh:mm tt") & "','" & mDtlDisc & "'),"
                         Next
 
                         ''////////////////// Check Duplicate Order
@@ -550,7 +550,7 @@ Partial Public Class frmDownload
                                 gda.InsertUpdateDeleteRecord(mStrsql, tran)
 
                                 mStrsql = "insert into PorderCount(OrdNo,Odt,Acno,SMan,Tag,Ordtype,mTime,CustOrdNo,DayEndDate,DownloadDate,Remarks) " & _
-                                            " values(" & ordno & ",'" & odt & "'," & i & "," & SManId & ",'N','" & pname & "','" & Format(Now, "hh:mm tt") & "','" & _
+                                            " values(" & ordno & ",'" & odt & "'," & vCode & "," & SManId & ",'N','" & pname & "','" & Format(Now, "hh:mm tt") & "','" & _
                                             sqlOrdr & "','" & Format(tday, "dd-MMM-yy") & "','" & Format(Now(), "dd-MMM-yy") & "','" & mCustRefNo & "')"
 
                                 gda.InsertUpdateDeleteRecord(mStrsql, tran)

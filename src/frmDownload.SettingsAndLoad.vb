@@ -176,10 +176,10 @@ Partial Public Class frmDownload
         Try
             gAppName = Diagnostics.Process.GetCurrentProcess.ProcessName
             Me.Text = gAppName
-            Dim ProcessName() As Process = Process.GetProcessesByName(gAppName)
+            Dim lProcesses() As Process = Process.GetProcessesByName(gAppName)
             ' This process also counts under its own name, so more than one match means another
             ' copy is already running and this one closes.
-            If ProcessName.Length > 1 Then
+            If lProcesses.Length > 1 Then
                 Me.Close()
                 Exit Sub
             End If

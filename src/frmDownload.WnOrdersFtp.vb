@@ -15,7 +15,7 @@ Partial Public Class frmDownload
     ''' </summary>
     Private Sub OrderImportWN(lUrl As String)
         Dim lDayEndDate As Date
-        Dim lCmd As OleDbTransaction
+        Dim lTrans As OleDbTransaction
         Dim dr As OleDbDataReader
         Dim tblname As String, rItemCode As String = "0"
         Dim saChalno As String = "", sChalNoSql As String, sChalDate As Date, OrdNo As Integer = 0
@@ -180,38 +180,38 @@ jmpIgnr:
                                 If Not mStrHistory = "" Then
                                     Try
                                         If db.State = ConnectionState.Closed Then Call Connect()
-                                        lCmd = db.BeginTransaction
+                                        lTrans = db.BeginTransaction
 
                                         ' TabLockx keeps the control table locked until commit or
                                         ' rollback, so two imports cannot take the same number.
-                                        ' The read and the update must both run on lCmd. Example:
+                                        ' The read and the update must both run on lTrans. Example:
                                         ' maxordno 41 gives OrdNo 42, and control is set to 42.
-                                        OrdNo = gda.GetRecordsCount(String.Format("select isnull(maxordno,0) + 1 from {0}control with (TabLockx)", tblname), lCmd)
-                                        gda.InsertUpdateDeleteRecord(String.Format("update {0}control set maxordno=" & OrdNo, tblname), lCmd)
+                                        OrdNo = gda.GetRecordsCount(String.Format("select isnull(maxordno,0) + 1 from {0}control with (TabLockx)", tblname), lTrans)
+                                        gda.InsertUpdateDeleteRecord(String.Format("update {0}control set maxordno=" & OrdNo, tblname), lTrans)
 
                                         ' Every tuple's placeholder gets the same order number.
                                         mStrHistory = mStrHistory.Replace("$$$$", OrdNo)
 
                                         ' Substring(1) drops the leading comma of the first tuple.
                                         mStr = "Insert into {0}porder (Ordno,PorderNo,odt,Slcd,Acno,Itemc,Qty,FQty,Mrp,rate,Uid,Tag,Orderdt,mTime,Remarks) values " & mStrHistory.Substring(1)
-                                        saccode = gda.InsertUpdateDeleteRecord(String.Format(mStr, tblname), lCmd)
+                                        saccode = gda.InsertUpdateDeleteRecord(String.Format(mStr, tblname), lTrans)
 
                                         'Insert Into pordercount
                                         mStrsql = "insert into {0}pordercount(OrdNo,Odt,Acno,SMan,Tag,Ordtype,mTime,CustOrdNo,DayEndDate,DownloadDate,Remarks)  " & _
                                                   "values(" & OrdNo & ",'" & DqDate & "'," & lCode & "," & sMan & ",'N','" & mOrdType & "','" & Format(Now, "hh:mm tt") & "','" & sChalNoSql & "','" & Format(lDayEndDate, "dd-MMM-yy") & "','" & Format(Now, "dd-MMM-yy") & "','" & sRemarks & "')"
 
-                                        gda.InsertUpdateDeleteRecord(String.Format(mStrsql, tblname), lCmd)
+                                        gda.InsertUpdateDeleteRecord(String.Format(mStrsql, tblname), lTrans)
 
                                         ' Order amount is the sum of qty*rate over its porder
                                         ' lines. Example: 2 at 10.5 plus 1 at 4 gives 25.
                                         gda.InsertUpdateDeleteRecord(String.Format("update po set po.amt = isnull((select sum(qty*rate) from {0}porder p where (po.OrdNo = p.Ordno and po.odt = p.odt and po.acno=p.acno)),0) " & _
                                                                                     "from {0}pordercount po where po.OrdNo=" & OrdNo & " and po.odt='" & DqDate & _
-                                                                                    "' and po.Ordtype='" & mOrdType & "' and po.acno=" & lCode, tblname), lCmd)
+                                                                                    "' and po.Ordtype='" & mOrdType & "' and po.acno=" & lCode, tblname), lTrans)
 
                                         ' The status entry is added only after commit. An order
                                         ' whose transaction fails gets no entry, so its status is
                                         ' not posted back.
-                                        lCmd.Commit()
+                                        lTrans.Commit()
 
                                         process.distributorId = mUserID
                                         process.invoiceNo = saChalno
@@ -221,9 +221,9 @@ jmpIgnr:
                                         lOrdStatus.Add(process)
 
                                     Catch ex As Exception
-                                        If Not IsDBNull(lCmd) Then
+                                        If Not IsDBNull(lTrans) Then
                                             CreateTextFile("Errlog_Ord_" & mOrdType & "4_Err.txt", mStrsql & vbCrLf & saChalno & vbCrLf & ex.Message)
-                                            If lCmd IsNot Nothing AndAlso lCmd.Connection IsNot Nothing Then lCmd.Rollback()
+                                            If lTrans IsNot Nothing AndAlso lTrans.Connection IsNot Nothing Then lTrans.Rollback()
                                         End If
                                     End Try
                                 Else

@@ -23,7 +23,7 @@ Partial Public Class frmDownload
         Dim mOrdno As Integer = 0
         Dim mCustOrdNo As String = ""
         Dim mOrdDt As String
-        Dim mSONo As String = "ZOMEDS"
+        Dim mOrdType As String = "ZOMEDS"
         Dim mStrsql As String = ""
         Dim mCount As Integer = 0
         Dim mSONOIN As String = ""
@@ -67,7 +67,7 @@ Partial Public Class frmDownload
         Try
             ' Picks up orders still pending upload ('P'), plus tagged 'P' orders not yet marked
             ' 'Y'. Rows come in ordno order so batches follow order numbers.
-            dt = gda.GetDataTable("select ordno,custordno,odt from pordercount with(nolock) where OrdType = '" & mSONo & "'  and (updatestatus = 'P' or (updatestatus <> 'Y' and tag='P')) order by ordno ")
+            dt = gda.GetDataTable("select ordno,custordno,odt from pordercount with(nolock) where OrdType = '" & mOrdType & "'  and (updatestatus = 'P' or (updatestatus <> 'Y' and tag='P')) order by ordno ")
             mCount = dt.Rows.Count
             If mCount = 0 Then
                 Return
@@ -126,7 +126,7 @@ Partial Public Class frmDownload
                     Else
                         ' The trailing comma left by the concatenation is cut off before the list
                         ' goes into IN (...).
-                        mStrsql = "update pordercount set UpdateStatus = 'Y' where OrdType = '" & mSONo & "' and Ordno in (" & mOrdNOIN.Substring(0, Len(mOrdNOIN) - 1) & ")"
+                        mStrsql = "update pordercount set UpdateStatus = 'Y' where OrdType = '" & mOrdType & "' and Ordno in (" & mOrdNOIN.Substring(0, Len(mOrdNOIN) - 1) & ")"
                         gda.InsertUpdateDeleteRecord(mStrsql, 0)
                         mOrdNOIN = ""
                         mStrResponse = ""
@@ -157,30 +157,30 @@ Partial Public Class frmDownload
     ''' </summary>
     Public Sub OrderImportRETAILIO(lBaseUrl As String)
 
-        Dim mOrdDt, sdt As DateTime
-        Dim edt As String = ""
+        Dim mOrdDt, mDayEndDate As DateTime
+        Dim mAdminAcno As String = ""
         Dim dtRead As OleDbDataReader
         Dim dt As New DataTable
         Dim mOrdno As Integer = 0
         Dim mAcno As String = "0"
         Dim mItemc As String = "0"
-        Dim mQty, mItemNetRate As Double
+        Dim mQty, mFreeQty As Double
         mQty = 0
-        mItemNetRate = 0
+        mFreeQty = 0
         Dim mItemCode As String = ""
-        Dim mSONo As String = "RETAILIO"
+        Dim mOrdType As String = "RETAILIO"
         Dim mSONOIN As String = ""
         Dim mPordNo As String = ""
-        Dim mSQL2, mPorderdt, mSrate, mMrp As String
+        Dim mAlterCode, mPorderdt, mSrate, mMrp As String
         Dim lSOUrl As String = ""
         Dim lUrl As String = lBaseUrl
 
-        Dim mBackordHTML As String = ""
+        Dim mOrderValues As String = ""
         Dim mRemarks As String = ""
         Dim mTransportCode As Integer = 0
         Dim mOrdTag As String = ""
         Dim mUrgentMark As String = ""
-        Dim mSQL As String = ""
+        Dim mDbPrefix As String = ""
         Dim TRAN As OleDbTransaction = Nothing
         Dim tempList As New List(Of DataMember.OrdersRetailio)
         TimerAPI.Interval = mInterval
@@ -188,7 +188,7 @@ Partial Public Class frmDownload
         ' When an admin database is set, table names get the prefix "[name].dbo.", so lookups and
         ' inserts go to that database instead of the local one.
         If mAdminDbName <> "" Then
-            mSQL = String.Format("[{0}].dbo.", mAdminDbName)
+            mDbPrefix = String.Format("[{0}].dbo.", mAdminDbName)
         End If
 
         dtRead = gda.ExecuteDataReader("select * from modulename where upper(mcaption)='RETLO'")
@@ -205,18 +205,18 @@ Partial Public Class frmDownload
 
         Try
             If CheckForInternetConnection() = False Then
-                CreateTextFile("Errlog_" & mSONo & "1.txt", "No Internet Connectivity !!! Try later !")
+                CreateTextFile("Errlog_" & mOrdType & "1.txt", "No Internet Connectivity !!! Try later !")
                 Return
             End If
         Catch ex As Exception
-            CreateTextFile("Errlog_" & mSONo & "2.txt", ex.Message)
+            CreateTextFile("Errlog_" & mOrdType & "2.txt", ex.Message)
             Return
         End Try
 
         Try
-            mStrResponse = methodRequestGet(lSOUrl, "", mSONo, "GET")
+            mStrResponse = methodRequestGet(lSOUrl, "", mOrdType, "GET")
             If CheckStatusErr() = True Then 'status code here ---
-                CreateTextFile("Errlog_" & mSONo & "3_" & mStatusCode.ToString() & ".txt", mStrResponse)
+                CreateTextFile("Errlog_" & mOrdType & "3_" & mStatusCode.ToString() & ".txt", mStrResponse)
             Else
 
                 mJObj = JObject.Parse(mStrResponse)
@@ -226,13 +226,13 @@ Partial Public Class frmDownload
                         ' The next day after the last day-end, or 01-01-2000 when none is set. Any
                         ' date before 2015, including that fallback, is replaced by today. The
                         ' result is stored as DayEndDate on each new order.
-                        dtRead = gda.ExecuteDataReader(String.Format("select isnull(DATEADD(day,1,Dayenddate),'01-01-2000') as dt from {0}info", mSQL))
+                        dtRead = gda.ExecuteDataReader(String.Format("select isnull(DATEADD(day,1,Dayenddate),'01-01-2000') as dt from {0}info", mDbPrefix))
                         If dtRead.HasRows = True Then
                             dtRead.Read()
                             If dtRead("dt") < "01-Jan-2015" Then
-                                sdt = Format(Now, "dd-MMM-yy")
+                                mDayEndDate = Format(Now, "dd-MMM-yy")
                             Else
-                                sdt = dtRead("dt")
+                                mDayEndDate = dtRead("dt")
                             End If
                         End If
                         dtRead.Close()
@@ -240,7 +240,7 @@ Partial Public Class frmDownload
 
 
                             Dim ord As New DataMember.OrdersRetailio
-                            mBackordHTML = ""
+                            mOrderValues = ""
                             ' Truncated to 20 characters. The same truncated value is used for the
                             ' duplicate check and for CustOrdNo, so both match.
                             mPordNo = StringExt.Truncate(mJArr.Item(i)("uniqueId").ToString(), 20)
@@ -268,13 +268,13 @@ NewSOExists:
                                 ' With an admin database, the local account's AlterCode is mapped
                                 ' to the admin Acm code. When there is no match, the order is
                                 ' reported Failed.
-                                If mSQL <> "" Then
+                                If mDbPrefix <> "" Then
                                     dtRead.Read()
-                                    mSQL2 = dtRead("AlterCode").ToString()
+                                    mAlterCode = dtRead("AlterCode").ToString()
                                     dtRead.Close()
-                                    edt = gda.GetRecordsCount(String.Format("select Code from {0}Acm where slcd='CL' and Altercode='{1}'", mSQL, Replace(mSQL2, "'", "''")))
-                                    If edt <> "" Then
-                                        mAcno = edt
+                                    mAdminAcno = gda.GetRecordsCount(String.Format("select Code from {0}Acm where slcd='CL' and Altercode='{1}'", mDbPrefix, Replace(mAlterCode, "'", "''")))
+                                    If mAdminAcno <> "" Then
+                                        mAcno = mAdminAcno
                                     Else
                                         GoTo NewSOExists
                                     End If
@@ -283,7 +283,7 @@ NewSOExists:
                             End If
                             dtRead.Close()
 
-                            mBackordHTML = ""
+                            mOrderValues = ""
                             mOrdDt = CDate(mJArr.Item(i)("orderDate"))
                             mPorderdt = mOrdDt.ToString(DateFormat)
 
@@ -298,7 +298,7 @@ NewSOExists:
                                     GoTo NewSOExists2
                                 End If
                                 mStrsql = "select code,isnull(Srate,0) as [Srate],isnull(Mrp,0) as [Mrp] from {0}item with(nolock) where code=" & mItemc
-                                dtRead = gda.ExecuteDataReader(String.Format(mStrsql, mSQL))
+                                dtRead = gda.ExecuteDataReader(String.Format(mStrsql, mDbPrefix))
 
                                 If dtRead.HasRows = False Then
 ' The item is reported back as bounced with its ordered quantity, and the order is not saved.
@@ -323,21 +323,21 @@ NewSOExists2:
                                 mMrp = dtRead("Mrp").ToString()
                                 dtRead.Close()
 
-                                ' Column order in the tuple: FQty gets mItemNetRate (always 0
+                                ' Column order in the tuple: FQty gets mFreeQty (always 0
                                 ' here), Mrp gets the item Mrp, rate gets the item Srate, and Uid
                                 ' gets the source name.
-                                mBackordHTML = mBackordHTML & "($$$$,'" & Replace(mPordNo, "'", "''") & "','" & mPorderdt & "','CL'," & mAcno & "," & mItemc & " ," & mQty & "," & mItemNetRate & "," & mMrp & "," & mSrate & ",'" & mSONo & "','N','" & mPorderdt & "','" & Format(Now, "hh:mm tt") & "','" & mRemarks & "'),"
+                                mOrderValues = mOrderValues & "($$$$,'" & Replace(mPordNo, "'", "''") & "','" & mPorderdt & "','CL'," & mAcno & "," & mItemc & " ," & mQty & "," & mFreeQty & "," & mMrp & "," & mSrate & ",'" & mOrdType & "','N','" & mPorderdt & "','" & Format(Now, "hh:mm tt") & "','" & mRemarks & "'),"
                             Next
 
                             ' An order already present in PorderCount or PorderCountUPD with the
                             ' same customer order number is not inserted again. With an admin
                             ' database the account must match too.
-                            If mSQL = "" Then
-                                mStrsql = "select OrdNo,CustOrdNo,Tag from PorderCount with(nolock) where OrdType='" & mSONo & "' and CustOrdNo='" & Replace(mPordNo, "'", "''") & _
-                                 "' Union  select OrdNo,CustOrdNo,Tag from PorderCountUPD with(nolock) where OrdType='" & mSONo & "' and CustOrdNo='" & Replace(mPordNo, "'", "''") & "' "
+                            If mDbPrefix = "" Then
+                                mStrsql = "select OrdNo,CustOrdNo,Tag from PorderCount with(nolock) where OrdType='" & mOrdType & "' and CustOrdNo='" & Replace(mPordNo, "'", "''") & _
+                                 "' Union  select OrdNo,CustOrdNo,Tag from PorderCountUPD with(nolock) where OrdType='" & mOrdType & "' and CustOrdNo='" & Replace(mPordNo, "'", "''") & "' "
                             Else
-                                mStrsql = "select OrdNo,CustOrdNo,Tag from " & mSQL & "PorderCount with(nolock) where OrdType='" & mSONo & "' and CustOrdNo='" & Replace(mPordNo, "'", "''") & "' and acno=" & mAcno & _
-                                " Union  select OrdNo,CustOrdNo,Tag from " & mSQL & "PorderCountUPD with(nolock) where OrdType='" & mSONo & "' and CustOrdNo='" & Replace(mPordNo, "'", "''") & "' and acno=" & mAcno
+                                mStrsql = "select OrdNo,CustOrdNo,Tag from " & mDbPrefix & "PorderCount with(nolock) where OrdType='" & mOrdType & "' and CustOrdNo='" & Replace(mPordNo, "'", "''") & "' and acno=" & mAcno & _
+                                " Union  select OrdNo,CustOrdNo,Tag from " & mDbPrefix & "PorderCountUPD with(nolock) where OrdType='" & mOrdType & "' and CustOrdNo='" & Replace(mPordNo, "'", "''") & "' and acno=" & mAcno
                             End If
 
                             dtRead = gda.ExecuteDataReader(mStrsql)
@@ -354,11 +354,11 @@ NewSOExists2:
                                 ord.reason = IIf(mOrdTag = "D", "Failed", IIf(mOrdTag = "P", "Processed", ""))
                                 tempList.Add(ord)
                                 dtRead.Close()
-                                mBackordHTML = ""
+                                mOrderValues = ""
                             Else
                                 dtRead.Close()
 
-                                If mBackordHTML <> "" Then
+                                If mOrderValues <> "" Then
                                     Try
                                         If db.State = ConnectionState.Closed Then Connect()
                                         TRAN = db.BeginTransaction
@@ -367,28 +367,28 @@ NewSOExists2:
                                         ' If maxordno is 1041, this order gets 1042, and the
                                         ' counter update commits or rolls back together with the
                                         ' inserts.
-                                        mOrdno = gda.GetRecordsCount(String.Format("select isnull(maxordno,0) + 1 from {0}control with (TabLockx)", mSQL), TRAN)
-                                        gda.InsertUpdateDeleteRecord(String.Format("update {0}control set maxordno=" & mOrdno, mSQL), TRAN, 0)
+                                        mOrdno = gda.GetRecordsCount(String.Format("select isnull(maxordno,0) + 1 from {0}control with (TabLockx)", mDbPrefix), TRAN)
+                                        gda.InsertUpdateDeleteRecord(String.Format("update {0}control set maxordno=" & mOrdno, mDbPrefix), TRAN, 0)
 
                                         ' Every tuple gets the new number. The trailing comma is
                                         ' removed when the INSERT statement is built.
-                                        mBackordHTML = mBackordHTML.Replace("$$$$", mOrdno)
+                                        mOrderValues = mOrderValues.Replace("$$$$", mOrdno)
                                         '------------Insert Details (PORDER Table)------------------------
-                                        mStrsql = "Insert into {0}porder (Ordno,PorderNo,odt,Slcd,Acno,Itemc,Qty,FQty,Mrp,rate,Uid,Tag,Orderdt,mTime,Remarks) values " & mBackordHTML.Substring(0, Len(mBackordHTML) - 1)
-                                        gda.InsertUpdateDeleteRecord(String.Format(mStrsql, mSQL), TRAN, 0)
+                                        mStrsql = "Insert into {0}porder (Ordno,PorderNo,odt,Slcd,Acno,Itemc,Qty,FQty,Mrp,rate,Uid,Tag,Orderdt,mTime,Remarks) values " & mOrderValues.Substring(0, Len(mOrderValues) - 1)
+                                        gda.InsertUpdateDeleteRecord(String.Format(mStrsql, mDbPrefix), TRAN, 0)
 
                                         '-------------Insert Common (POrderCount)------------------------
                                         mStrsql = "insert into {0}PorderCount(OrdNo,Odt,Acno,SMan,Tag,Ordtype,mTime,CustOrdNo,DayEndDate,DownloadDate,Remarks,UrgentMark)  values(" &
-                                              mOrdno & ",'" & mPorderdt & "'," & mAcno & "," & mTransportCode & ",'N','" & mSONo & "','" & Format(Now, "hh:mm tt") & "','" & Replace(mPordNo, "'", "''") & "','" &
-                                              Format(sdt, "dd-MMM-yy") & "','" & Format(Now, "dd-MMM-yy") & "','" & mRemarks & "','" & mUrgentMark & "')"
-                                        gda.InsertUpdateDeleteRecord(String.Format(mStrsql, mSQL), TRAN, 0)
+                                              mOrdno & ",'" & mPorderdt & "'," & mAcno & "," & mTransportCode & ",'N','" & mOrdType & "','" & Format(Now, "hh:mm tt") & "','" & Replace(mPordNo, "'", "''") & "','" &
+                                              Format(mDayEndDate, "dd-MMM-yy") & "','" & Format(Now, "dd-MMM-yy") & "','" & mRemarks & "','" & mUrgentMark & "')"
+                                        gda.InsertUpdateDeleteRecord(String.Format(mStrsql, mDbPrefix), TRAN, 0)
 
                                         '-------------Update Common (POrdercount)------------------------
-                                        mStrsql = "update po set po.amt = isnull((select sum(qty*rate) from {0}porder p where (po.OrdNo = p.Ordno and po.odt = p.odt)),0) from {0}pordercount po where po.OrdNo=" & mOrdno & " and po.odt='" & mPorderdt & "' and po.Ordtype='" & mSONo & "'"
+                                        mStrsql = "update po set po.amt = isnull((select sum(qty*rate) from {0}porder p where (po.OrdNo = p.Ordno and po.odt = p.odt)),0) from {0}pordercount po where po.OrdNo=" & mOrdno & " and po.odt='" & mPorderdt & "' and po.Ordtype='" & mOrdType & "'"
                                         ' The order amount is recomputed from the inserted lines
                                         ' as sum(qty*rate). Rate is the item's Srate, so 3 units
                                         ' at 12.50 give 37.50.
-                                        gda.InsertUpdateDeleteRecord(String.Format(mStrsql, mSQL), TRAN, 0)
+                                        gda.InsertUpdateDeleteRecord(String.Format(mStrsql, mDbPrefix), TRAN, 0)
 
                                         TRAN.Commit()
                                         ord.uniqueId = mPordNo
@@ -398,10 +398,10 @@ NewSOExists2:
                                     Catch ex As Exception
 
                                         If Not IsDBNull(TRAN) Then
-                                            CreateTextFile("Errlog" & mSONo & "4_Err.txt", mPordNo & vbCrLf & mStrsql & vbCrLf & ex.Message)
+                                            CreateTextFile("Errlog" & mOrdType & "4_Err.txt", mPordNo & vbCrLf & mStrsql & vbCrLf & ex.Message)
                                             If TRAN IsNot Nothing AndAlso TRAN.Connection IsNot Nothing Then TRAN.Rollback()
                                         End If
-                                        CreateTextFile("Errlog_" & mSONo & "5.txt", ex.Message)
+                                        CreateTextFile("Errlog_" & mOrdType & "5.txt", ex.Message)
                                     End Try
                                 End If
                             End If
@@ -418,11 +418,11 @@ NextSO:
                             If isErrRetailio = True Then
                                 CreateTextFile("Ord_RETAILIO_" & tempList.Count & ".json", mStrResponse & vbCrLf & mJsonStr)
                             End If
-                            mStrResponse = PostRequest(lUrl, mJsonStr, mSONo)
+                            mStrResponse = PostRequest(lUrl, mJsonStr, mOrdType)
                             mJsonStr = ""
 
                             If CheckStatusErr() = True Then
-                                CreateTextFile("Errlog" & mSONo & "6_" & mStatusCode.ToString() & ".txt", mStrResponse)
+                                CreateTextFile("Errlog" & mOrdType & "6_" & mStatusCode.ToString() & ".txt", mStrResponse)
                             End If
                         End If
 
@@ -432,14 +432,14 @@ NextSO:
             End If
             ' Counts orders still tagged 'N' that are not yet uploaded. The 20-second sleep blocks
             ' the calling thread while the notification is shown.
-            Dim tPendOrd As Integer = gda.GetRecordsCount(String.Format("select count(*) from {0}pordercount  with(nolock)  where OrdType = '" & mSONo & "' and updatestatus <> 'Y' and tag='N'", mSQL))
+            Dim tPendOrd As Integer = gda.GetRecordsCount(String.Format("select count(*) from {0}pordercount  with(nolock)  where OrdType = '" & mOrdType & "' and updatestatus <> 'Y' and tag='N'", mDbPrefix))
             If tPendOrd > 0 Then
-                ShowNotify("Total " & tPendOrd & " Order Pending from " & mSONo, 25000)
+                ShowNotify("Total " & tPendOrd & " Order Pending from " & mOrdType, 25000)
                 System.Threading.Thread.Sleep(20000)
             End If
 
         Catch ex As Exception
-            CreateTextFile("Errlog_" & mSONo & "7.txt", ex.Message & vbCrLf & mStrResponse)
+            CreateTextFile("Errlog_" & mOrdType & "7.txt", ex.Message & vbCrLf & mStrResponse)
         End Try
 
     End Sub
