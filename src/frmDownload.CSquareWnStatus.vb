@@ -25,7 +25,7 @@ Partial Public Class frmDownload
 
         Dim mCNT As Integer = 0
 
-        Dim azOrdType As String = "CSquare"
+        Dim mOrdType As String = "CSquare"
 
         Dim lCNT As Integer
         Dim lGoNext As Boolean
@@ -44,7 +44,7 @@ Partial Public Class frmDownload
 
         TimerAPI.Interval = mInterval
         If Not CheckForInternetConnection() Then
-            CreateTextFile("Errlog_Order" & azOrdType & ".txt", "No Internet Connectivity !!!")
+            CreateTextFile("Errlog_Order" & mOrdType & ".txt", "No Internet Connectivity !!!")
             Exit Sub
         End If
 
@@ -62,7 +62,7 @@ Partial Public Class frmDownload
             dr.Close()
 
 
-            mStrResponse = methodRequestGet(mUrlC2OrdDownlist, "", azOrdType, "GET")
+            mStrResponse = methodRequestGet(mUrlC2OrdDownlist, "", mOrdType, "GET")
             If CheckStatusErr() Then
                 CreateTextFile("Errlog_Start" & Now.ToString("ddMMMyyyyHHmmssff") & ".txt", mStatusCode & vbCrLf & mStrResponse)
                 Exit Sub
@@ -91,7 +91,7 @@ Partial Public Class frmDownload
                     lCustomercode = JValidOrd(lCNT).SelectToken("custCode")
 
                     JSonFields = "{""orderDownload"":  [ {" & " ""c2RefNo"": " & """" & mID & """" & "} ] }"
-                    mStrResponse = methodRequest(mUrlC2Order, JSonFields, "POST", azOrdType)
+                    mStrResponse = methodRequest(mUrlC2Order, JSonFields, "POST", mOrdType)
                     If CheckStatusErr() Then
                         CreateTextFile("Errlog_Dwnld" & Now.ToString("ddMMMyyyyHHmmssff") & ".txt", mStatusCode & vbCrLf & mStrResponse)
                         Exit Sub
@@ -152,13 +152,13 @@ Partial Public Class frmDownload
                                 End If
 
                                 lorderqty = jValuesItm(itmCNT).SelectToken("itemQty")
-                                itmValues = itmValues & ",(" & "$$$$" & ",?," & "'" & mDate_OrderDate & "'" & "," & "'" & "CL" & "'" & "," & lAcno & "," & itemCode & "," & lorderqty & "," & lMrp & "," & lRate & ", '" & azOrdType & "','N','" & mDate_OrderDate & "'," & "'" & Format(Now(), "hh:mm tt") & "'" & ")"
+                                itmValues = itmValues & ",(" & "$$$$" & ",?," & "'" & mDate_OrderDate & "'" & "," & "'" & "CL" & "'" & "," & lAcno & "," & itemCode & "," & lorderqty & "," & lMrp & "," & lRate & ", '" & mOrdType & "','N','" & mDate_OrderDate & "'," & "'" & Format(Now(), "hh:mm tt") & "'" & ")"
                                 itmRows += 1
                             Next
                         Next
 
 
-                        mStrsql = "select ordno from PorderCount with(nolock) where OrdType='" & azOrdType & "' and CustOrdNo=? Union  select ordno from PorderCountUPD with(nolock) where OrdType='" & azOrdType & "' and CustOrdNo=? "
+                        mStrsql = "select ordno from PorderCount with(nolock) where OrdType='" & mOrdType & "' and CustOrdNo=? Union  select ordno from PorderCountUPD with(nolock) where OrdType='" & mOrdType & "' and CustOrdNo=? "
 
                         Dim lOrderExists As Boolean
                         Using cmdExists As OleDbCommand = CreateCommand(mStrsql, Nothing, mID, mID)
@@ -191,12 +191,12 @@ Partial Public Class frmDownload
                                         cmdItems.ExecuteNonQuery()
                                     End Using
 
-                                    mStrsql = "insert into PorderCount(OrdNo,Odt,Acno,SMan,Tag,Ordtype,mTime,CustOrdNo,DayEndDate,DownloadDate) values(" & lOrdernoNext & ",'" & mDate_OrderDate & "'," & lAcno & ",0" & ",'N','" & azOrdType & "','" & Format(Now, "hh:mm tt") & "',?,'" & Format(mDate_Dayend, "dd-MMM-yy") & "','" & Format(Now, "dd-MMM-yy") & "')"
+                                    mStrsql = "insert into PorderCount(OrdNo,Odt,Acno,SMan,Tag,Ordtype,mTime,CustOrdNo,DayEndDate,DownloadDate) values(" & lOrdernoNext & ",'" & mDate_OrderDate & "'," & lAcno & ",0" & ",'N','" & mOrdType & "','" & Format(Now, "hh:mm tt") & "',?,'" & Format(mDate_Dayend, "dd-MMM-yy") & "','" & Format(Now, "dd-MMM-yy") & "')"
                                     Using cmdCount As OleDbCommand = CreateCommand(mStrsql, trn, mID)
                                         cmdCount.ExecuteNonQuery()
                                     End Using
 
-                                    gda.InsertUpdateDeleteRecord("update po set po.amt = isnull((select sum(qty*rate) from porder p where (po.OrdNo = p.Ordno and po.odt = p.odt)),0) from pordercount po where po.OrdNo=" & lOrdernoNext & " and po.odt='" & mDate_OrderDate & "' and po.Ordtype='" & azOrdType & "'", trn)
+                                    gda.InsertUpdateDeleteRecord("update po set po.amt = isnull((select sum(qty*rate) from porder p where (po.OrdNo = p.Ordno and po.odt = p.odt)),0) from pordercount po where po.OrdNo=" & lOrdernoNext & " and po.odt='" & mDate_OrderDate & "' and po.Ordtype='" & mOrdType & "'", trn)
 
                                     trn.Commit()
                                     lGoNext = True
@@ -215,7 +215,7 @@ Partial Public Class frmDownload
 
                     If lSendUpdate Then
                         JSonFields = "{""orderDownloadUpdate"":  [ {" & " ""c2RefNo"": " & """" & mID & """" & "," & """custCode"": " & """" & lCustomercode & """" & "} ] }"
-                        mStrResponse = methodRequest(mUrlC2OrdStatus, JSonFields, "POST", azOrdType)
+                        mStrResponse = methodRequest(mUrlC2OrdStatus, JSonFields, "POST", mOrdType)
                     End If
 
                     If CheckStatusErr() Then
@@ -228,9 +228,9 @@ Partial Public Class frmDownload
             CreateTextFile("Errlog_End" & Now.ToString("ddMMMyyyyHHmmssff") & ".txt", mStrsql & vbCrLf & mID & vbCrLf & mStrResponse & vbCrLf & ex.Message)
         Finally
             Try
-                mCNT = gda.GetRecordsCount("select count(*) from pordercount  with(nolock)  where OrdType = '" & azOrdType & "' and updatestatus <> 'Y' and tag='N'")
+                mCNT = gda.GetRecordsCount("select count(*) from pordercount  with(nolock)  where OrdType = '" & mOrdType & "' and updatestatus <> 'Y' and tag='N'")
                 If mCNT > 0 Then
-                    ShowNotify("Total " & mCNT & " Order Pending from " & azOrdType, 25000)
+                    ShowNotify("Total " & mCNT & " Order Pending from " & mOrdType, 25000)
                     Thread.Sleep(20000)
                 End If
 
@@ -288,7 +288,7 @@ Partial Public Class frmDownload
 
             mJobj = JObject.Parse(mStrResponse)
 
-            ltype = mJobj("access_token").ToString
+            mAccessToken = mJobj("access_token").ToString
 
         Catch ex As Exception
             CreateTextFile("Errlog_WNORD_Info3.txt", ex.ToString())
@@ -302,7 +302,7 @@ Partial Public Class frmDownload
         Dim dtOrd As New DataTable
 
         Dim lordno As Integer = 0
-        Dim azOrdType As String = "WN"
+        Dim mOrdType As String = "WN"
         Dim lStrVdt As String = ""
         Dim xInvoiceNo As String
         Dim xInvoiceDate As String
@@ -310,7 +310,7 @@ Partial Public Class frmDownload
         Dim lOrdStatusUpdate As String = ""
         Dim lCustOrderNo As String
 
-        Dim mUrlPO As String = ""
+        Dim lQuery As String = ""
         Dim JsonString2 As String = ""
 
         lCustOrderNo = ""
@@ -318,7 +318,7 @@ Partial Public Class frmDownload
         Dim lReqURL As String = ""
         Dim lstrToken As String = ""
 
-        lstrToken = String.Format("{0}?access_token={1}", mUserID, ltype)
+        lstrToken = String.Format("{0}?access_token={1}", mUserID, mAccessToken)
 
         TimerAPI.Interval = mInterval
 
@@ -349,10 +349,10 @@ Partial Public Class frmDownload
                 " where OrdType = 'WN' " & _
                 " and isnull(s.TrfAc,'') = '' and (updatestatus = 'P' or (updatestatus <> 'Y' and tag='P')) " & lStrVdt)
             ElseIf mAdminDbName <> "" And mCentralSaleUnit <> "" Then
-                mUrlPO = "select distinct po.ordno,po.custordno,po.odt from {0}pordercount Po with(nolock)  " & _
+                lQuery = "select distinct po.ordno,po.custordno,po.odt from {0}pordercount Po with(nolock)  " & _
                   " inner join Salepurchase1 s on SUBSTRING(s.OrdNo,4,LEN(s.OrdNo)) =  convert(nvarchar,po.CustOrdNo) " & _
                   " where Po.OrdType = 'WN' and (s.stndRecon <>  'Y' or isnull(s.stndRecon,'') = '' ) "
-                dtOrd = gda.GetDataTable(String.Format(mUrlPO, "[" & mAdminDbName & "]" & ".dbo."))
+                dtOrd = gda.GetDataTable(String.Format(lQuery, "[" & mAdminDbName & "]" & ".dbo."))
             Else
                 dtOrd = gda.GetDataTable("select distinct po.ordno,po.custordno,po.odt from pordercount Po with(nolock) " & _
                 " inner join Salepurchase1 s on s.ordno = convert(nvarchar,po.OrdNo) " & _
@@ -365,18 +365,18 @@ Partial Public Class frmDownload
                 lordno = r("ordno")
                 lCustOrderNo = r("custordno")
 
-                Dim lxxOdt As Date = Convert.ToDateTime(r("odt"))
-                Dim lStrOdt As String = lxxOdt.ToString("yyyy-MM-dd")
+                Dim lOdt As Date = Convert.ToDateTime(r("odt"))
+                Dim lStrOdt As String = lOdt.ToString("yyyy-MM-dd")
 
                 If mAdminDbName = "" Or mCentralSaleUnit.ToUpper = "B00" Then
-                    mUrlPO = "select Vno,Vdt,Vtyp,amt from salepurchase1 s with(nolock) " & _
+                    lQuery = "select Vno,Vdt,Vtyp,amt from salepurchase1 s with(nolock) " & _
                     "where ordno='" & lordno & "' " & lStrVdt
                 Else
-                    mUrlPO = "select Vno,Vdt,Vtyp,amt from salepurchase1 s with(nolock) " & _
+                    lQuery = "select Vno,Vdt,Vtyp,amt from salepurchase1 s with(nolock) " & _
                     "where SUBSTRING(s.OrdNo,4,LEN(s.OrdNo))='" & lCustOrderNo & "' " & lStrVdt
                 End If
 
-                dr = gda.ExecuteDataReader(mUrlPO)
+                dr = gda.ExecuteDataReader(lQuery)
 
                 If dr.HasRows = False Then dr.Close() : Continue For
 
@@ -388,7 +388,7 @@ Partial Public Class frmDownload
                     xInvoiceDate = xDate.ToString(DateFormat)
                     xVtype = dr("Vtyp").ToString
 
-                    mUrlPO = "select  '" & mUserID & "' as  [distributorId],convert(nvarchar,s2.acno) as [ccode],'" & lCustOrderNo & "' as [invno], " & _
+                    lQuery = "select  '" & mUserID & "' as  [distributorId],convert(nvarchar,s2.acno) as [ccode],'" & lCustOrderNo & "' as [invno], " & _
                      " '" & lStrOdt & "' as [idate],s2.srlno as [sno], " & _
                      " '" & lordno & "' " & _
                      " as [salseOrdNo],replace(convert(nvarchar(10),s2.vdt,102),'.','-') as [salesOrdDate],convert(varchar,s2.vno) as [distInvNo], " & _
@@ -406,7 +406,7 @@ Partial Public Class frmDownload
                      "left join item i with(nolock) on i.code=s2.itemc  " & _
                      "where s2.vtype='" & xVtype & "' and s2.vno=" & xInvoiceNo & " and s2.Vdt='" & xInvoiceDate & "'"
 
-                    dsJson = gda.GetDataTable(mUrlPO)
+                    dsJson = gda.GetDataTable(lQuery)
 
                     If dsJson.Rows.Count > 0 Then
                         mJsonStr = JsonConvert.SerializeObject(dsJson)
@@ -444,14 +444,14 @@ Partial Public Class frmDownload
 
             If lOrdStatusUpdate <> "" Then
                 If mAdminDbName = "" Or mCentralSaleUnit.ToUpper = "B00" Then
-                    mUrlPO = "update pordercount set UpdateStatus = 'Y' " & _
-                    "where OrdType = '" & azOrdType & "' and Ordno in (" & lOrdStatusUpdate.Substring(0, Len(lOrdStatusUpdate) - 1) & ")"
-                    gda.InsertUpdateDeleteRecord(mUrlPO)
+                    lQuery = "update pordercount set UpdateStatus = 'Y' " & _
+                    "where OrdType = '" & mOrdType & "' and Ordno in (" & lOrdStatusUpdate.Substring(0, Len(lOrdStatusUpdate) - 1) & ")"
+                    gda.InsertUpdateDeleteRecord(lQuery)
                 Else
-                    mUrlPO = "update s set s.StndRecon='Y' from {0}pordercount Po with(nolock) " & _
+                    lQuery = "update s set s.StndRecon='Y' from {0}pordercount Po with(nolock) " & _
                   " inner join Salepurchase1 s on SUBSTRING(s.OrdNo,4,LEN(s.OrdNo)) =  convert(nvarchar,po.CustOrdNo)  " & _
-                  " where Po.OrdType = '" & azOrdType & "' and  po.Ordno in (" & lOrdStatusUpdate.Substring(0, Len(lOrdStatusUpdate) - 1) & ")"
-                    gda.GetDataTable(String.Format(mUrlPO, "[" & mAdminDbName & "]" & ".dbo."))
+                  " where Po.OrdType = '" & mOrdType & "' and  po.Ordno in (" & lOrdStatusUpdate.Substring(0, Len(lOrdStatusUpdate) - 1) & ")"
+                    gda.GetDataTable(String.Format(lQuery, "[" & mAdminDbName & "]" & ".dbo."))
                 End If
             End If
 

@@ -19,13 +19,12 @@ Partial Public Class frmDownload
         Dim dr As OleDbDataReader
         Dim tblname As String, rItemCode As String = "0"
         Dim saChalno As String = "", sChalNoSql As String, sChalDate As Date, OrdNo As Integer = 0
-        Dim sItem As String = "", srate As Double = 0
+        Dim sRate As String = "", sFreeQty As Double = 0
         Dim sMRP As String = "", sMan As Integer = 0
         Dim sdtdt As Date
         Dim srowno As Integer = 0, sRemarks As String = ""
         Dim lCode As String = "0"
-        Dim saccode As Long
-        Dim shr As String, DqDate As String = ""
+        Dim sDistributorId As String, DqDate As String = ""
         Dim mqty As Integer = 0
         Dim mStr As String
         Dim sTstatus As String = ""
@@ -41,8 +40,8 @@ Partial Public Class frmDownload
         TimerAPI.Interval = mInterval
         If Not mAdminDbName = "" Then tblname = String.Format("[{0}].dbo.", mAdminDbName)
 
-        mHTTPString = String.Format("{0}/api/orders/{1}?access_token={2}", lUrl, mUserID, ltype)
-        mHTTPStringRes = String.Format("{0}/api/orders-response/{1}?access_token={2}", lUrl, mUserID, ltype)
+        mHTTPString = String.Format("{0}/api/orders/{1}?access_token={2}", lUrl, mUserID, mAccessToken)
+        mHTTPStringRes = String.Format("{0}/api/orders-response/{1}?access_token={2}", lUrl, mUserID, mAccessToken)
 
         Try
             If Not CheckForInternetConnection() Then
@@ -86,7 +85,7 @@ Partial Public Class frmDownload
                     For i = 0 To (mJArr.Count - 1)
                         Dim process As New DataMember.OrdStatusWN
                         mStrHistory = ""
-                        shr = mJArr(i)("distributorId").ToString.Truncate(20)
+                        sDistributorId = mJArr(i)("distributorId").ToString.Truncate(20)
                         saChalno = mJArr(i)("invoiceNo").ToString.Truncate(20)
                         sChalNoSql = saChalno.Replace("'", "''")
                         sChalDate = Format(CDate(mJArr(i).SelectToken("invoiceDate")), "yyyy-MM-dd")
@@ -136,15 +135,15 @@ Partial Public Class frmDownload
                                     GoTo jmpIgnr
                                 End If
                                 dr.Read()
-                                sItem = dr("Srate").ToString
+                                sRate = dr("Srate").ToString
                                 sMRP = dr("Mrp").ToString
                                 dr.Close()
                                 ' Each valid line adds one tuple with a leading comma and the $$$$
                                 ' placeholder. Values must stay in the column order of the insert
-                                ' below: FQty gets srate, which is 0 in this method, rate gets the
+                                ' below: FQty gets sFreeQty, which is 0 in this method, rate gets the
                                 ' item's Srate, and Uid gets mOrdType.
                                 mStrHistory = mStrHistory & ",($$$$,'" & sChalNoSql & "','" & DqDate & "','CL'," & lCode & "," & rItemCode & " ," & _
-                                              mqty & "," & srate & "," & sMRP & "," & sItem & ",'" & mOrdType & "','N','" & DqDate & "','" & _
+                                              mqty & "," & sFreeQty & "," & sMRP & "," & sRate & ",'" & mOrdType & "','N','" & DqDate & "','" & _
                                               Format(Now, "hh:mm tt") & "','" & sTstatus & "')"
 jmpIgnr:
                             Next
@@ -194,7 +193,7 @@ jmpIgnr:
 
                                         ' Substring(1) drops the leading comma of the first tuple.
                                         mStr = "Insert into {0}porder (Ordno,PorderNo,odt,Slcd,Acno,Itemc,Qty,FQty,Mrp,rate,Uid,Tag,Orderdt,mTime,Remarks) values " & mStrHistory.Substring(1)
-                                        saccode = gda.InsertUpdateDeleteRecord(String.Format(mStr, tblname), lTrans)
+                                        gda.InsertUpdateDeleteRecord(String.Format(mStr, tblname), lTrans)
 
                                         'Insert Into pordercount
                                         mStrsql = "insert into {0}pordercount(OrdNo,Odt,Acno,SMan,Tag,Ordtype,mTime,CustOrdNo,DayEndDate,DownloadDate,Remarks)  " & _
@@ -240,7 +239,7 @@ jmpIgnr:
                             GoTo jmpSkip
                         End If
 jmp_code:
-                        process.distributorId = shr
+                        process.distributorId = sDistributorId
                         process.invoiceNo = saChalno
                         process.distributorInvoiceDate = sChalDate
                         process.distributorInvoiceNo = 0

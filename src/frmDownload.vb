@@ -177,7 +177,7 @@ Partial Public Class frmDownload
     Dim mJObj As JObject
     Dim mJArr As JArray
     Dim mJToken As JToken
-    Dim ltype As String
+    Dim mAccessToken As String
 
     Dim mSyncTag As String
 
