@@ -109,7 +109,7 @@ Partial Public Class frmDownload
                         ordStatus.order_id = orderNo
                         ordStatus.order_status = String.Format("Customer [{0}] Does Not Exists.", custcode)
                         ordStatus.UpdateStatus = "F" : ordStatus.delivery_date = CDate(orderdt).ToString("yyyy-dd-MM HH:mm:ss.ffff")
-                        ordstatusList.Add(ordStatus) : dR.Close() : GoTo Nx
+                        ordstatusList.Add(ordStatus) : dR.Close() : GoTo NextOrder
 CustFound:
                         dR.Close()
                         ' An order without orderItemList has no lines and is reported as all
@@ -129,7 +129,7 @@ CustFound:
                             dR.Close() : ordStatus.order_id = orderNo
                             ordStatus.order_status = String.Format("Item [{0}] Does Not Exists.", itc)
                             ordStatus.UpdateStatus = "F" : ordStatus.delivery_date = CDate(orderdt).ToString("yyyy-dd-MM HH:mm:ss.ffff")
-                            ordstatusList.Add(ordStatus) : ordStatus = New DataMember.OrdStatusDORSARIO : GoTo Nx1
+                            ordstatusList.Add(ordStatus) : ordStatus = New DataMember.OrdStatusDORSARIO : GoTo NextItem
 ItemFound:
                             dR.Read() : rate = dR("Srate").ToString
                             mrp = dR("Mrp").ToString : dR.Close()
@@ -137,7 +137,7 @@ ItemFound:
                             ' the transaction opens. The porder insert below writes maxordNo
                             ' directly, so the value stored in the temp table is never copied.
                             ordValues = ordValues & ",($$$$,'" & sqlOrderNo & "','" & orderdt & "','CL'," & custcode & "," & itc & " ," & Qty & "," & FQty & "," & mrp & "," & rate & ",'" & partnerName & "','N','" & orderdt & "','" & Format(Now, "hh:mm tt") & "','" & mPack & "')"
-Nx1:
+NextItem:
                         Next
                         ' Empty means no line of the order had a valid item. Each missing item was
                         ' already reported, and this adds a final failure entry.
@@ -168,7 +168,7 @@ Nx1:
                                 If dR.HasRows Then
                                     ordStatus.order_id = orderNo : ordStatus.UpdateStatus = "F" : ordStatus.order_status = "Duplicate Order."
                                     ordStatus.delivery_date = CDate(orderdt).ToString("yyyy-dd-MM HH:mm:ss.ffff") : ordstatusList.Add(ordStatus)
-                                    dR.Close() : ordValues = "" : dbTrans.Rollback() : GoTo Nx
+                                    dR.Close() : ordValues = "" : dbTrans.Rollback() : GoTo NextOrder
                                 Else
                                     dR.Close()
 
@@ -203,7 +203,7 @@ Nx1:
                             ordStatus.order_id = orderNo : ordStatus.UpdateStatus = "F" : ordStatus.order_status = "All Items Not Found."
                             ordStatus.delivery_date = CDate(orderdt).ToString("yyyy-dd-MM HH:mm:ss.ffff") : ordstatusList.Add(ordStatus)
                         End If
-Nx:
+NextOrder:
                     Next
                 End If
 

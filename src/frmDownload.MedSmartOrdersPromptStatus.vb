@@ -9,13 +9,12 @@ Partial Public Class frmDownload
     Private Sub OrderImport_MedSmart(ByVal lUrl As String)
         Dim ldayenddate As DateTime, DBTrans As OleDbTransaction
 
-        Dim lFilePath As List(Of String)
+        Dim lFileNames As List(Of String)
 
         Dim lAcno As String = "0", lItemCode As String = "0", mOrdNo As Integer = 0
-        Dim mStockCheck As Double = 0
-        Dim lCustOrdNo As String = "", lOrderDate As String = "", lDeveloperid As String = ""
+        Dim lFreeQty As Double = 0
+        Dim lCustOrdNo As String = "", lOrderDate As String = "", lStoreId As String = ""
         Const lSlcd As String = "CL"
-        Dim lRCount As Long
         Dim lQty As Integer = 0
         Dim lApolloRefNo As String = "", lPickFrom As String = "", lOrdRemarks As String = ""
         Dim lSrate As String = "", lmrp As String = ""
@@ -23,8 +22,8 @@ Partial Public Class frmDownload
         Dim lpendingcount As Integer = 0
         Dim lOrdType As String = "MEDSMART"
         Dim lOrdStatus As Boolean = False
-        Dim lMacCode As Integer = 0
-        lFilePath = New List(Of String)
+        Dim lSmanCode As Integer = 0
+        lFileNames = New List(Of String)
         TimerAPI.Interval = mInterval
 
         Try
@@ -44,9 +43,9 @@ Partial Public Class frmDownload
                 Directory.CreateDirectory(MedSmartDir)
             End If
 
-            lFilePath = DownloadFTPFile_MedSmart(lUrl, lOrdType)
+            lFileNames = DownloadFTPFile_MedSmart(lUrl, lOrdType)
 
-            If lFilePath.Count > 0 Then
+            If lFileNames.Count > 0 Then
 
 
                 Dim lFolder As New DirectoryInfo(MedSmartDir)
@@ -57,7 +56,7 @@ Partial Public Class frmDownload
                     Dim mSplitFileName = sFile.Name.ToUpper.Split("_")
                     If (mSplitFileName.Contains(mDeveloperID) And mSplitFileName.Contains(lOrdType) And mSplitFileName.Contains("SO")) Then
 
-                        mStrResponse = "[" & File.ReadAllText(sFile.FullName).ToString & "]"
+                        mStrResponse = "[" & File.ReadAllText(sFile.FullName) & "]"
                         mJArr = JArray.Parse(mStrResponse)
                         If mJArr.Count > 0 Then
                             Dim rd = gda.ExecuteDataReader("select isnull(DATEADD(day,1,Dayenddate),'01-01-2000') as dt from info")
@@ -76,8 +75,8 @@ Partial Public Class frmDownload
                                 mItemString = ""
                                 lAcno = mJArr(j)("CustCode")
 
-                                lDeveloperid = mJArr(j)("Store_ID").ToString.ToUpper
-                                If mDeveloperID.ToUpper <> lDeveloperid Then
+                                lStoreId = mJArr(j)("Store_ID").ToString.ToUpper
+                                If mDeveloperID.ToUpper <> lStoreId Then
                                     Continue For
                                 End If
 
@@ -116,7 +115,7 @@ Partial Public Class frmDownload
                                     lSrate = rd("Srate").ToString()
                                     lmrp = rd("Mrp").ToString()
                                     rd.Close()
-                                    mItemString = mItemString & ",($$$$,'" & lCustOrdNo & "','" & lOrderDate & "','" & lSlcd & "'," & lAcno & "," & lItemCode & " ," & lQty & "," & mStockCheck & "," & lmrp & "," & lSrate & ",'" & lOrdType & "','N','" & lOrderDate & "','" & Format(Now, "hh:mm tt") & "','" & lOrdRemarks & "')"
+                                    mItemString = mItemString & ",($$$$,'" & lCustOrdNo & "','" & lOrderDate & "','" & lSlcd & "'," & lAcno & "," & lItemCode & " ," & lQty & "," & lFreeQty & "," & lmrp & "," & lSrate & ",'" & lOrdType & "','N','" & lOrderDate & "','" & Format(Now, "hh:mm tt") & "','" & lOrdRemarks & "')"
 
                                 Next
 
@@ -145,9 +144,9 @@ Partial Public Class frmDownload
 
                                         mItemString = mItemString.Replace("$$$$", mOrdNo)
                                         Dim istr As String = "Insert into porder (Ordno,PorderNo,odt,Slcd,Acno,Itemc,Qty,FQty,Mrp,rate,Uid,Tag,Orderdt,mTime,Remarks) values " & mItemString.Substring(1)
-                                        lRCount = gda.InsertUpdateDeleteRecord(istr, DBTrans, 0)
+                                        gda.InsertUpdateDeleteRecord(istr, DBTrans, 0)
                                         mStrsql = "insert into pordercount(OrdNo,Odt,Acno,SMan,Tag,Ordtype,mTime,CustOrdNo,DayEndDate,DownloadDate,Remarks,AltOrdno)  values(" &
-                                           "" & mOrdNo & ",'" & lOrderDate & "'," & lAcno & "," & lMacCode & ",'N','" & lOrdType & "','" & Format(Now, "hh:mm tt") & "','" & lCustOrdNo & "','" & Format(ldayenddate, "dd-MMM-yy") & "','" & Format(Now, "dd-MMM-yy") & "','" & lPickFrom & "','" & lApolloRefNo & "')"
+                                           "" & mOrdNo & ",'" & lOrderDate & "'," & lAcno & "," & lSmanCode & ",'N','" & lOrdType & "','" & Format(Now, "hh:mm tt") & "','" & lCustOrdNo & "','" & Format(ldayenddate, "dd-MMM-yy") & "','" & Format(Now, "dd-MMM-yy") & "','" & lPickFrom & "','" & lApolloRefNo & "')"
 
                                         gda.InsertUpdateDeleteRecord(mStrsql, DBTrans, 0)
 
@@ -196,8 +195,8 @@ Partial Public Class frmDownload
         Dim dt As New DataTable, dT1 As New DataTable
         Dim lVno, lOrdNoList, lQuery As String, lvdt As Date
         Dim lSyncFilter As String = ""
-        Dim lOrdno As Integer = 0, lAcno As String = "", lCustOrderNo As String = ""
-        Dim lJsonStr As String = "", lMsg As String = ""
+        Dim lOrdno As Integer = 0, lBuyerId As String = "", lCustOrderNo As String = ""
+        Dim lJsonStr As String = "", lOrdDate As String = ""
         Dim lSalesOrReturnBill As String
         Dim mOrdType As String = "PROMPT"
         Dim mInvAll As String = ""
@@ -230,7 +229,7 @@ Partial Public Class frmDownload
                 lOrdno = dRow("ordno")
                 lCustOrderNo = dRow("custordno")
                 lvdt = Convert.ToDateTime(dRow("odt"))
-                lMsg = lvdt.ToString("yyyy-MM-dd")
+                lOrdDate = lvdt.ToString("yyyy-MM-dd")
                 lQuery = "select s.Vno,s.Vdt,s.Vtyp,s.amt,isnull(a.AlterCode,'') as [AlterCode] from salepurchase1 s with(nolock) inner join Acm a with(nolock) on a.code=s.Acno and a.slcd='CL' where s.OrdNo='" & lOrdno & "' " & lSyncFilter
                 dr = gda.ExecuteDataReader(lQuery)
                 If dr.HasRows Then
@@ -242,11 +241,11 @@ Partial Public Class frmDownload
                         lInvdate = lvdt.ToString(DateFormat)
 
                         lSalesOrReturnBill = dr("Vtyp").ToString()
-                        lAcno = dr("AlterCode").ToString().Trim()
+                        lBuyerId = dr("AlterCode").ToString().Trim()
 
                         lQuery = "select  convert(varchar,s2.vno) as [BillNumber],replace(convert(nvarchar(10),s2.vdt,102),'.','-') as [BillDate], " &
                              " convert(varchar,s2.vno) as [ChallanNumber],replace(convert(nvarchar(10),s2.vdt,102),'.','-') as [ChallanDate], " &
-                             " '" & Replace(lAcno, "'", "''") & "' as [BuyerId],convert(nvarchar,s2.acno) as [BuyerCode],'' [Reason],s2.Itemc as [BuyerProductCode],i.UPCCode as [UPC], " &
+                             " '" & Replace(lBuyerId, "'", "''") & "' as [BuyerId],convert(nvarchar,s2.acno) as [BuyerCode],'' [Reason],s2.Itemc as [BuyerProductCode],i.UPCCode as [UPC], " &
                              " s2.itemc as [SupplierProductCode],i.name as [SupplierProductName],i.pack as [SupplierProductPack], " &
                              " isnull(s2.Mrp,0) as [mrp],s2.Batch1 as [Batch]," &
                              "case when (s2.expiry = '' or s2.expiry is null) then ''" &
@@ -260,7 +259,7 @@ Partial Public Class frmDownload
                              " s2.igst  as [IGST],convert(decimal(18,2),s2.iGSTAmt) as [IGSTAmount],s2.GSTCess as [Cess],convert(decimal(18,2),s2.GSTCessAmt) as [CessAmount], " &
                              " convert(decimal(18,2),s2.Taxamt) as [TaxableAmount],s2.hsncode as [HSN],0 as [BaseSchemeQuantity],0 as [BaseSchemeFreeQuantity], " &
                              " '' as [PaymentDueDate],'" & Replace(lCustOrderNo, "'", "''") & "' as [OrderNumber], " &
-                             " '" & lMsg & "' as [OrderDate],i.barcode as [Barcode],'' as [Remarks],i.compname as [CompanyName], " &
+                             " '" & lOrdDate & "' as [OrderDate],i.barcode as [Barcode],'' as [Remarks],i.compname as [CompanyName], " &
                              " Convert(decimal(18,2),(s2.netamt+s2.taxamt)) as [NetInvoiceAmount] " &
                              " from   salepurchase2 s2  with(nolock) left join item i with(nolock) on i.code=s2.itemc " &
                              " where s2.vtype='" & lSalesOrReturnBill & "' and s2.vno=" & lVno & " and s2.Vdt='" & lInvdate & "'"

@@ -13,13 +13,13 @@ Partial Public Class frmDownload
 
     Private Sub OrderImportPROMPT(ByVal lUrl As String)
         Dim dt As New DataTable
-        Dim lOrdDt As Date
+        Dim lDayEndDate As Date
         Dim cust_sku_id As String
         Dim Quantity As Double = 0
         Dim FreeQuantity As Double = 0
         Dim lRemarks As String = ""
         Dim Slman As Integer = 0
-        Dim sAcno, cBatchid, lMrp, lRate2, lBatchid, dOrdDate As String
+        Dim sAcno, cBatchid, lMrp, lRate2, lOrderValues, dOrdDate As String
         Dim dOrdDt As Date
         Dim dtr As OleDbDataReader, trans As OleDbTransaction = Nothing
         Dim ordno As Integer = 0
@@ -28,7 +28,7 @@ Partial Public Class frmDownload
         Dim dOrdno As String = ""
         Dim lInsertFailed As Boolean = False
 
-        lBatchid = ""
+        lOrderValues = ""
         lRate2 = ""
         lMrp = ""
         cBatchid = ""
@@ -72,9 +72,9 @@ Partial Public Class frmDownload
             If dr.HasRows Then
                 dr.Read()
                 If dr("dt") < "01-Jan-2015" Then
-                    lOrdDt = Format(Now, "dd-MMM-yy")
+                    lDayEndDate = Format(Now, "dd-MMM-yy")
                 Else
-                    lOrdDt = dr("dt")
+                    lDayEndDate = dr("dt")
                 End If
             End If
             dr.Close()
@@ -83,15 +83,15 @@ Partial Public Class frmDownload
                          Select PurchaseOrderNumber = myRow("PurchaseOrderNumber").ToString).Distinct
 
             For Each dOrdno In dgroup
-                lBatchid = ""
+                lOrderValues = ""
                 sAcno = ""
 
                 Dim dr1 = (From myRow As DataRow In dt
                            Where myRow("PurchaseOrderNumber") = dOrdno)
 
-                Dim lOrderId As String = dr1(0)("BuyerId")
+                Dim lBuyerId As String = dr1(0)("BuyerId")
 
-                mStrsql = "select * from acm where SLCD='CL' and (altercode='" & lOrderId.Replace("'", "''") & "' or convert(nvarchar,code) ='" & lOrderId.Replace("'", "''") & "') and convert(int,code) > 0 "
+                mStrsql = "select * from acm where SLCD='CL' and (altercode='" & lBuyerId.Replace("'", "''") & "' or convert(nvarchar,code) ='" & lBuyerId.Replace("'", "''") & "') and convert(int,code) > 0 "
                 dtr = gda.ExecuteDataReader(mStrsql)
                 If dtr.HasRows = False Then
                     dtr.Close()
@@ -132,7 +132,7 @@ Partial Public Class frmDownload
 
                                 dtr.Close()
 
-                                lBatchid = lBatchid & "($$$$,'" & StringExt.Truncate(dOrdno, 20).Replace("'", "''") & "','" & dOrdDate & "','CL'," & sAcno & "," & cust_sku_id & " ," & Quantity & "," & FreeQuantity & "," & lMrp & "," & lRate2 & ",'" & mOrdType & "','N','" & dOrdDate & "','" & Format(Now, "hh:mm tt") & "','" & lRemarks & "'),"
+                                lOrderValues = lOrderValues & "($$$$,'" & StringExt.Truncate(dOrdno, 20).Replace("'", "''") & "','" & dOrdDate & "','CL'," & sAcno & "," & cust_sku_id & " ," & Quantity & "," & FreeQuantity & "," & lMrp & "," & lRate2 & ",'" & mOrdType & "','N','" & dOrdDate & "','" & Format(Now, "hh:mm tt") & "','" & lRemarks & "'),"
                             End If
                         Next
 
@@ -147,7 +147,7 @@ Partial Public Class frmDownload
                             dr.Close()
                         End If
 
-                        If lBatchid <> "" Then
+                        If lOrderValues <> "" Then
                             Try
                                 If db.State = ConnectionState.Closed Then Connect()
                                 trans = db.BeginTransaction
@@ -155,12 +155,12 @@ Partial Public Class frmDownload
                                 ordno = gda.GetRecordsCount("select isnull(maxordno,0) + 1 from control with (TabLockx)", trans)
                                 gda.InsertUpdateDeleteRecord("update control set maxordno=" & ordno, trans)
 
-                                lBatchid = lBatchid.Replace("$$$$", ordno)
-                                mStrsql = "Insert into porder (Ordno,PorderNo,odt,Slcd,Acno,Itemc,Qty,FQty,Mrp,rate,Uid,Tag,Orderdt,mTime,Remarks) values " & lBatchid.Substring(0, Len(lBatchid) - 1)
+                                lOrderValues = lOrderValues.Replace("$$$$", ordno)
+                                mStrsql = "Insert into porder (Ordno,PorderNo,odt,Slcd,Acno,Itemc,Qty,FQty,Mrp,rate,Uid,Tag,Orderdt,mTime,Remarks) values " & lOrderValues.Substring(0, Len(lOrderValues) - 1)
                                 gda.InsertUpdateDeleteRecord(mStrsql, trans)
 
                                 mStrsql = "insert into PorderCount(OrdNo,Odt,Acno,SMan,Tag,Ordtype,mTime,CustOrdNo,DayEndDate,DownloadDate) " & _
-                                " values(" & ordno & ",'" & dOrdDate & "'," & sAcno & "," & Slman & ",'N','" & mOrdType & "','" & Format(Now, "hh:mm tt") & "','" & StringExt.Truncate(dOrdno, 20).Replace("'", "''") & "','" & Format(lOrdDt, "dd-MMM-yy") & "','" & Format(Now, "dd-MMM-yy") & "')"
+                                " values(" & ordno & ",'" & dOrdDate & "'," & sAcno & "," & Slman & ",'N','" & mOrdType & "','" & Format(Now, "hh:mm tt") & "','" & StringExt.Truncate(dOrdno, 20).Replace("'", "''") & "','" & Format(lDayEndDate, "dd-MMM-yy") & "','" & Format(Now, "dd-MMM-yy") & "')"
                                 gda.InsertUpdateDeleteRecord(mStrsql, trans)
 
                                 gda.InsertUpdateDeleteRecord("update po set po.amt = isnull((select sum(qty*rate) from porder p where (po.OrdNo = p.Ordno and po.odt = p.odt)),0) from pordercount po where po.OrdNo=" & ordno & " and po.odt='" & dOrdDate & "' and po.Ordtype='" & mOrdType & "'", trans)

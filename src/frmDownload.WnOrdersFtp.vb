@@ -92,9 +92,9 @@ Partial Public Class frmDownload
                         lCode = CStr(mJArr(i)("ccode"))
                         sRemarks = ""
                         ' ccode must parse as an integer, otherwise the order is reported as
-                        ' failed through jmp_code.
+                        ' failed through CustomerNotFound.
                         If Not Integer.TryParse(lCode, srowno) Then
-                            GoTo jmp_code
+                            GoTo CustomerNotFound
                         End If
                         mStrsql = "select * from acm with(nolock) where slcd='CL' and code='" & lCode & "'"
                         dr = gda.ExecuteDataReader(mStrsql)
@@ -110,7 +110,7 @@ Partial Public Class frmDownload
                                 If Not lrefCode = "" Then
                                     lCode = lrefCode
                                 Else
-                                    GoTo jmp_code
+                                    GoTo CustomerNotFound
                                 End If
                             End If
                             dr.Close()
@@ -125,14 +125,14 @@ Partial Public Class frmDownload
                                 ' Lines with a non-numeric productId, or an item missing from the
                                 ' item table, are skipped without any status.
                                 If Not Integer.TryParse(rItemCode, srowno) Then
-                                    GoTo jmpIgnr
+                                    GoTo NextItem
                                 End If
                                 mStrsql = "select code,isnull(Srate,0) as [Srate],isnull(Mrp,0) as [Mrp] from {0}item with(nolock) where code=" & rItemCode
                                 dr = gda.ExecuteDataReader(String.Format(mStrsql, tblname))
                                 If Not dr.HasRows Then
                                     dr.Close()
 
-                                    GoTo jmpIgnr
+                                    GoTo NextItem
                                 End If
                                 dr.Read()
                                 sRate = dr("Srate").ToString
@@ -145,7 +145,7 @@ Partial Public Class frmDownload
                                 mStrHistory = mStrHistory & ",($$$$,'" & sChalNoSql & "','" & DqDate & "','CL'," & lCode & "," & rItemCode & " ," & _
                                               mqty & "," & sFreeQty & "," & sMRP & "," & sRate & ",'" & mOrdType & "','N','" & DqDate & "','" & _
                                               Format(Now, "hh:mm tt") & "','" & sTstatus & "')"
-jmpIgnr:
+NextItem:
                             Next
 
                             ' An invoice already present in PorderCount or PorderCountUPD is
@@ -236,9 +236,9 @@ jmpIgnr:
                             End If
                             ' Jumps past the failure block below, which is reached only when the
                             ' customer code is invalid or not found.
-                            GoTo jmpSkip
+                            GoTo NextOrder
                         End If
-jmp_code:
+CustomerNotFound:
                         process.distributorId = sDistributorId
                         process.invoiceNo = saChalno
                         process.distributorInvoiceDate = sChalDate
@@ -246,7 +246,7 @@ jmp_code:
                         process.success = 1
                         lOrdStatus.Add(process)
                         dr.Close()
-jmpSkip:
+NextOrder:
                     Next
 
                     If lOrdStatus.Count > 0 Then

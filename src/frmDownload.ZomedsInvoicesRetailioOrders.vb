@@ -250,12 +250,12 @@ Partial Public Class frmDownload
                             ' A party code that is not an integer is reported as Failed without
                             ' querying acm.
                             If Integer.TryParse(mAcno, 0) = False Then
-                                GoTo NewSOExists
+                                GoTo InvalidParty
                             End If
                             mStrsql = "select * from acm with(nolock) where slcd='CL' and code='" & mAcno & "'"
                             dtRead = gda.ExecuteDataReader(mStrsql)
                             If dtRead.HasRows = False Then
-NewSOExists:
+InvalidParty:
                                 ord.uniqueId = mPordNo
                                 ord.erpReferenceId = Nothing
                                 ord.orderStatus = "Failed"
@@ -276,7 +276,7 @@ NewSOExists:
                                     If mAdminAcno <> "" Then
                                         mAcno = mAdminAcno
                                     Else
-                                        GoTo NewSOExists
+                                        GoTo InvalidParty
                                     End If
                                 End If
 
@@ -295,14 +295,14 @@ NewSOExists:
                                 mQty = mJArr.Item(i)("orderItems")(k)("orderedQuantity")
 
                                 If Integer.TryParse(mItemc, 0) = False Then
-                                    GoTo NewSOExists2
+                                    GoTo ItemNotFound
                                 End If
                                 mStrsql = "select code,isnull(Srate,0) as [Srate],isnull(Mrp,0) as [Mrp] from {0}item with(nolock) where code=" & mItemc
                                 dtRead = gda.ExecuteDataReader(String.Format(mStrsql, mDbPrefix))
 
                                 If dtRead.HasRows = False Then
 ' The item is reported back as bounced with its ordered quantity, and the order is not saved.
-NewSOExists2:
+ItemNotFound:
                                     ord.uniqueId = mPordNo
                                     ord.erpReferenceId = Nothing
                                     ord.orderStatus = "Failed"
