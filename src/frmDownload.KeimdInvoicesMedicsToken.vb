@@ -22,8 +22,8 @@ Partial Public Class frmDownload
         Dim cnt As Integer
         Dim PName As String = "KEIMD"
         Dim sql As String = ""
-        Dim Asql4 As String = ""
-        Dim lOrder2 As DateTime
+        Dim lOrdDate As String = ""
+        Dim lOdt As DateTime
         Dim JsonPackQRY As String = ""
         Dim OrdStatusListJsonStr As String
         Dim InvoiceItemListJsonStr As String
@@ -77,8 +77,8 @@ Partial Public Class frmDownload
                 ordNo = drrow("ordno")
                 acno = drrow("Acno")
                 CustordNo = drrow("custordno")
-                lOrder2 = Convert.ToDateTime(drrow("odt"))
-                Asql4 = lOrder2.ToString("yyyy-MMM-dd")
+                lOdt = Convert.ToDateTime(drrow("odt"))
+                lOrdDate = lOdt.ToString("yyyy-MMM-dd")
 
                 ' TotalAmount is Amt plus disamtit. For example, Amt 950 and disamtit 50 give
                 ' TotalAmount 1000.00, NetAmount 950.00 and Discountamount 50.00.
@@ -196,8 +196,8 @@ Partial Public Class frmDownload
         Dim cnt As Integer
         Dim PName As String = "KEIMD"
         Dim sql As String = ""
-        Dim Asql4 As String = ""
-        Dim lOrder2 As DateTime
+        Dim lOrdDate As String = ""
+        Dim lOdt As DateTime
         Dim JsonPackQRY As String = ""
         Dim OrdStatusListJsonStr As String
         Dim InvoiceItemListJsonStr As String
@@ -250,8 +250,8 @@ Partial Public Class frmDownload
                 ordNo = drrow("ordno")
                 acno = drrow("Acno")
                 CustordNo = drrow("custordno")
-                lOrder2 = Convert.ToDateTime(drrow("odt"))
-                Asql4 = lOrder2.ToString("yyyy-MMM-dd")
+                lOdt = Convert.ToDateTime(drrow("odt"))
+                lOrdDate = lOdt.ToString("yyyy-MMM-dd")
 
                 ordList = ordList & SqlNumber(drrow("ordno").ToString) & ","
                 sql = "select s1.Vno,s1.Vtyp,s1.Sman as [Salesman_id],s1.Acno as [customer_id],s1.NoOfItem," & mPartnerCode & " as [partnercode],po.CustOrdNo as [order_id] ,'' as [id],s1.GSTVno as [Invoice_No]," & _
@@ -342,8 +342,8 @@ Partial Public Class frmDownload
         Dim cnt As Integer
         Dim PName As String = "KEIMD"
         Dim sql As String = ""
-        Dim Asql4 As String = ""
-        Dim lOrder2 As DateTime
+        Dim lOrdDate As String = ""
+        Dim lOdt As DateTime
         Dim JsonPackQRY As String = ""
         Dim OrdStatusListJsonStr As String
         Dim InvoiceItemListJsonStr As String
@@ -394,8 +394,8 @@ Partial Public Class frmDownload
                 ordNo = drrow("ordno")
                 acno = drrow("Acno")
                 CustordNo = drrow("custordno")
-                lOrder2 = Convert.ToDateTime(drrow("odt"))
-                Asql4 = lOrder2.ToString("yyyy-MMM-dd")
+                lOdt = Convert.ToDateTime(drrow("odt"))
+                lOrdDate = lOdt.ToString("yyyy-MMM-dd")
 
                 ordList = ordList & SqlNumber(drrow("ordno").ToString) & ","
                 sql = "select s1.Vno,s1.Vtyp,s1.Sman as [Salesman_id],s1.Acno as [customer_id],s1.NoOfItem," & mPartnerCode & " as [partnercode],po.CustOrdNo as [order_id] ,'' as [id],s1.GSTVno as [Invoice_No]," & _
@@ -489,12 +489,12 @@ Partial Public Class frmDownload
         Dim jObj As JObject
         Dim authToken As String = ""
         Dim updQry As String = ""
-        Dim strAprh As String
+        Dim strParams As String
 
         ' The scope, customer id and password are sent in the query string.
-        strAprh = String.Format("?scope={0}&customerId={1}&password={2}", Uri.EscapeDataString(mScopeId), Uri.EscapeDataString(mUserID), Uri.EscapeDataString(mPassword))
+        strParams = String.Format("?scope={0}&customerId={1}&password={2}", Uri.EscapeDataString(mScopeId), Uri.EscapeDataString(mUserID), Uri.EscapeDataString(mPassword))
         mStkID = ""
-        lurl = lurl & strAprh
+        lurl = lurl & strParams
         Try
             If CheckForInternetConnection() = False Then
                 CreateTextFile("Err_Medic_Token.txt", "No Internet Connectivity !!! Try later !")

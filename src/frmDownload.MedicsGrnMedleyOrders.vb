@@ -9,24 +9,24 @@ Partial Public Class frmDownload
     Private Sub InvoiceUploadMEDICS(lUrl As String)
         Dim mTable As New DataTable
         Dim mTable2 As New DataTable
-        Dim mInvno, oDate2 As String
+        Dim mPoNumber, oDate2 As String
         Dim Oamount2 As Integer
-        Dim mCustOrdno, bss As String
-        Dim Oamount As Integer = 0
-        mInvno = ""
-        Dim oOrd, aParam, MMtrans, msql2, OdtStr As String
+        Dim mCustOrdno, oOdt As String
+        Dim oOrdNo As Integer = 0
+        mPoNumber = ""
+        Dim oPackColumn, aParam, oRemarks, msql2, OdtStr As String
         Dim mRndNo As Integer
         Dim mCustomer As String = "MEDICS"
         msql2 = ""
         OdtStr = ""
         mRndNo = 0
         Dim jsonResponse As String = ""
-        Dim msg As String = ""
+        Dim ordList As String = ""
         mCustOrdno = ""
         aParam = String.Format("?authToken={0}", mAuth)
-        MMtrans = ""
+        oRemarks = ""
         oDate2 = ""
-        oOrd = ""
+        oPackColumn = ""
         Oamount2 = 0
         TimerAPI.Interval = mInterval
         lUrl = lUrl & aParam
@@ -51,9 +51,9 @@ Partial Public Class frmDownload
         Try
             ' The trade name decides which item column is sent as purchaseUOM.
             If Strings.Left(mTradename, 7) = "CYNODEX" Or mTradename = "CYNOREX" Or mTradename = "ELNOREL" Then
-                oOrd = "isnull(i.Pic,'') "
+                oPackColumn = "isnull(i.Pic,'') "
             Else
-                oOrd = "isnull(i.Pack,'') "
+                oPackColumn = "isnull(i.Pack,'') "
             End If
             ' This picks orders of this type that still need an invoice post: UpdateStatus P, or
             ' Tag P with UpdateStatus not yet Y. Only orders that have a matching Salepurchase1
@@ -61,15 +61,15 @@ Partial Public Class frmDownload
             mTable = gda.GetDataTable("select distinct po.OrdNo,po.CustOrdNo,Replace(convert(nvarchar,po.Odt,106),' ','-') as [Odt],po.PurVtype as [Vtype],po.PurVno as [Vno],replace(convert(nvarchar,po.PurVdt,106),' ','-') as [Vdt],po.Acno,po.SMan,isnull(po.Remarks,'') as [Remarks] from pordercount Po with(nolock) inner join Salepurchase1 s on s.ordno = convert(nvarchar,po.OrdNo) and po.acno=s.acno  where OrdType = '" & mCustomer & "' and (updatestatus = 'P' or (updatestatus <> 'Y' and tag='P'))")
 
             For Each MRow As DataRow In mTable.Rows
-                Oamount = MRow("OrdNo")
-                mInvno = MRow("Custordno")
-                bss = MRow("Odt").ToString
-                MMtrans = MRow("Remarks").ToString
+                oOrdNo = MRow("OrdNo")
+                mPoNumber = MRow("Custordno")
+                oOdt = MRow("Odt").ToString
+                oRemarks = MRow("Remarks").ToString
                 oVno = MRow("Vno").ToString
                 oVdt = MRow("Vdt").ToString
                 oVType = MRow("Vtype").ToString
 
-                msql2 = "select '" & Replace(mInvno, "'", "''") & "' as [poNumber],s1.Vno as [grnId], s1.GstVno as [invoiceNumber],convert(nvarchar,s1.Vdt,101) as [invoiceDate],case when isnull(a.Altercode,'')<>'' then a.Altercode else convert(varchar,a.Code) end as [customerCode],a.Name as [customerName],isnull(ae.City,'') as [customerLocation],isnull(a.address,'') + (case when isnull(a.address1,'')<>'' then ','+a.address1 else '' End + case when isnull(a.address2,'')<>'' then ','+a.address2 else '' End + case when isnull(ae.PIN,'')<>'' then '-' + convert(nvarchar(20),ae.PIN) else '' end) as [customerAddress],'Pharmacy' as [deliverToStore],convert(varchar,m.code) as [supplierCode],m.name as [supplierName],'' as [supplierGSTIN],'" & Replace(MMtrans, "'", "''") & "' as [remarks],'INR' as [baseCurrencyCode],'INR' as [purchaseCurrencyCode],1.0 as [exchangeRate],convert(decimal(18,2),isnull(s1.Amt,0) + isnull(s1.disamtit,0))  as [totalGrossAmount],convert(decimal(18,2),isnull(s1.disamtit,0)) as [totalDiscountAmount],isnull(s1.Taxamt,0) as [totalTaxAmount],0.00 as [totalFreightAmt],isnull(s1.Rndamt,0) as [totalroundOffAmt],convert(decimal(18,2),isnull(s1.Amt,0)) as [totalNetAmount] from Salepurchase1 s1 with(nolock) inner join Acm a with(nolock) on a.code=s1.Acno and a.slcd='CL' left join AcmExtra ae with(nolock) on ae.code=a.Code  and ae.slcd='CL' left join Master m with(nolock) on m.code=s1.SMan and m.slcd='SM'  where s1.vno=" & oVno & " and s1.vdt='" & oVdt & "' and vtyp='" & oVType & "' "
+                msql2 = "select '" & Replace(mPoNumber, "'", "''") & "' as [poNumber],s1.Vno as [grnId], s1.GstVno as [invoiceNumber],convert(nvarchar,s1.Vdt,101) as [invoiceDate],case when isnull(a.Altercode,'')<>'' then a.Altercode else convert(varchar,a.Code) end as [customerCode],a.Name as [customerName],isnull(ae.City,'') as [customerLocation],isnull(a.address,'') + (case when isnull(a.address1,'')<>'' then ','+a.address1 else '' End + case when isnull(a.address2,'')<>'' then ','+a.address2 else '' End + case when isnull(ae.PIN,'')<>'' then '-' + convert(nvarchar(20),ae.PIN) else '' end) as [customerAddress],'Pharmacy' as [deliverToStore],convert(varchar,m.code) as [supplierCode],m.name as [supplierName],'' as [supplierGSTIN],'" & Replace(oRemarks, "'", "''") & "' as [remarks],'INR' as [baseCurrencyCode],'INR' as [purchaseCurrencyCode],1.0 as [exchangeRate],convert(decimal(18,2),isnull(s1.Amt,0) + isnull(s1.disamtit,0))  as [totalGrossAmount],convert(decimal(18,2),isnull(s1.disamtit,0)) as [totalDiscountAmount],isnull(s1.Taxamt,0) as [totalTaxAmount],0.00 as [totalFreightAmt],isnull(s1.Rndamt,0) as [totalroundOffAmt],convert(decimal(18,2),isnull(s1.Amt,0)) as [totalNetAmount] from Salepurchase1 s1 with(nolock) inner join Acm a with(nolock) on a.code=s1.Acno and a.slcd='CL' left join AcmExtra ae with(nolock) on ae.code=a.Code  and ae.slcd='CL' left join Master m with(nolock) on m.code=s1.SMan and m.slcd='SM'  where s1.vno=" & oVno & " and s1.vdt='" & oVdt & "' and vtyp='" & oVType & "' "
 
                 mTable2 = gda.GetDataTable(msql2)
 
@@ -84,7 +84,7 @@ Partial Public Class frmDownload
 
                     ' The expiry's first two and last two characters become month and year. For
                     ' example, "0326" gives "01/03/2026".
-                    msql2 = "select s2.srlno as [poLineId],s2.Itemc as [itemCode],i.Name as [itemName]," & oOrd & " as [purchaseUOM],case when isnumeric(i.Pack)=1 then i.Pack else convert(nvarchar,i.Unit) End as [conversionFactor],convert(int,s2.Qty) as [purchaseQuantity],convert(int,s2.fqty) as [freeQuantity],s2.NtRate as [rate],convert(decimal(18,2),isnull(s2.Mrp,0)) as [mrp],isnull(s2.Batch,'') as [batchNumber],'01/'+left(s2.expiry,2) + '/20' + right(s2.expiry,2) as [expiryDate],convert(decimal(18,2),s2.Qty * s2.NtRate) as[grossAmount],convert(decimal(18,2),s2.Dis) as [discountAmount],(s2.CGST+s2.SGST+s2.IGST+s2.GSTCess) as [taxPercentage],convert(decimal(18,2),(s2.CGSTAmt+s2.SGSTAmt+s2.IGSTAmt+GSTCessAmt)) as [taxAmount],convert(decimal(18,2),(s2.NetAmt+s2.Taxamt)) as [netAmount]  from salepurchase2 s2  with(nolock) left join item i with(nolock) on i.code=s2.itemc  where s2.vtype='" & oVType & "' and s2.vno=" & oVno & " and s2.Vdt='" & oVdt & "' order by poLineId "
+                    msql2 = "select s2.srlno as [poLineId],s2.Itemc as [itemCode],i.Name as [itemName]," & oPackColumn & " as [purchaseUOM],case when isnumeric(i.Pack)=1 then i.Pack else convert(nvarchar,i.Unit) End as [conversionFactor],convert(int,s2.Qty) as [purchaseQuantity],convert(int,s2.fqty) as [freeQuantity],s2.NtRate as [rate],convert(decimal(18,2),isnull(s2.Mrp,0)) as [mrp],isnull(s2.Batch,'') as [batchNumber],'01/'+left(s2.expiry,2) + '/20' + right(s2.expiry,2) as [expiryDate],convert(decimal(18,2),s2.Qty * s2.NtRate) as[grossAmount],convert(decimal(18,2),s2.Dis) as [discountAmount],(s2.CGST+s2.SGST+s2.IGST+s2.GSTCess) as [taxPercentage],convert(decimal(18,2),(s2.CGSTAmt+s2.SGSTAmt+s2.IGSTAmt+GSTCessAmt)) as [taxAmount],convert(decimal(18,2),(s2.NetAmt+s2.Taxamt)) as [netAmount]  from salepurchase2 s2  with(nolock) left join item i with(nolock) on i.code=s2.itemc  where s2.vtype='" & oVType & "' and s2.vno=" & oVno & " and s2.Vdt='" & oVdt & "' order by poLineId "
                     mTable2.Dispose()
                     mTable2 = gda.GetDataTable(msql2)
 
@@ -106,7 +106,7 @@ Partial Public Class frmDownload
                     Else
                         ' Each posted order number is added with a leading comma, for example
                         ' ",101,102". Substring(1) in the update below removes that first comma.
-                        msg = msg & "," & Oamount
+                        ordList = ordList & "," & oOrdNo
 
                         mCustOrdno = ""
                         mJsonStr = ""
@@ -115,8 +115,8 @@ Partial Public Class frmDownload
                 End If
             Next
             mTable.Dispose()
-            If msg <> "" Then
-                msql2 = "update pordercount set UpdateStatus='Y'  where OrdType = '" & mCustomer & "' and  Ordno in (" & msg.Substring(1) & ")"
+            If ordList <> "" Then
+                msql2 = "update pordercount set UpdateStatus='Y'  where OrdType = '" & mCustomer & "' and  Ordno in (" & ordList.Substring(1) & ")"
                 gda.GetDataTable(msql2)
             End If
 
@@ -139,47 +139,46 @@ Partial Public Class frmDownload
         Dim mjson As JObject
 
         Dim ocode, mCustOrdNo As String
-        Dim Oamount As Double
+        Dim oFreeQty As Double
         Dim itemc, mMrp, orno, odate As String
-        Dim Cnt As Integer = 0
+        Dim newOrdNo As Integer = 0
         Dim ordRemarks, omsg As String
         Dim oQty As Integer
-        Dim ordno As Long
         Dim ordtime, ordt As String
         Dim delvti As Integer = 0
-        Dim oRate, mgs2, oid, bss, msql2 As String
+        Dim oRate, mgs2, ackUrl, ordValues, msql2 As String
         Dim lCount As Integer = 0
         Dim mCustomer As String
-        Dim medledOrder As List(Of DataMember.OrdStatusMEDLEY)
+        Dim medleyOrders As List(Of DataMember.OrdStatusMEDLEY)
         Dim nDelvtp As Integer = 0
         Dim sqlCustOrdNo As String
         Dim custFound, itemFound As Boolean
         Dim oDetails As JToken
         oQty = 0
-        Oamount = 0
+        oFreeQty = 0
         odate = ""
         ordt = ""
         ocode = "0"
         itemc = "0"
         ordRemarks = ""
         ordtime = ""
-        bss = ""
+        ordValues = ""
         mgs2 = ""
         mCustomer = "MEDLEY"
         mCustOrdNo = ""
         orno = ""
-        oid = ""
+        ackUrl = ""
         omsg = ""
         oRate = ""
         mMrp = ""
-        medledOrder = New List(Of DataMember.OrdStatusMEDLEY)()
+        medleyOrders = New List(Of DataMember.OrdStatusMEDLEY)()
         Dim ms As String = ""
 
         TimerAPI.Interval = mInterval
         mjson = New JObject()
 
         ' The acknowledgement URL is built from mAuth, not from lUrl.
-        oid = mAuth & "/order/integration/es/ack-insert/"
+        ackUrl = mAuth & "/order/integration/es/ack-insert/"
 
         ' Without a registration row the method logs and exits before any network call.
         Sdr = gda.ExecuteDataReader("select * from modulename where upper(mcaption)='MEDLY'")
@@ -202,7 +201,6 @@ Partial Public Class frmDownload
 
         Try
 
-            mStrResponse = ""
             mJsonStr = "{""MedleyId"" :""" & mToken & """}"
             mStrResponse = PostRequest(lUrl, mJsonStr, mCustomer)
 
@@ -238,7 +236,7 @@ Partial Public Class frmDownload
                     For i As Integer = 0 To mJArr.Count - 1
 
                         Dim medleyDorretraOrder As New DataMember.OrdStatusMEDLEY()
-                        bss = ""
+                        ordValues = ""
                         ocode = ""
                         mCustOrdNo = ""
                         ' The partner order number is cut to 20 characters. The quote-doubled copy
@@ -261,7 +259,7 @@ Partial Public Class frmDownload
                             medleyDorretraOrder.MedleyOrderId = mCustOrdNo
                             medleyDorretraOrder.EasysolOrderId = ""
                             medleyDorretraOrder.Remarks = String.Format("Customer Code {0} does not Exist.", ocode)
-                            medledOrder.Add(medleyDorretraOrder)
+                            medleyOrders.Add(medleyDorretraOrder)
                             Sdr.Close()
                             Continue For
                         End If
@@ -297,14 +295,14 @@ Partial Public Class frmDownload
 
 
                             ' $$$$ stands in for the order number, which is only allocated inside
-                            ' the transaction below. Oamount is always 0 here, so FQty is stored
+                            ' the transaction below. oFreeQty is always 0 here, so FQty is stored
                             ' as 0, and ordtime fills Remarks.
-                            bss = bss & ",($$$$,'" & sqlCustOrdNo & "','" & odate & "','CL'," & ocode & "," & itemc & " ," & oQty & "," & Oamount & "," & mMrp & "," & oRate & ",'" & mCustomer & "','N','" & odate & "','" & Format(Now, "hh:mm tt") & "','" & ordtime & "')"
+                            ordValues = ordValues & ",($$$$,'" & sqlCustOrdNo & "','" & odate & "','CL'," & ocode & "," & itemc & " ," & oQty & "," & oFreeQty & "," & mMrp & "," & oRate & ",'" & mCustomer & "','N','" & odate & "','" & Format(Now, "hh:mm tt") & "','" & ordtime & "')"
 
 
                         Next j
 
-                        If bss <> "" Then
+                        If ordValues <> "" Then
                             Try
                                 ' The transaction needs an open connection, so it reconnects when
                                 ' the shared one has been closed.
@@ -313,9 +311,9 @@ Partial Public Class frmDownload
                                 ' TabLockx holds the control table until commit or rollback, so
                                 ' concurrent imports cannot take the same number. For example, if
                                 ' maxordno is 450, this order gets 451.
-                                Cnt = gda.GetRecordsCount("select isnull(maxordno,0) + 1 from control with (TabLockx)", mTrans) ''  MAxOrdno+1
-                                gda.InsertUpdateDeleteRecord("update control set maxordno=" & Cnt, mTrans)
-                                bss = bss.Replace("$$$$", Cnt)
+                                newOrdNo = gda.GetRecordsCount("select isnull(maxordno,0) + 1 from control with (TabLockx)", mTrans) ''  MAxOrdno+1
+                                gda.InsertUpdateDeleteRecord("update control set maxordno=" & newOrdNo, mTrans)
+                                ordValues = ordValues.Replace("$$$$", newOrdNo)
 
                                 ' The duplicate check looks at both PorderCount and
                                 ' PorderCountUPD. It runs after numbering, so the rollback also
@@ -326,31 +324,31 @@ Partial Public Class frmDownload
                                     medleyDorretraOrder.MedleyOrderId = mCustOrdNo
                                     medleyDorretraOrder.EasysolOrderId = ""
                                     medleyDorretraOrder.Remarks = String.Format("Duplicate Order [{0}].", mCustOrdNo)
-                                    medledOrder.Add(medleyDorretraOrder)
+                                    medleyOrders.Add(medleyDorretraOrder)
                                     Sdr.Close()
 
-                                    bss = ""
+                                    ordValues = ""
                                     mTrans.Rollback()
                                     Continue For
                                 End If
                                 Sdr.Close()
 
-                                msql2 = "Insert into porder (Ordno,PorderNo,odt,Slcd,Acno,Itemc,Qty,FQty,Mrp,rate,Uid,Tag,Orderdt,mTime,Remarks) values " & bss.Substring(1)
-                                ordno = gda.InsertUpdateDeleteRecord(msql2, mTrans)
+                                msql2 = "Insert into porder (Ordno,PorderNo,odt,Slcd,Acno,Itemc,Qty,FQty,Mrp,rate,Uid,Tag,Orderdt,mTime,Remarks) values " & ordValues.Substring(1)
+                                gda.InsertUpdateDeleteRecord(msql2, mTrans)
 
-                                mStrsql = "insert into pordercount(OrdNo,Odt,Acno,SMan,Tag,Ordtype,mTime,CustOrdNo,DayEndDate,DownloadDate,Remarks)  values(" & Cnt & ",'" & odate & "'," & ocode & "," & delvti & ",'N','" & mCustomer & "','" & Format(Now, "hh:mm tt") & "','" & sqlCustOrdNo & "','" & Format(regDt, "dd-MMM-yy") & "','" & Format(Now, "dd-MMM-yy") & "','" & ordRemarks & "')"
+                                mStrsql = "insert into pordercount(OrdNo,Odt,Acno,SMan,Tag,Ordtype,mTime,CustOrdNo,DayEndDate,DownloadDate,Remarks)  values(" & newOrdNo & ",'" & odate & "'," & ocode & "," & delvti & ",'N','" & mCustomer & "','" & Format(Now, "hh:mm tt") & "','" & sqlCustOrdNo & "','" & Format(regDt, "dd-MMM-yy") & "','" & Format(Now, "dd-MMM-yy") & "','" & ordRemarks & "')"
                                 gda.InsertUpdateDeleteRecord(mStrsql, mTrans)
 
 
                                 ' The header amount is the sum of qty times rate over the lines
                                 ' just inserted. For example, 2 x 10.50 plus 1 x 4 gives 25.
-                                gda.InsertUpdateDeleteRecord("update po set po.amt = isnull((select sum(qty*rate) from porder p where (po.OrdNo = p.Ordno and po.odt = p.odt)),0) from pordercount po where po.OrdNo=" & Cnt & " and po.odt='" & odate & "' and po.Ordtype='" & mCustomer & "'", mTrans)
+                                gda.InsertUpdateDeleteRecord("update po set po.amt = isnull((select sum(qty*rate) from porder p where (po.OrdNo = p.Ordno and po.odt = p.odt)),0) from pordercount po where po.OrdNo=" & newOrdNo & " and po.odt='" & odate & "' and po.Ordtype='" & mCustomer & "'", mTrans)
                                 mTrans.Commit()
 
                                 medleyDorretraOrder.MedleyOrderId = mCustOrdNo
-                                medleyDorretraOrder.EasysolOrderId = Cnt
+                                medleyDorretraOrder.EasysolOrderId = newOrdNo
                                 medleyDorretraOrder.Remarks = String.Format("Success Order {0} ", mCustOrdNo)
-                                medledOrder.Add(medleyDorretraOrder)
+                                medleyOrders.Add(medleyDorretraOrder)
                             Catch ex As Exception
                                 If Not IsDBNull(mTrans) Then
                                     CreateTextFile("ErrlogMEDLEY_Ord_" & mCustomer & "4_Err.txt", mStrsql & vbCrLf & mCustOrdNo & vbCrLf & ex.Message)
@@ -362,16 +360,16 @@ Partial Public Class frmDownload
                             medleyDorretraOrder.EasysolOrderId = ""
                             ' This is reached when none of the order's items matched.
                             medleyDorretraOrder.Remarks = String.Format("Items not found. Order No.: {0}", mCustOrdNo)
-                            medledOrder.Add(medleyDorretraOrder)
+                            medleyOrders.Add(medleyDorretraOrder)
                         End If
                     Next i
                     ' One acknowledgement carries every outcome (success, duplicate, unknown
                     ' customer, no items), so the partner hears back about each order it sent.
-                    If medledOrder.Count > 0 Then
-                        mJsonStr = "{""MedleyId"" :""" & mToken & """,""Orders"":" & JsonConvert.SerializeObject(medledOrder) & "}"
+                    If medleyOrders.Count > 0 Then
+                        mJsonStr = "{""MedleyId"" :""" & mToken & """,""Orders"":" & JsonConvert.SerializeObject(medleyOrders) & "}"
                         If Me.isErrMEDLEY Then Me.CreateTextFile("Ord_Seltevel.json", mStrResponse & vbCrLf & mJsonStr)
 
-                        mStrResponse = PostRequest(oid, mJsonStr, mCustomer)
+                        mStrResponse = PostRequest(ackUrl, mJsonStr, mCustomer)
                         mJsonStr = ""
 
                         If Me.CheckStatusErr Then
