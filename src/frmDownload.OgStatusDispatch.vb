@@ -14,14 +14,14 @@ Partial Public Class frmDownload
     ''' post succeeds.
     ''' </summary>
     Private Sub OrdStatusOG(ByVal lUrl As String)
-        Dim drpCount As DataTable = New DataTable
+        Dim dtPending As DataTable = New DataTable
         Dim objects As List(Of DataMember.OrdStatusOG)
         Dim oleDbDReader As OleDbDataReader
         Dim tmpSQL As String = ""
-        Dim sSQL, qry, ordervnos As String
+        Dim sSQL, jsonBody, ordervnos As String
         Dim rcount As Integer
         Dim lOgCaption As String = "OG"
-        qry = ""
+        jsonBody = ""
         rcount = 0
         Dim CustOrderNo = ""
         Dim RefOrderID As String
@@ -30,7 +30,7 @@ Partial Public Class frmDownload
         sSQL = ""
         ordervnos = ""
         RefOrderID = ""
-        Dim checkpending As Boolean = False
+        Dim checkInvoiced As Boolean = False
         Dim checkdeleted As Boolean = False
         TimerAPI.Interval = mInterval
         objects = New List(Of DataMember.OrdStatusOG)
@@ -54,20 +54,20 @@ Partial Public Class frmDownload
         Try
 
             ' This picks orders still flagged 'P', or not yet 'Y' with tag 'P' or 'D'.
-            drpCount = gda.GetDataTable("select OrdNo,CustOrdNo from pordercount  with(nolock)  where OrdType = '" & lOgCaption & "' and (updatestatus = 'P' or (updatestatus <> 'Y' and tag in('P','D'))) ")
-            rcount = drpCount.Rows.Count
+            dtPending = gda.GetDataTable("select OrdNo,CustOrdNo from pordercount  with(nolock)  where OrdType = '" & lOgCaption & "' and (updatestatus = 'P' or (updatestatus <> 'Y' and tag in('P','D'))) ")
+            rcount = dtPending.Rows.Count
             If rcount = 0 Then Return
-            For Each counter As DataRow In drpCount.Rows
+            For Each orderRow As DataRow In dtPending.Rows
                 Dim mOrders = New DataMember.OrdStatusOG
-                mOrders.Transaction_No = counter("CustOrdNo")
-                CustOrderNo = counter("CustOrdNo")
+                mOrders.Transaction_No = orderRow("CustOrdNo")
+                CustOrderNo = orderRow("CustOrdNo")
                 mOrders.Stockist_Client_id = mStkID
-                mOrders.RefOrderID = counter("ordno").ToString.Trim
-                RefOrderID = counter("ordno").ToString.Trim
-                ords = ords & counter("ordno").ToString.Trim & ","
-                oleDbDReader = gda.ExecuteDataReader("select isnull(PurVno,0) as invoiceNumber,tag,qtyrecd,qty,(qty-qtyrecd) as diff,itemc,remarks from Porder with(nolock)  where uid='" & lOgCaption & "' and  OrdNo=" & counter("ordno"))
+                mOrders.RefOrderID = orderRow("ordno").ToString.Trim
+                RefOrderID = orderRow("ordno").ToString.Trim
+                ords = ords & orderRow("ordno").ToString.Trim & ","
+                oleDbDReader = gda.ExecuteDataReader("select isnull(PurVno,0) as invoiceNumber,tag,qtyrecd,qty,(qty-qtyrecd) as diff,itemc,remarks from Porder with(nolock)  where uid='" & lOgCaption & "' and  OrdNo=" & orderRow("ordno"))
                 If oleDbDReader.HasRows = True Then
-                    checkpending = False
+                    checkInvoiced = False
                     checkdeleted = False
                     ' The last 'N' or 'P' line sets the status. Any 'Y' line overrides it after
                     ' the loop, giving 2 if a 'D' line has negative qtyrecd, otherwise 3. An order
@@ -82,12 +82,12 @@ Partial Public Class frmDownload
                         ElseIf checkstatus = "D" And CInt(oleDbDReader("qtyrecd")) < 0 Then
                             checkdeleted = True
                         ElseIf checkstatus = "Y" Then
-                            checkpending = True
+                            checkInvoiced = True
                         End If
                     Loop
-                    If checkpending = True And checkdeleted = True Then
+                    If checkInvoiced = True And checkdeleted = True Then
                         mOrders.Status = 2
-                    ElseIf checkpending = True Then
+                    ElseIf checkInvoiced = True Then
                         mOrders.Status = 3
                     End If
                 End If
@@ -95,10 +95,10 @@ Partial Public Class frmDownload
                 objects.Add(mOrders)
             Next
             If objects.Count > 0 Then
-                qry = Newtonsoft.Json.JsonConvert.SerializeObject(objects)
-                mStrResponse = PostRequest(lUrl, qry, lOgCaption)
-                If isErrOG = True Then CreateTextFile("OrdStatus_OG_" & objects.Count & ".json", mStrResponse & vbCrLf & qry)
-                qry = ""
+                jsonBody = Newtonsoft.Json.JsonConvert.SerializeObject(objects)
+                mStrResponse = PostRequest(lUrl, jsonBody, lOgCaption)
+                If isErrOG = True Then CreateTextFile("OrdStatus_OG_" & objects.Count & ".json", mStrResponse & vbCrLf & jsonBody)
+                jsonBody = ""
                 ' Returning here skips the update below, so these orders are resent on the next
                 ' run.
                 If CheckStatusErr() = True Then
@@ -114,7 +114,7 @@ Partial Public Class frmDownload
         Catch ex As Exception
             CreateTextFile("Errlog_" & lOgCaption & "Status3.txt", ex.Message)
         Finally
-            drpCount.Dispose()
+            dtPending.Dispose()
         End Try
     End Sub
 #End Region
@@ -124,20 +124,20 @@ Partial Public Class frmDownload
     ''' Sends finalised dispatch rows not yet marked 'O', in chunks of 800, through a temp table.
     ''' </summary>
     Private Sub SyncDispatchStmt_OG(ByVal lUrl As String)
-        Dim drpCount As DataTable = New DataTable
+        Dim dtChunk As DataTable = New DataTable
         Dim qry, ordervnos As String
         Dim rcount As Integer
-        Dim i As Integer = 800
-        Dim iKount As Integer
-        Dim iRecordCount As Integer = 0
+        Dim chunkSize As Integer = 800
+        Dim chunkCount As Integer
+        Dim chunkNo As Integer = 0
         Dim lastSrNo As Long = 0
         Dim mTmpTable As String = "zzTmpOGDispSmt"
         qry = ""
         ordervnos = ""
         Dim lOgCaption As String = "OG"
         TimerAPI.Interval = mInterval
-        Dim tmpid As List(Of Long)
-        Dim lstr As String
+        Dim srNos As List(Of Long)
+        Dim srNoList As String
         Try
             If CheckForInternetConnection() = False Then
                 CreateTextFile("Errlog" & lOgCaption & "_DispSmt1.txt", "No Internet Connectivity !!! Try later !")
@@ -153,9 +153,9 @@ Partial Public Class frmDownload
             ' VB "/" divides as floating point and the Integer assignment rounds, so the next step
             ' turns this into a ceiling. For example, 1700 rows gives 2.125, which rounds to 2 and
             ' is bumped to 3 chunks; 1200 rows gives 1.5, which rounds to 2 and stays 2.
-            iKount = rcount / i
-            If iKount < (rcount / i) Then
-                iKount = iKount + 1
+            chunkCount = rcount / chunkSize
+            If chunkCount < (rcount / chunkSize) Then
+                chunkCount = chunkCount + 1
 
             End If
             Try
@@ -179,28 +179,28 @@ Partial Public Class frmDownload
                 " where di.Finalised='Y' and (di.SyncMark is null or di.SyncMark='' or di.SyncMark not like '%O%' ) order by di.TagDt desc "
             gda.InsertUpdateDeleteRecord(qry, 0)
             '(many rows)Request Entity Too Large
-            BackgroundWorker1.ReportProgress(iKount)
-            For iRecordCount = 1 To iKount
+            BackgroundWorker1.ReportProgress(chunkCount)
+            For chunkNo = 1 To chunkCount
                 ' This gives a percentage of chunks done. With 3 chunks it reports 33, 67 and 100.
-                BackgroundWorker1.ReportProgress(100 / iKount * iRecordCount)
+                BackgroundWorker1.ReportProgress(100 / chunkCount * chunkNo)
                 ' Paging by srno after the last key sent keeps each chunk of at most 800 rows free
                 ' of overlap.
-                qry = "select top " & i & " * from " & mTmpTable & " where srno > " & lastSrNo & " order by srno"
-                drpCount = gda.GetDataTable(qry)
-                If drpCount.Rows.Count > 0 Then
+                qry = "select top " & chunkSize & " * from " & mTmpTable & " where srno > " & lastSrNo & " order by srno"
+                dtChunk = gda.GetDataTable(qry)
+                If dtChunk.Rows.Count > 0 Then
                     ' The srno values are captured before that column is removed, so only the rows
                     ' in this chunk get marked.
-                    tmpid = (From s In drpCount Select CLng(s("srno"))).ToList()
-                    lstr = String.Join(",", (From n In tmpid Select sId = n.ToString()).ToArray)
-                    lastSrNo = drpCount.Rows(drpCount.Rows.Count - 1)("srno").ToString
-                    drpCount.Columns.Remove("srno")
-                    drpCount.Columns.Remove("SyncMark")
-                    drpCount.Columns.Remove("Vtype")
-                    drpCount.Columns.Remove("Vdt")
-                    drpCount.Columns.Remove("Vno")
-                    mJsonStr = Newtonsoft.Json.JsonConvert.SerializeObject(drpCount)
+                    srNos = (From s In dtChunk Select CLng(s("srno"))).ToList()
+                    srNoList = String.Join(",", (From n In srNos Select sId = n.ToString()).ToArray)
+                    lastSrNo = dtChunk.Rows(dtChunk.Rows.Count - 1)("srno").ToString
+                    dtChunk.Columns.Remove("srno")
+                    dtChunk.Columns.Remove("SyncMark")
+                    dtChunk.Columns.Remove("Vtype")
+                    dtChunk.Columns.Remove("Vdt")
+                    dtChunk.Columns.Remove("Vno")
+                    mJsonStr = Newtonsoft.Json.JsonConvert.SerializeObject(dtChunk)
                     mStrResponse = PostRequest(lUrl, mJsonStr, "OG")
-                    If isErrOG = True Then CreateTextFile("Dispatch_OG_" & iRecordCount & ".json", mStrResponse & vbCrLf & mJsonStr)
+                    If isErrOG = True Then CreateTextFile("Dispatch_OG_" & chunkNo & ".json", mStrResponse & vbCrLf & mJsonStr)
                     mJsonStr = ""
                 End If
                 ' On an error status the chunk stays unmarked, so its rows are picked up again on
@@ -208,9 +208,9 @@ Partial Public Class frmDownload
                 If CheckStatusErr() = True Then
                     CreateTextFile("ErrlogOG_DispSmt3_" & mStatusCode.ToString & ".txt", mStrResponse)
                 Else
-                    qry = "update " & mTmpTable & " set SyncMark =(isnull(SyncMark,'')+'O') where srno in (" & lstr & ")"
+                    qry = "update " & mTmpTable & " set SyncMark =(isnull(SyncMark,'')+'O') where srno in (" & srNoList & ")"
                     gda.InsertUpdateDeleteRecord(qry, 0)
-                    lstr = ""
+                    srNoList = ""
                 End If
             Next
             ' SyncMark in the temp table starts empty, so this sets DispatchStmt.SyncMark to 'O'
