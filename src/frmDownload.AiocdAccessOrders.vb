@@ -108,7 +108,7 @@ Partial Public Class frmDownload
         Dim AcType As String = "AIOCD"
         Dim OrderDate As String
         Dim BillDate, Ostr As String
-        Dim CustPartyCode As String = "", SqlStr As String = ""
+        Dim CustOrdNo As String = "", SqlStr As String = ""
         Dim TotalAmt As String
         Dim rd As OleDbDataReader, rd2 As OleDbDataReader
         Dim reqParam As String = String.Format("?DeveloperID={0}&UserID={1}&Password={2}", Uri.EscapeDataString(mDeveloperID), Uri.EscapeDataString(mUserID), Uri.EscapeDataString(mPassword))
@@ -151,7 +151,7 @@ Partial Public Class frmDownload
             For Each row As DataRow In dtOrdTbl.Rows
 
                 OrdNo = CInt(row("ordno"))
-                CustPartyCode = CStr(row("custordno"))
+                CustOrdNo = CStr(row("custordno"))
                 OrderDate = Convert.ToDateTime(row("odt")).ToString(DateFormat)
 
                 SqlStr = "select Vno,Vdt,Vtyp,convert(decimal(18,2),amt) as [TotalAmt] from salepurchase1 with(nolock) where ordno='" & OrdNo & "'"
@@ -231,7 +231,7 @@ Partial Public Class frmDownload
                             Ostr = Ostr & "|" & TotalAmt
                             Ostr = Ostr & "|" & rd2.Item("PayDueDt").ToString
 
-                            Ostr = Ostr & "|" & CustPartyCode
+                            Ostr = Ostr & "|" & CustOrdNo
                             Ostr = Ostr & "|" & OrderDate
                             Ostr = Ostr & "|" & rd2.Item("Remarks").ToString
 

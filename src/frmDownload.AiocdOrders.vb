@@ -158,7 +158,7 @@ Partial Public Class frmDownload
 
     Private Sub OrderImportAIOCD()
         Dim dr1 As OleDbDataReader
-        Dim dtmDue As Date
+        Dim dtmDayEnd As Date
         Dim Remarks As String
         Dim Smancode As Integer = 0
         Dim Uacno As Long = 0
@@ -172,10 +172,10 @@ Partial Public Class frmDownload
         Dim lQty As Double = 0
         Dim lFreeQty As Double = 0
         Dim LBatchNo As String = ""
-        Dim lstData As String = ""
+        Dim lOrderValues As String = ""
         Dim lstItemDt As String = ""
         Dim Trans As OleDbTransaction = Nothing
-        Dim VoucherNo As Integer = 0
+        Dim newOrdNo As Integer = 0
         Dim lsRate As String = ""
         Dim lMRP As String = ""
         Dim lOrderDate As String
@@ -209,9 +209,9 @@ Partial Public Class frmDownload
                 If dr.HasRows Then
                     dr.Read()
                     If dr("dt") < "01-Jan-2015" Then
-                        dtmDue = Format(Now, "dd-MMM-yy")
+                        dtmDayEnd = Format(Now, "dd-MMM-yy")
                     Else
-                        dtmDue = CDate(dr("dt"))
+                        dtmDayEnd = CDate(dr("dt"))
                     End If
 
                 End If
@@ -221,7 +221,7 @@ Partial Public Class frmDownload
                 Dim buyList = dt.AsEnumerable().Select(Function(x) x("OrderNo").ToString).Distinct()
                 For Each lCustODNo In buyList
 
-                    lstData = ""
+                    lOrderValues = ""
                     Dim Ordrs1 = From row In dt
                                  Where row("OrderNo") = lCustODNo
 
@@ -272,7 +272,7 @@ Partial Public Class frmDownload
                         Remarks = ordRow("Remarks").ToString
 
                         dr1.Close()
-                        lstData = lstData & "($$$$,'" & StringExt.Truncate(lCustODNo, 20).Replace("'", "''") & "','" & lOrderDate & "','CL'," & Uacno & "," & ProductCode & " ," & lQty & "," & lFreeQty & "," & lMRP & "," & lsRate & ",'" & uId & "','N','" & lOrderDate & "','" & Format(Now, "hh:mm tt") & "','" & Remarks.Replace("'", "''") & "'),"
+                        lOrderValues = lOrderValues & "($$$$,'" & StringExt.Truncate(lCustODNo, 20).Replace("'", "''") & "','" & lOrderDate & "','CL'," & Uacno & "," & ProductCode & " ," & lQty & "," & lFreeQty & "," & lMRP & "," & lsRate & ",'" & uId & "','N','" & lOrderDate & "','" & Format(Now, "hh:mm tt") & "','" & Remarks.Replace("'", "''") & "'),"
 
                     Next
 
@@ -284,23 +284,23 @@ Partial Public Class frmDownload
                         Continue For
                     End If
                     dr.Close()
-                    If lstData <> "" Then
+                    If lOrderValues <> "" Then
 
                         Try
                             If db.State = ConnectionState.Closed Then Connect()
                             Trans = db.BeginTransaction
-                            VoucherNo = gda.GetRecordsCount("select isnull(maxordno,0) + 1 from control with (TabLockx)", Trans)
-                            gda.InsertUpdateDeleteRecord("update control set maxordno=" & VoucherNo, Trans, 0)
+                            newOrdNo = gda.GetRecordsCount("select isnull(maxordno,0) + 1 from control with (TabLockx)", Trans)
+                            gda.InsertUpdateDeleteRecord("update control set maxordno=" & newOrdNo, Trans, 0)
 
-                            lstData = lstData.Replace("$$$$", VoucherNo)
-                            mStrsql = "Insert into porder (Ordno,PorderNo,odt,Slcd,Acno,Itemc,Qty,FQty,Mrp,rate,Uid,Tag,Orderdt,mTime,Remarks) values " & lstData.Substring(0, Len(lstData) - 1)
+                            lOrderValues = lOrderValues.Replace("$$$$", newOrdNo)
+                            mStrsql = "Insert into porder (Ordno,PorderNo,odt,Slcd,Acno,Itemc,Qty,FQty,Mrp,rate,Uid,Tag,Orderdt,mTime,Remarks) values " & lOrderValues.Substring(0, Len(lOrderValues) - 1)
                             gda.InsertUpdateDeleteRecord(mStrsql, Trans, 0)
 
                             mStrsql = "insert into PorderCount(OrdNo,Odt,Acno,SMan,Tag,Ordtype,mTime,CustOrdNo,DayEndDate,DownloadDate) " &
-                                                " values(" & VoucherNo & ",'" & lOrderDate & "'," & Uacno & "," & Smancode & ",'" & "N" & "','" & uId & "','" & Format(Now, "hh:mm tt") & "','" & StringExt.Truncate(lCustODNo, 20).Replace("'", "''") & "','" & Format(dtmDue, "dd-MMM-yy") & "','" & Format(Now, "dd-MMM-yy") & "')"
+                                                " values(" & newOrdNo & ",'" & lOrderDate & "'," & Uacno & "," & Smancode & ",'" & "N" & "','" & uId & "','" & Format(Now, "hh:mm tt") & "','" & StringExt.Truncate(lCustODNo, 20).Replace("'", "''") & "','" & Format(dtmDayEnd, "dd-MMM-yy") & "','" & Format(Now, "dd-MMM-yy") & "')"
                             gda.InsertUpdateDeleteRecord(mStrsql, Trans, 0)
 
-                            gda.InsertUpdateDeleteRecord("update po set po.amt = isnull((select sum(qty*rate) from porder p where (po.OrdNo = p.Ordno and po.odt = p.odt)),0) from pordercount po where po.OrdNo=" & VoucherNo & " and po.odt='" & lOrderDate & "' and po.Ordtype='" & uId & "'", Trans, 0)
+                            gda.InsertUpdateDeleteRecord("update po set po.amt = isnull((select sum(qty*rate) from porder p where (po.OrdNo = p.Ordno and po.odt = p.odt)),0) from pordercount po where po.OrdNo=" & newOrdNo & " and po.odt='" & lOrderDate & "' and po.Ordtype='" & uId & "'", Trans, 0)
 
                             Trans.Commit()
 
