@@ -16,12 +16,12 @@ Partial Public Class frmDownload
 #Region "PHR Order"
     Public Sub OrderImportPHR(Optional ByVal lUrl As String = "")
         Dim mInsStr As String = ""
-        Dim mTcust As Integer = 0
+        Dim mCustCode As Integer = 0
         Dim odt As Date
         Dim i As Integer = 1
-        Dim ivid As Integer = 0
-        Dim mitm As Long = 0
-        Dim mst As OleDb.OleDbTransaction
+        Dim newOrdNo As Integer = 0
+        Dim mItemCode As Long = 0
+        Dim mTrans As OleDb.OleDbTransaction
         Dim mitemp As Long = 0
         Dim dr As OleDbDataReader
         Dim CustOrdNo As String = ""
@@ -95,21 +95,21 @@ Partial Public Class frmDownload
                             mFirmFound = False
                             CustOrdNo = StringExt.Truncate(mJArr(i)("OrderNo").ToString, 20)
                             mInsStr = ""
-                            mTcust = IIf(lUrl <> "", mJArr(i)("PartyCode"), mJArr(i)("VendorCode"))
+                            mCustCode = IIf(lUrl <> "", mJArr(i)("PartyCode"), mJArr(i)("VendorCode"))
                             OrdDt = IIf(lUrl <> "", Convert.ToDateTime(mJArr(i)("OrderDate")).ToString(DateFormat), Now.ToString(DateFormat))
                             lRemarks = mJArr(i)("Remarks").ToString()
                             mSmanCode = If(mJArr(i)("SalesmanCode").ToString() = "", 0, mJArr(i)("SalesmanCode"))
                             Dim mitems As JToken = If(mJArr(i)("OrderDetails"), New JArray)
                             For mD = 0 To mitems.Count - 1
-                                mitm = IIf(lUrl <> "", mitems(mD)("ItemDetailId"), mitems(mD)("Itemcode"))
+                                mItemCode = IIf(lUrl <> "", mitems(mD)("ItemDetailId"), mitems(mD)("Itemcode"))
                                 lQty = mitems(mD)("Qty")
                                 lFreeQty = mitems(mD)("Free")
                                 lItemRemarks = mitems(mD)("ItemWiseRemarks")
-                                If Not Int32.TryParse(mitm, mitemp) Then
+                                If Not Int32.TryParse(mItemCode, mitemp) Then
                                     dr.Close()
                                     Continue For
                                 End If
-                                mStrsql = "select code,isnull(Srate,0) as [Srate],isnull(Mrp,0) as [Mrp] from item with(nolock) where code=" & mitm
+                                mStrsql = "select code,isnull(Srate,0) as [Srate],isnull(Mrp,0) as [Mrp] from item with(nolock) where code=" & mItemCode
                                 dr = gda.ExecuteDataReader(mStrsql)
                                 If Not dr.HasRows Then
                                     mFirmFound = True
@@ -119,7 +119,7 @@ Partial Public Class frmDownload
                                     pAmt = dr("Srate").ToString()
                                     pMrp = dr("Mrp").ToString()
                                     dr.Close()
-                                    mInsStr = mInsStr & "($$$$,'" & Replace(StringExt.Truncate(CustOrdNo, 20), "'", "''") & "','" & OrdDt & "','CL'," & mTcust & "," & mitm & " ," & lQty & "," & lFreeQty & "," & pMrp & "," & pAmt & ",'" & mTag & "','N','" & OrdDt & "','" & Format(Now, "hh:mm tt") & "','" & Replace(lItemRemarks, "'", "''") & "'),"
+                                    mInsStr = mInsStr & "($$$$,'" & Replace(StringExt.Truncate(CustOrdNo, 20), "'", "''") & "','" & OrdDt & "','CL'," & mCustCode & "," & mItemCode & " ," & lQty & "," & lFreeQty & "," & pMrp & "," & pAmt & ",'" & mTag & "','N','" & OrdDt & "','" & Format(Now, "hh:mm tt") & "','" & Replace(lItemRemarks, "'", "''") & "'),"
                                 End If
                             Next
                             mStrsql = "select ordno,Odt from PorderCount with(nolock) where OrdType='" + mTag + "' and CustOrdNo='" + Replace(CustOrdNo, "'", "''") + "' Union  select ordno,Odt from PorderCountUPD with(nolock) where OrdType='" + mTag + "' and CustOrdNo='" + Replace(CustOrdNo, "'", "''") + "' "
@@ -145,16 +145,16 @@ Partial Public Class frmDownload
                                         If db.State = ConnectionState.Closed Then
                                             Connect()
                                         End If
-                                        mst = db.BeginTransaction
-                                        ivid = gda.GetRecordsCount("select isnull(maxordno,0) + 1 from control with (TabLockx)", mst)
-                                        gda.InsertUpdateDeleteRecord("update control set maxordno=" & ivid, mst)
-                                        mInsStr = mInsStr.Replace("$$$$", ivid)
+                                        mTrans = db.BeginTransaction
+                                        newOrdNo = gda.GetRecordsCount("select isnull(maxordno,0) + 1 from control with (TabLockx)", mTrans)
+                                        gda.InsertUpdateDeleteRecord("update control set maxordno=" & newOrdNo, mTrans)
+                                        mInsStr = mInsStr.Replace("$$$$", newOrdNo)
                                         mStrsql = "Insert into porder (Ordno,PorderNo,odt,Slcd,Acno,Itemc,Qty,FQty,Mrp,rate,Uid,Tag,Orderdt,mTime,Remarks) values " + mInsStr.Substring(0, Len(mInsStr) - 1)
-                                        gda.InsertUpdateDeleteRecord(mStrsql, mst)
-                                        mStrsql = "insert into PorderCount(OrdNo,Odt,Acno,SMan,Tag,Ordtype,mTime,CustOrdNo,DayEndDate,DownloadDate,Remarks)  values(" & ivid & ",'" + OrdDt + "'," & mTcust & "," & mSmanCode & ",'N','" + mTag + "','" + Format(Now, "hh:mm tt") + "','" & Replace(StringExt.Truncate(CustOrdNo, 20), "'", "''") & "','" & Format(odt, "dd-MMM-yy") & "','" & Format(Now, "dd-MMM-yy") & "','" & Replace(lRemarks, "'", "''") & "')"
-                                        gda.InsertUpdateDeleteRecord(mStrsql, mst)
-                                        gda.InsertUpdateDeleteRecord("update po set po.amt = isnull((select sum(qty*rate) from porder p where (po.OrdNo = p.Ordno and po.odt = p.odt)),0) from pordercount po where po.OrdNo=" & ivid & " and po.odt='" & OrdDt & "' and po.Ordtype='" & mTag & "'", mst)
-                                        mst.Commit()
+                                        gda.InsertUpdateDeleteRecord(mStrsql, mTrans)
+                                        mStrsql = "insert into PorderCount(OrdNo,Odt,Acno,SMan,Tag,Ordtype,mTime,CustOrdNo,DayEndDate,DownloadDate,Remarks)  values(" & newOrdNo & ",'" + OrdDt + "'," & mCustCode & "," & mSmanCode & ",'N','" + mTag + "','" + Format(Now, "hh:mm tt") + "','" & Replace(StringExt.Truncate(CustOrdNo, 20), "'", "''") & "','" & Format(odt, "dd-MMM-yy") & "','" & Format(Now, "dd-MMM-yy") & "','" & Replace(lRemarks, "'", "''") & "')"
+                                        gda.InsertUpdateDeleteRecord(mStrsql, mTrans)
+                                        gda.InsertUpdateDeleteRecord("update po set po.amt = isnull((select sum(qty*rate) from porder p where (po.OrdNo = p.Ordno and po.odt = p.odt)),0) from pordercount po where po.OrdNo=" & newOrdNo & " and po.odt='" & OrdDt & "' and po.Ordtype='" & mTag & "'", mTrans)
+                                        mTrans.Commit()
 
                                         orStatus.FirmId = gBranchCode
                                         orStatus.OrderNo = CustOrdNo
@@ -163,9 +163,9 @@ Partial Public Class frmDownload
                                         lsORD.Add(orStatus)
 
                                     Catch ex1 As Exception
-                                        If Not IsDBNull(mst) Then
+                                        If Not IsDBNull(mTrans) Then
                                             CreateTextFile("Errlog_" + mTag + "Err.txt", mStrsql + vbCrLf + CustOrdNo + vbCrLf + ex1.Message)
-                                            If mst IsNot Nothing AndAlso mst.Connection IsNot Nothing Then mst.Rollback()
+                                            If mTrans IsNot Nothing AndAlso mTrans.Connection IsNot Nothing Then mTrans.Rollback()
                                         End If
                                         CreateTextFile("Errlog_" + mTag + "1.txt", ex1.Message)
                                     End Try
